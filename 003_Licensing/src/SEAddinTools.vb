@@ -509,7 +509,7 @@ Friend Sub LoadPBUSETools(ByVal SEAppl As SolidEdgeFramework_VALRETIA.Applicatio
     Catch ex As Exception
 
     End Try
-    If Not currentSEInstallData Is Nothing Then
+    If Not currentSEInstallData Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(currentSEInstallData) Then
       'Release the COM object without looking at the return count
       System.Runtime.InteropServices.Marshal.ReleaseComObject(currentSEInstallData)
       currentSEInstallData = Nothing
@@ -549,7 +549,7 @@ Friend Sub LoadPBUSETools(ByVal SEAppl As SolidEdgeFramework_VALRETIA.Applicatio
       currentSEInstallData = New SolidEdgeInstallData_VALRETIA.SEInstallDataClass()
       SELang = Globalization.CultureInfo.GetCultureInfo(currentSEInstallData.GetLanguageID()).Name
       _CultureSource = _CultureSource & ", SE: " & SELang
-      If Not currentSEInstallData Is Nothing Then
+      If Not currentSEInstallData Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(currentSEInstallData) Then
         'Release the COM object without looking at the return count
         System.Runtime.InteropServices.Marshal.ReleaseComObject(currentSEInstallData)
       End If

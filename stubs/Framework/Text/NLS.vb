@@ -52,7 +52,7 @@ Namespace VALRETIA.Framework.Text
             End Set
         End Property
 
-        Public Function GetNLString(ByVal Key As String, ByRef ErrorCode As Integer, ByVal ParamArray Parameters() As String) As String
+        Public Function GetNLString(ByVal Key As String, ByRef ErrorCode As Integer, ByVal ParamArray Parameters() As Object) As String
             ErrorCode = 0
             Dim value As String = Nothing
             If Not _Texts.TryGetValue(Key, value) Then
@@ -68,7 +68,7 @@ Namespace VALRETIA.Framework.Text
             End Try
         End Function
 
-        Public Function GetNLString(ByVal Key As String, ByVal ParamArray Parameters() As String) As String
+        Public Function GetNLString(ByVal Key As String, ByVal ParamArray Parameters() As Object) As String
             Dim err As Integer
             Return GetNLString(Key, err, Parameters)
         End Function
