@@ -595,6 +595,47 @@ Module SEPropertyFunctions
 
         SetDocCustomProperty = PropSuccess
     End Function
+    ''' <summary>
+    ''' Sets a property of any set by name. Custom properties go through SetDocCustomProperty; in the
+    ''' built-in sets the name in the other language is tried too, and a missing one is added.
+    ''' Returns False when any step fails.
+    ''' </summary>
+    Public Function SetDocPropertyByName(ByRef SEDocument As Object, ByVal PropCollection As String, ByVal PropName As String, ByVal PropValue As Object) As Boolean
+        Dim PropertySets As SolidEdgeFramework_VALRETIA.PropertySets = Nothing
+        Dim Props As SolidEdgeFramework_VALRETIA.Properties = Nothing
+        Dim Prop As SolidEdgeFramework_VALRETIA.Property = Nothing
+
+        If PropCollection.ToLower = CUSTOM_COLLECTION.ToLower Then Return SetDocCustomProperty(SEDocument, PropName, PropValue)
+
+        g_Logging.IndentLog()
+        g_Logging.LoggingModule = "PROP"
+        SetDocPropertyByName = False
+        Try
+            PropertySets = SEDocument.Properties()
+            Props = PropertySets.Item(PropCollection)
+            For Each sName As String In New String() {PropName, GetForeinPropertyname(PropName)}
+                Try
+                    If Prop Is Nothing And sName <> "" Then Prop = Props.Item(sName)
+                Catch ex As Exception
+                End Try
+            Next
+            If Prop Is Nothing Then
+                Prop = Props.Add(PropName, PropValue)
+            Else
+                Prop.Value = PropValue
+            End If
+            Props.Save()
+            g_Logging.WriteLog("PROP", 4, "Property set: " & PropCollection & "|" & PropName & "(" & PropValue.ToString & ")")
+            SetDocPropertyByName = True
+        Catch ex As Exception
+        End Try
+
+        ReleaseCOM(Prop)
+        ReleaseCOM(Props)
+        ReleaseCOM(PropertySets)
+
+        g_Logging.UnindentLog()
+    End Function
 #End Region
 
 #Region "PRIVATE FUNCTIONS"
@@ -754,7 +795,7 @@ Module SEPropertyFunctions
     ''' </summary>
     Private Sub ReleaseCOM(ByVal this As Object)
         'free COM 
-        If Not this Is Nothing Then
+        If Not this Is Nothing AndAlso Marshal.IsComObject(this) Then
             Marshal.ReleaseComObject(this)
         End If
     End Sub

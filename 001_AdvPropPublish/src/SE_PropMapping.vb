@@ -613,4 +613,25 @@ Module SE_PropMapping
 
     End Function
 
+    ''' <summary>
+    ''' The next name between sStart and sEnd at or after pos (0-based); pos moves behind it, or
+    ''' becomes 0 when no further name is found.
+    ''' </summary>
+    Private Function sGetNamedSubString(ByRef pos As Integer, ByVal sText As String, ByVal sStart As String, ByVal sEnd As String) As String
+        Dim nStart, nEnd As Integer
+
+        nStart = sText.IndexOf(sStart, pos)
+        If nStart >= 0 Then nEnd = sText.IndexOf(sEnd, nStart + sStart.Length)
+        If nStart < 0 OrElse nEnd < 0 Then
+            pos = 0
+            Return ""
+        End If
+        pos = nEnd + sEnd.Length
+        Return sText.Substring(nStart + sStart.Length, nEnd - nStart - sStart.Length)
+    End Function
+
+    Private Function sReplaceNamedSubString(ByVal sText As String, ByVal sName As String, ByVal sValue As String, ByVal sStart As String, ByVal sEnd As String) As String
+        Return sText.Replace(sStart & sName & sEnd, sValue)
+    End Function
+
 End Module

@@ -114,7 +114,7 @@ Module ToolBase
     Friend Sub ReleaseCOM(ByVal this As Object)
         ' Passing Nothing does nothing. After the release, the caller's reference must not be used
         ' again.
-        If this IsNot Nothing Then
+        If this IsNot Nothing AndAlso Marshal.IsComObject(this) Then
             Marshal.ReleaseComObject(this)
         End If
     End Sub

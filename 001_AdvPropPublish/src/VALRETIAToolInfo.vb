@@ -2,7 +2,7 @@
 ''' Before GetLanguage or SetLanguage runs, the name and description are the built-in defaults.
 ''' </summary>
 Public Class VALRETIAToolInfo
-    Implements VALRETIATool.VALRETIAToolInterfaces.IPBUToolInfo
+    Implements Global.VALRETIATool.VALRETIAToolInterfaces.IPBUToolInfo
 
     'Set the default name and description. These might be overwritten by the language file.
     Private m_ToolName As String = MY_NAME
@@ -11,7 +11,7 @@ Public Class VALRETIAToolInfo
     Private m_Nls As NLS
     Private m_culture As String
 
-    Public Function GetLanguage() As String Implements VALRETIATool.VALRETIAToolInterfaces.IPBUToolInfo.GetLanguage
+    Public Function GetLanguage() As String Implements Global.VALRETIATool.VALRETIAToolInterfaces.IPBUToolInfo.GetLanguage
         'If the language is requested and the Nls object hasn't been created,
         'ie. this is the first call to each interface function, then make default Nls 
         'so the ToolName, ToolDescription & Button strings can be fetched initially
@@ -19,7 +19,7 @@ Public Class VALRETIAToolInfo
         Return m_culture
     End Function
 
-    Public Sub SetLanguage(ByVal Language As String) Implements VALRETIATool.VALRETIAToolInterfaces.IPBUToolInfo.SetLanguage
+    Public Sub SetLanguage(ByVal Language As String) Implements Global.VALRETIATool.VALRETIAToolInterfaces.IPBUToolInfo.SetLanguage
         'If the language is set and the Nls object hasn't been created,
         'ie. this is the very first interface function to be called by
         'The Cage then make one after setting the Nls.
@@ -28,22 +28,22 @@ Public Class VALRETIAToolInfo
         m_culture = SetMyLanguage(Language)
     End Sub
 
-    Public Function GetToolShortName() As String Implements VALRETIATool.VALRETIAToolInterfaces.IPBUToolInfo.GetToolShortName
+    Public Function GetToolShortName() As String Implements Global.VALRETIATool.VALRETIAToolInterfaces.IPBUToolInfo.GetToolShortName
         Return MY_SHORT_NAME
     End Function
-    Public Function GetToolName() As String Implements VALRETIATool.VALRETIAToolInterfaces.IPBUToolInfo.GetToolName
+    Public Function GetToolName() As String Implements Global.VALRETIATool.VALRETIAToolInterfaces.IPBUToolInfo.GetToolName
         Return m_ToolName
     End Function
-    Public Function GetToolDescription() As String Implements VALRETIATool.VALRETIAToolInterfaces.IPBUToolInfo.GetToolDescription
+    Public Function GetToolDescription() As String Implements Global.VALRETIATool.VALRETIAToolInterfaces.IPBUToolInfo.GetToolDescription
         Return m_ToolDescription
     End Function
-    Public Function GetToolIndex() As Integer Implements VALRETIATool.VALRETIAToolInterfaces.IPBUToolInfo.GetToolIndex
+    Public Function GetToolIndex() As Integer Implements Global.VALRETIATool.VALRETIAToolInterfaces.IPBUToolInfo.GetToolIndex
         Return ToolBase.MY_TOOL_INDEX
     End Function
-    Public Function GetToolKey() As String Implements VALRETIATool.VALRETIAToolInterfaces.IPBUToolInfo.GetToolKey
+    Public Function GetToolKey() As String Implements Global.VALRETIATool.VALRETIAToolInterfaces.IPBUToolInfo.GetToolKey
         Return ToolBase.MY_TOOL_UID
     End Function
-    Public Function GetToolSEVersion() As Integer Implements VALRETIATool.VALRETIAToolInterfaces.IPBUToolInfo.GetToolSEVersion
+    Public Function GetToolSEVersion() As Integer Implements Global.VALRETIATool.VALRETIAToolInterfaces.IPBUToolInfo.GetToolSEVersion
         Return ToolBase.MY_SE_VERSION
     End Function
 

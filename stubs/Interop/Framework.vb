@@ -336,7 +336,7 @@ Namespace SolidEdgeFramework_VALRETIA
         End Function
 
         Private Sub Register(ByVal doc As SolidEdgeDocument)
-            doc.Application = _App
+            doc.Application = _App : doc.Parent = _App
             _List.Add(doc)
         End Sub
 
@@ -395,6 +395,7 @@ Namespace SolidEdgeFramework_VALRETIA
 
         Public Sub Save()
             If Application IsNot Nothing Then Application.Events.OnSave(Me, True)
+            OnSaving()
             HostStorage.Save(Me, _FullName)
             Dirty = False
             If Application IsNot Nothing Then Application.Events.OnSave(Me, False)
@@ -445,6 +446,7 @@ Namespace SolidEdgeFramework_VALRETIA
         Public Name As String = ""
 
         Public Function Add(ByVal Name As String, ByVal Value As Object) As [Property]
+            List.RemoveAll(Function(p) String.Equals(p.Name, Name, StringComparison.OrdinalIgnoreCase))
             Return AddItem(New [Property] With {.Name = Name, .Value = Value})
         End Function
 
