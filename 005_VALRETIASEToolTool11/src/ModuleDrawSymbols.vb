@@ -8,7 +8,7 @@ Imports SolidEdgeGeometry_VALRETIA
 Imports SolidEdgeDraft_VALRETIA
 Imports SolidEdgePart_VALRETIA
 Imports VALRETIATool
-Imports VALRETIATool.ToolOptions
+Imports VALRETIA.SETool.Tool11.VALRETIATool
 
 Imports SolidEdgeConstants_VALRETIA
 Imports Point2D = VALRETIA.Framework.Geometry.Point2D
@@ -57,7 +57,7 @@ Module ModuleDrawSymbols
                 oDraft.SelectSet.RemoveAll()
 
                 ' Versatz der Gruppe holen
-                OldEntity = ReadAttributesFromSheet(Of Point2D)(thisSheet, "SymColDefault", "SymbolPosDiff")
+                OldEntity = ToolOptions.ReadAttributesFromSheet(Of Point2D)(thisSheet, "SymColDefault", "SymbolPosDiff")
 
                 ' Reuse the saved offset so the note follows a group the user has moved. Example:
                 ' the note was started at x 0.100 and its corner landed at 0.095, so the saved
@@ -83,7 +83,7 @@ Module ModuleDrawSymbols
                 NewEntity.x = StartPos.x - OldEntity.x
                 NewEntity.y = StartPos.y - OldEntity.y
 
-                SaveAttributesToSheet(thisSheet, "SymColDefault", "SymbolPosDiff", NewEntity)
+                ToolOptions.SaveAttributesToSheet(thisSheet, "SymColDefault", "SymbolPosDiff", NewEntity)
 
             End If
 

@@ -126,7 +126,7 @@ Friend Class MyProgramOptions
     ''' the XML cannot be read as T.
     ''' </summary>
     Public Function ReadAttributesFromSheet(Of T)(ByVal DftSheet As SolidEdgeDraft_VALRETIA.Sheet, ByVal attributeListName As String, ByVal attributeName As String) As T
-        Dim MySEAttributes As VALRETIA.SolidEdge.Model.SEAttributes = New VALRETIA.SolidEdge.Model.SEAttributes
+        Dim MySEAttributes As SE_Attributes = New SE_Attributes
 
         MySEAttributes.AttributeListName = attributeListName
 
@@ -142,7 +142,7 @@ Friend Class MyProgramOptions
     End Function
 
     Public Sub SaveAttributesToSheet(Of T)(ByVal DftSheet As SolidEdgeDraft_VALRETIA.Sheet, ByVal attributeListName As String, ByVal attributeName As String, ByVal obj As T)
-        Dim MySEAttributes As VALRETIA.SolidEdge.Model.SEAttributes = New VALRETIA.SolidEdge.Model.SEAttributes
+        Dim MySEAttributes As SE_Attributes = New SE_Attributes
         Dim strToolSettings As String
 
         ' Without a sheet nothing is written.
@@ -156,7 +156,7 @@ Friend Class MyProgramOptions
     End Sub
 
     Public Sub ClearAttributesFromSheet(ByVal DftSheet As SolidEdgeDraft_VALRETIA.Sheet, ByVal attributeListName As String, ByVal attributeName As String)
-        Dim MySEAttributes As VALRETIA.SolidEdge.Model.SEAttributes = New VALRETIA.SolidEdge.Model.SEAttributes
+        Dim MySEAttributes As SE_Attributes = New SE_Attributes
 
         If DftSheet Is Nothing Then Exit Sub
 
@@ -169,7 +169,7 @@ Friend Class MyProgramOptions
     ''' IsAttributePresent is not used.
     ''' </summary>
     Public Function HasAttributesOnSheet(ByVal DftSheet As SolidEdgeDraft_VALRETIA.Sheet, ByVal attributeListName As String, ByVal attributeName As String) As Boolean
-        Dim MySEAttributes As VALRETIA.SolidEdge.Model.SEAttributes = New VALRETIA.SolidEdge.Model.SEAttributes
+        Dim MySEAttributes As SE_Attributes = New SE_Attributes
         Dim iValueType As Integer
 
         MySEAttributes.AttributeListName = attributeListName

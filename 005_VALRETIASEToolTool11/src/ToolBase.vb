@@ -464,8 +464,8 @@ Module ToolBase
     Friend Sub ReleaseCOM(ByVal this As Object)
         ' Setting the parameter to Nothing clears only the local copy. The caller's variable still
         ' points to the released wrapper, and using it afterwards throws
-        ' InvalidComObjectException. An object that is not a COM object throws ArgumentException.
-        If Not this Is Nothing Then
+        ' InvalidComObjectException. An object that is not a COM object is passed over.
+        If Not this Is Nothing AndAlso Marshal.IsComObject(this) Then
             Marshal.ReleaseComObject(this)
             this = Nothing
         End If

@@ -124,6 +124,7 @@ Namespace SolidEdgeFrameworkSupport_VALRETIA
         <XmlAttribute> Public UserDefinedName As String = ""
         Public SurfaceFinishSymbols As New SurfaceFinishSymbols
         Public Points2d As New Points2d
+        Public TextBoxes As New TextBoxes
 
         ''' <summary>Moves the first Count items of the array into this group.</summary>
         Public Sub AddToGroup(ByVal Count As Integer, ByVal Items As Array)

@@ -1,0 +1,91 @@
+Imports VALRETIA.Framework.Text
+Imports VALRETIATool
+
+''' <summary>
+''' Gives the host the tool's name, description and identity. Name and description come from the
+''' language file, with the tool's constants as fallback.
+''' </summary>
+Public Class VALRETIAToolInfo
+    Implements VALRETIAToolInterfaces1.IPBUToolInfo
+
+    Dim _ToolName As String = MY_NAME                   'Hardcoded Name used if error in Language File
+    Dim _ToolDescription As String = MY_DESC
+
+    ''' <summary>
+    ''' Shared, so all instances use one NLS object; the first GetLanguage or SetLanguage creates
+    ''' it.
+    ''' </summary>
+    Private Shared _Nls As NLS
+    Private _culture As String
+
+    Public Function GetLanguage() As String Implements VALRETIAToolInterfaces1.IPBUToolInfo.GetLanguage
+        If _Nls Is Nothing Then
+            _Nls = New NLS
+            _culture = SetMyLanguage(MY_TOOL_DEFAULT_LANGUAGE)
+        End If
+        Return _culture
+    End Function
+
+    Public Sub SetLanguage(ByVal Language As String) Implements VALRETIAToolInterfaces1.IPBUToolInfo.SetLanguage
+        If _Nls Is Nothing Then _Nls = New NLS
+        _culture = SetMyLanguage(Language)
+    End Sub
+
+    Public Function GetToolShortName() As String Implements VALRETIAToolInterfaces1.IPBUToolInfo.GetToolShortName
+        Return MY_SHORT_NAME
+    End Function
+
+    Public Function GetToolName() As String Implements VALRETIAToolInterfaces1.IPBUToolInfo.GetToolName
+        Return _ToolName
+    End Function
+
+    Public Function GetToolDescription() As String Implements VALRETIAToolInterfaces1.IPBUToolInfo.GetToolDescription
+        Return _ToolDescription
+    End Function
+
+    Public Function GetToolIndex() As Integer Implements VALRETIAToolInterfaces1.IPBUToolInfo.GetToolIndex
+        Return MY_TOOL_INDEX
+    End Function
+
+    Public Function GetToolKey() As String Implements VALRETIAToolInterfaces1.IPBUToolInfo.GetToolKey
+        Return MY_TOOL_UID
+    End Function
+
+    Public Function GetToolSEVersion() As Integer Implements VALRETIAToolInterfaces1.IPBUToolInfo.GetToolSEVersion
+        Return MY_SE_VERSION
+    End Function
+
+    ''' <summary>
+    ''' On a language file error, tries the default language once and returns "" if that also
+    ''' fails.
+    ''' </summary>
+    Private Function SetMyLanguage(ByVal Culture As String) As String
+        Dim WarningRC As Integer
+        _Nls.AppName = MY_SHORT_NAME
+        _Nls.LangFilePath = GetLanguageSource(My.Application.Info.DirectoryPath)
+
+        _Nls.Language = Culture
+        Dim myCulture = _Nls.Language
+        If _Nls.LastError <> "" Then
+            MsgBox("Language file error: " & _Nls.LastError, 48, MY_NAME)
+            If Culture <> MY_TOOL_DEFAULT_LANGUAGE Then
+                _Nls.Language = MY_TOOL_DEFAULT_LANGUAGE
+                If _Nls.LastError <> "" Then
+                    MsgBox("Language file error: " & _Nls.LastError, 48, MY_NAME)
+                    myCulture = ""
+                Else
+                    myCulture = MY_TOOL_DEFAULT_LANGUAGE
+                End If
+            End If
+        End If
+
+        ' A positive WarningRC means the key could not be used, so the constants apply.
+        _ToolName = _Nls.GetNLString("VALRETIATool.ToolName", WarningRC)
+        If WarningRC > 0 Then _ToolName = MY_NAME
+        _ToolDescription = _Nls.GetNLString("VALRETIATool.ToolDesc", WarningRC)
+        If WarningRC > 0 Then _ToolDescription = MY_DESC
+
+        Return myCulture
+    End Function
+
+End Class
