@@ -497,6 +497,7 @@ Namespace SolidEdgeConstants_VALRETIA
         igCircle = 167551105
         igBSplineCurve = 167551107
         igLine = 167551109
+        seGNTEllipseTypeProperty = 167551103
     End Enum
 
 End Namespace

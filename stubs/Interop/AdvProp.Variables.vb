@@ -259,5 +259,8 @@ Namespace SolidEdgeConstants_VALRETIA
     Public Enum ObjectType
         igDimension = 1
         igVariable = 2
+        igOcc2dObject = 3
+        igReference2dObject = 4
+        igCoordinateSystem = 5
     End Enum
 End Namespace
