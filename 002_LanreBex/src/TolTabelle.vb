@@ -353,21 +353,21 @@ Module TolTabelle
             Select Case DimFilter
                 Case TolTableProperties.DimFilterConstants.OnlyClasses
                     If Not DimInfo.HasClass Then Continue For
-                    DList.Add(DimInfo)
                     If DimInfo IsNot Nothing Then
                         If DimInfo.HasHoleShaftClass Then
                             DimInfo = New SEDimTolInfo(CurrentDimension, True, SEDimTolInfo.ToleranceClassReadMode.ReadClass)
                         End If
                     End If
+                    DList.Add(DimInfo)
                 Case TolTableProperties.DimFilterConstants.TolerancesAndClasses
                     ' A dimension is kept if it has a tolerance, a class, or both.
                     If Not (DimInfo.HasTolerance Or DimInfo.HasClass) Then Continue For
-                    DList.Add(DimInfo)
                     If DimInfo IsNot Nothing Then
                         If DimInfo.HasHoleShaftClass Then
                             DimInfo = New SEDimTolInfo(CurrentDimension, True, SEDimTolInfo.ToleranceClassReadMode.ReadClass)
                         End If
                     End If
+                    DList.Add(DimInfo)
                 Case TolTableProperties.DimFilterConstants.OnlyTolerances
                     If DimInfo.HasTolerance Then
                         DList.Add(DimInfo)
@@ -411,11 +411,11 @@ Module TolTabelle
             .Headers(2).Width = TabAttributes.BreiteHoechstmass
             .Headers(3).Width = TabAttributes.BreiteMindestmass
             .Headers(4).Width = TabAttributes.BreiteGrenzmass
-            .Headers(0).TextHAlign = TabAttributes.HAlignMass
-            .Headers(1).TextHAlign = TabAttributes.HAlignAbmass
-            .Headers(2).TextHAlign = TabAttributes.HAlignHoechstmass
-            .Headers(3).TextHAlign = TabAttributes.HAlignMindestmass
-            .Headers(4).TextHAlign = TabAttributes.HAlignGrenzmass
+            .Headers(0).TextHAlign = CType(TabAttributes.HAlignMass, SolidEdgeFrameworkSupport_VALRETIA.TextHorizontalAlignmentConstants)
+            .Headers(1).TextHAlign = CType(TabAttributes.HAlignAbmass, SolidEdgeFrameworkSupport_VALRETIA.TextHorizontalAlignmentConstants)
+            .Headers(2).TextHAlign = CType(TabAttributes.HAlignHoechstmass, SolidEdgeFrameworkSupport_VALRETIA.TextHorizontalAlignmentConstants)
+            .Headers(3).TextHAlign = CType(TabAttributes.HAlignMindestmass, SolidEdgeFrameworkSupport_VALRETIA.TextHorizontalAlignmentConstants)
+            .Headers(4).TextHAlign = CType(TabAttributes.HAlignGrenzmass, SolidEdgeFrameworkSupport_VALRETIA.TextHorizontalAlignmentConstants)
 
             ' Column 0 is never switched here and keeps its current Show state. A form not listed
             ' leaves all previous Show values unchanged.
@@ -479,7 +479,7 @@ Module TolTabelle
             Dim DX As Double = 0.0
             Dim DY As Double = 0.0
             ' Auto docking gets the row count so it can size the table before finding a free spot.
-            AutoDoc.GetAutoDockPosition(ThisSheet, TabAttributes, PosX, PosY, TCmd.SETable(DimCount), TCmd.SETable.Width)
+            AutoDoc.GetAutoDockPosition(ThisSheet, TabAttributes, PosX, PosY, TCmd.SETable.Height(DimCount), TCmd.SETable.Width)
         Else
             Dim CurrentSheetSetup As SolidEdgeDraft_VALRETIA.SheetSetup = ThisSheet.SheetSetup
             Select Case TabAttributes.SelectPosWPF

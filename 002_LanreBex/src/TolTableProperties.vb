@@ -1139,7 +1139,7 @@ DisplayName("Schriftfarbe")> _
         '--Bisherige LayoutEinstellung aus DocAttrib laden--
         Dim Attr = New SE_Attributes
         Attr.AttributeListName = ATTR_LIST_NAME
-        Dim AttrCount As Integer = Attr.GetAttributeCount(DftSheet)
+        Dim AttrCount As Integer = Attr.AttributesCount(DftSheet)
         ' Returns Nothing when the attribute list is empty or the stored XML does not parse. An
         ' empty stored string yields a default instance through FromXmlString.
         If AttrCount > 0 Then
@@ -1198,7 +1198,7 @@ DisplayName("Schriftfarbe")> _
         Dim AttrCount As Integer
 
         ' AndAlso skips IsAttributePresent when the list holds no attributes.
-        Return Attr.GetAttributeCount(DftSheet) > 0 AndAlso Attr.IsAttributePresent(DftSheet, ATTR_NAME_TOL_TAB, AttrCount)
+        Return Attr.AttributesCount(DftSheet) > 0 AndAlso Attr.IsAttributePresent(DftSheet, ATTR_NAME_TOL_TAB, AttrCount)
     End Function
     ''' <summary>
     ''' MemberwiseClone copies references, so the copy shares every list with this instance. The

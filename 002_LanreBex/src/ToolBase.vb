@@ -402,10 +402,10 @@ Module ToolBase
     End Function
 
     ''' <summary>
-    ''' Nothing is ignored.
+    ''' Nothing and objects that are not COM objects are ignored.
     ''' </summary>
     Friend Sub ReleaseCOM(ByVal this As Object)
-        If this IsNot Nothing Then
+        If this IsNot Nothing AndAlso Marshal.IsComObject(this) Then
             Marshal.ReleaseComObject(this)
             this = Nothing
         End If
