@@ -21,15 +21,18 @@ Public Class VALRETIATools_Licenses
     Private Const NO_LICENSE_TEXT As String = "No licence found"
 
     Private _ErrorText As String = NO_LICENSE_TEXT
+    Private _Form As eLicenseForm = eLicenseForm.Undefined
 
     ''' <summary>Looks for the computer's licences; none are found.</summary>
     Public Sub ReadAllLicenses(ByVal SEVersion As Integer)
         _ErrorText = NO_LICENSE_TEXT
+        _Form = eLicenseForm.Undefined
     End Sub
 
-    ''' <summary>A licence string is never valid here; returns the number of licences read, 0.</summary>
+    ''' <summary>A licence string is never valid here (its form is Unknown); returns the number of licences read, 0.</summary>
     Public Function EvaluateLicenseString(ByVal LicenseText As String, ByVal SEVersion As Integer) As Integer
         _ErrorText = "Invalid licence"
+        _Form = eLicenseForm.Unknown
         Return 0
     End Function
 
@@ -86,7 +89,7 @@ Public Class VALRETIATools_Licenses
 
     Public ReadOnly Property LicenseForm As eLicenseForm
         Get
-            Return eLicenseForm.Undefined
+            Return _Form
         End Get
     End Property
 
