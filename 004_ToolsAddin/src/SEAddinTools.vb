@@ -114,7 +114,7 @@ Friend Class SEAddinTools
         If _ToolErrors <> "" Then
             logger.Warn("Errors: " & _ToolErrors)
         End If
-        For Each item In _SEAddinTools
+        For Each item As KeyValuePair(Of Integer, SEAddinToolInfo) In _SEAddinTools
             ' Only tools with an index below 100 are checked against the host version.
             ' Auto-numbered tools (100 and up) are never reported here. A mismatch is only
             ' recorded in ToolErrors; the tool stays in the list.
@@ -691,7 +691,7 @@ Friend Class SEAddinTools
                 Dim Tool1 As VALRETIAToolInterfaces1.IPBUTool = CType(Tool, VALRETIAToolInterfaces1.IPBUTool)
                 ' A version 1 tool's own help file wins. Only when it is empty is the default file
                 ' looked up and given back to the tool; this may be "" if no such file exists.
-                .ToolHelpFile = Tool1.GetHelpFile
+                .ToolHelpFile = Tool1.GetHelpFile(0)
                 If .ToolHelpFile = "" Then
                     .ToolHelpFile = GetHelpFile(_HelpPath, ToolShortName, _SEVersion)
                     Tool1.SetHelpFile(.ToolHelpFile)

@@ -65,11 +65,11 @@ Imports log4net
         ' are released afterwards.
         Call TerminateCommands()
         If Not m_addin Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(m_addin)
+            If System.Runtime.InteropServices.Marshal.IsComObject(m_addin) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(m_addin)
             m_addin = Nothing
         End If
         If Not m_application Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(m_application)
+            If System.Runtime.InteropServices.Marshal.IsComObject(m_application) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(m_application)
             m_application = Nothing
         End If
         logger.Info("After terminate")
@@ -92,6 +92,8 @@ Imports log4net
             Dim I As Integer
             Env = m_application.Environments.Item(m_application.ActiveEnvironment)
             cbars = Env.CommandBars
+            ' The help arrays are shared by all environments; fill them for the active one.
+            GenerateEnvironmentCommands(Env.CATID)
             With m_Environments.Item(Env.CATID)
                 For I = 0 To .CommandIds.Count - 1
                     cmd = CType(cbars.FindControl(SolidEdgeFramework_VALRETIA.SeControlType.seControlTypeButton, .SECommandIds(I), Nothing, Nothing), SolidEdgeFramework_VALRETIA.CommandBarButton)
@@ -120,10 +122,21 @@ Imports log4net
     End Sub 'OnCommandUpdateUI
 
     Private Sub ReleaseCOM(ByVal ThisObject As Object)
-        If ThisObject IsNot Nothing Then
+        If ThisObject IsNot Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(ThisObject) Then
             Runtime.InteropServices.Marshal.ReleaseComObject(ThisObject)
         End If
     End Sub
+    ''' <summary>
+    ''' Called by the host when an environment starts: hands that environment's commands to the host
+    ''' and lets the next OnCommandUpdateUI dress the buttons.
+    ''' </summary>
+    Public Sub OnConnectToEnvironment(ByVal EnvCatID As String, ByVal pEnvironmentDispatch As Object, ByVal bFirstTime As Boolean)
+        If GenerateEnvironmentCommands(EnvCatID.ToLower) Then
+            m_addin.SetAddInInfo(ResourceHandle, EnvCatID, m_AddinTools.RibbonTabName, m_CommandText.Length, m_CommandText, m_Environments.Item(EnvCatID.ToLower).CommandIds)
+            _DoInitButtons = True
+        End If
+    End Sub
+
     Public Sub OnCommandHelp(ByVal hFrameWindow As Integer, ByVal nHelpCmdID As Integer, ByVal nCmdID As Integer) Implements SolidEdgeFramework_VALRETIA.ISolidEdgeAddIn.OnCommandHelp
         MsgBox("Command Help: Window: " & hFrameWindow & ", HelpID: " & nHelpCmdID & ", CommandID: " & nCmdID)
     End Sub 'OnCommandHelp

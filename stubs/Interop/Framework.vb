@@ -66,7 +66,11 @@ Namespace SolidEdgeFramework_VALRETIA
         Public Property GuiVersion As Integer
         Public Property Description As String = ""
         Public Property Visible As Boolean
-        Friend HostApplication As Application
+        Private ReadOnly HostApplication As Application
+
+        Public Sub New(ByVal App As Application)
+            HostApplication = App
+        End Sub
 
         Public ReadOnly Property AddInEvents As Object
             Get
@@ -417,7 +421,7 @@ Namespace SolidEdgeFramework_VALRETIA
         End Sub
 
         Public Sub Activate()
-            If Application IsNot Nothing Then Application.ActiveDocument = Me
+            If Application IsNot Nothing Then Application.ActiveDocument = Me : Application.Events.OnChange(Me)
         End Sub
     End Class
 
