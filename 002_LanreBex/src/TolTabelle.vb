@@ -168,6 +168,7 @@ Module TolTabelle
                     ' is only a fallback.
                     Case SolidEdgeDraft_VALRETIA.SheetSectionTypeConstants.igWorkingSection
                         SheetName = CurrentSheet.Name
+                        FoundSheetOptions = False
                         'Werte immer erst am Drawngsheet suchen
                         If TolTableProperties.HasPasTabAttributes(CurrentSheet) Then
                             SaveLocation = PasTabSaveLocation.OnSheet
@@ -180,10 +181,8 @@ Module TolTabelle
                             If CurrentBackgroundSheet IsNot Nothing Then
                                 BackgroudSheetName = CurrentBackgroundSheet.Name
                                 FoundBackgroundSheetOptions = TolTableProperties.HasPasTabAttributes(CurrentBackgroundSheet)
-                                ' The background sheet is only read when FoundSheetOptions is
-                                ' False. That flag is not reset in this function, so a True value
-                                ' from an earlier call, save or draw also keeps the background
-                                ' attributes from being read.
+                                ' The background sheet is only read when the working sheet has
+                                ' no attributes of its own.
                                 If Not FoundSheetOptions And FoundBackgroundSheetOptions Then
                                     SaveLocation = PasTabSaveLocation.OnBackgroundSheet
                                     GetSavedPassTabAttributes = TolTableProperties.ReadPasTabAttributes(CurrentBackgroundSheet)
