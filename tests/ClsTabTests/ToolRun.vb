@@ -45,6 +45,7 @@ Public MustInherit Class ToolRun
     <TearDown> Public Sub StopHost()
         Answerer.Stop()
         System.Environment.SetEnvironmentVariable("CADHOST_VERSION", Nothing)
+        System.Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Nothing)
         Directory.Delete(Dir, True)
     End Sub
 
