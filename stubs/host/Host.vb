@@ -4,10 +4,23 @@
 ' files named on the command line, runs the actions named there, disconnects and saves.
 ' Usage: HostExample [document files] [actions]; actions: cmd:<id> (OnCommand), update:<id>
 ' (OnCommandUpdateUI), help:<id> (OnCommandHelp), env:<name> (active environment), host:<id>
-' (a host command), save, print.
+' (a host command), save, print. Message boxes are answered as a user clicking OK would, and
+' their texts printed.
 Imports SolidEdgeFramework_VALRETIA
 
 Module Host
+
+    Private WithEvents Answerer As New System.Windows.Forms.Timer With {.Interval = 200, .Enabled = True}
+
+    Private Sub Answer(sender As Object, e As EventArgs) Handles Answerer.Tick
+        For Each f As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form).ToList
+            Dim fi As Reflection.FieldInfo = f.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            If fi IsNot Nothing Then
+                Console.WriteLine("Message """ & f.Text & """: " & CStr(fi.GetValue(f)))
+                f.Close()
+            End If
+        Next
+    End Sub
 
     Function Main(ByVal args() As String) As Integer
         Dim dir As String = IO.Path.GetDirectoryName(Reflection.Assembly.GetEntryAssembly().Location)

@@ -145,7 +145,7 @@ Public Class AddinTests
         End Try
         ' Without the file the embedded configuration is used.
         Connect()
-        Assert.That(log4net.LogManager.GetRepository().GetAppenders().Select(Function(a) a.Name), Has.Member("FileAppender"))
+        Assert.That(log4net.LogManager.GetRepository().GetAppenders().Select(Function(a) a.Name), Has.Member("ConsoleAppender"))
     End Sub
 
     <Test> Public Sub A8_RegistryHelpersAndCrypt()
