@@ -96,7 +96,7 @@ Public MustInherit Class LicensingTestBase
     End Function
 
     ''' <summary>The tools as the program loaded them.</summary>
-    Protected Shared Function ToolsOf(ByVal Main As frmMain) As SEAddinTools
+    Friend Shared Function ToolsOf(ByVal Main As frmMain) As SEAddinTools
         Return CType(FieldOf(Main, "MyTools"), SEAddinTools)
     End Function
 

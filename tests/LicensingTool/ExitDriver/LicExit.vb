@@ -20,6 +20,17 @@ Module LicExit
         Dim Reply As DialogResult = [Enum].Parse(GetType(DialogResult), AppDomain.CurrentDomain.GetData("Reply"))
         Dialogs = New DialogAnswerer With {.Reply = Reply, .Echo = True}
         AddHandler Application.Idle, AddressOf Drive
+        AddHandler AppDomain.CurrentDomain.ProcessExit, AddressOf FlushFlag
+    End Sub
+
+    ''' <summary>
+    ''' Mono writes the registry changes of a second application domain to disk only when asked: the
+    ''' free test tool's enabled flag is written at exit.
+    ''' </summary>
+    Private Sub FlushFlag(ByVal sender As Object, ByVal e As EventArgs)
+        Dim Key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(
+            "Software\VALRETIA\SE Tools\Version " & Environment.GetEnvironmentVariable("CADHOST_VERSION") & "\Tools\LicFree")
+        If Key IsNot Nothing Then Key.Flush()
     End Sub
 
     Private Function FreeRow() As ListViewItem
@@ -28,7 +39,9 @@ Module LicExit
 
     Private Sub Drive(ByVal sender As Object, ByVal e As EventArgs)
         Dim Main As Licensing.frmMain = Application.OpenForms.OfType(Of Licensing.frmMain).FirstOrDefault
-        If Main Is Nothing OrElse Not Main.Visible Then Exit Sub
+        ' Loaded: the window waits for user changes and no message box is open.
+        If Main Is Nothing OrElse Application.OpenForms.Count > 1 OrElse
+            Not GetType(Licensing.frmMain).GetField("m_WaitForUserChanges", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Main) Then Exit Sub
         RemoveHandler Application.Idle, AddressOf Drive
         Main.lvwProducts.Items.Add(FreeRow).Checked = True
         Main.btnReread.PerformClick()
