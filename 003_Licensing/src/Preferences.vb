@@ -134,8 +134,8 @@ Friend NotInheritable Class Preferences
                 'Globale Usersettings nicht gefunden: Default wird angezeigt!
                 LblStatus.Text = MsgNLS.GetNLString("Preferences.PrefNotFound", MsgID, tool.ToolGlobalPrefsFile)
                 LblPrefPath.Text = Tools.DefaultGlobalPreferencesPath
-                ' The defaults file is the tool's short name plus ".XML" in the default folder.
-                _ToolOptions.GlobalFileName = IO.Path.Combine(Tools.DefaultGlobalPreferencesPath, Tools.Item(ToolIndex).ToolShortName & ".XML")
+                ' The defaults file is the tool's preferences file found in the default folder.
+                _ToolOptions.GlobalFileName = tool.Item(Tools.DefaultGlobalPreferencesPath)
             Else
                 'Kein Default-Pref-File -> Fehler
                 MsgBox(MsgNLS.GetNLString("Preferences.PrefDefaultNotFound", MsgID, Tools.DefaultGlobalPreferencesPath & "\" & tool.ToolGlobalPrefsFile), MsgBoxStyle.Exclamation)
