@@ -79,10 +79,17 @@ Friend Class SEAddinToolInfo
     ''' </summary>
     Public Sub New(ByVal ToolFile As String, ByVal Culture As String)
         Dim Asm As Assembly
+        Dim Types As Type()
         _Culture = Culture
         Try
             Asm = Assembly.LoadFrom(ToolFile)
-            For Each Tp As Type In Asm.GetExportedTypes
+            Try
+                Types = Asm.GetExportedTypes
+            Catch ex As ReflectionTypeLoadException
+                ' Types needing assemblies missing here (e.g. WPF under Mono) are left out.
+                Types = ex.Types.Where(Function(Tp) Tp IsNot Nothing AndAlso Tp.IsPublic).ToArray
+            End Try
+            For Each Tp As Type In Types
                 If Tp.Name = VALRETIA_TOOL_INFO_NAME Then
                     _ToolInfo = Activator.CreateInstance(Tp)
                 ElseIf Tp.Name = VALRETIA_TOOL_NAME Then
