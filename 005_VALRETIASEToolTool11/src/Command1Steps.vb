@@ -25,12 +25,19 @@ Friend Class Command1Steps
         If CommandStep = STEP_DRAW Then
             Try
                 Dim oDraft As DraftDocument = TCommandInfo.Parent.SEApplication.ActiveDocument
-                DrawSymbolsOnActiveSheet(oDraft, CType(TCommandInfo.Dialog, SurfaceDialog).Symbol,
-                                         TCommandInfo.Parent.Options.GlobalConfig.ListPlaceholderDefinitions)
+                DrawSymbolsOnActiveSheet(oDraft, DialogSymbol(), TCommandInfo.Parent.Options.GlobalConfig.ListPlaceholderDefinitions)
             Catch ex As Exception
                 MsgBox(ex.Message)
             End Try
         End If
+    End Function
+
+    ''' <summary>
+    ''' The symbol the dialog built on OK. Kept apart so that only drawing needs the dialog's type
+    ''' (a Windows Forms form hosting WPF).
+    ''' </summary>
+    Private Function DialogSymbol() As SurfFinishSymb
+        Return CType(TCommandInfo.Dialog, SurfaceDialog).Symbol
     End Function
 
 End Class
