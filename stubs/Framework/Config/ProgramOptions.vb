@@ -104,6 +104,14 @@ Namespace VALRETIA.Framework.Config
                     Using r As New XmlNodeReader(node)
                         CopyValues(New XmlSerializer(item.GetType, New XmlRootAttribute(item.GetType.Name)).Deserialize(r), item)
                     End Using
+                    ' XmlSerializer adds a list's items to the defaults the constructor made: a list in the file replaces them.
+                    For Each p As PropertyInfo In item.GetType.GetProperties(BindingFlags.Public Or BindingFlags.Instance)
+                        If p.CanWrite AndAlso GetType(IList).IsAssignableFrom(p.PropertyType) AndAlso node.Item(p.Name) IsNot Nothing Then
+                            Using r As New XmlNodeReader(node.Item(p.Name))
+                                p.SetValue(item, New XmlSerializer(p.PropertyType, New XmlRootAttribute(p.Name)).Deserialize(r), Nothing)
+                            End Using
+                        End If
+                    Next
                 Next
                 Return True
             Catch ex As Exception
