@@ -389,7 +389,8 @@ Namespace SolidEdgeAssembly_VALRETIA
 
     ''' <summary>
     ''' Sums of mass (kg), volume and area over the included occurrences, stored in the file;
-    ''' Update computes them from the parts' models and the sub-assemblies' sums.
+    ''' Update computes them from the parts' models and the sub-assemblies' sums (and, as for a
+    ''' part, into the variables Mass, Volume and Surface_Area).
     ''' </summary>
     Public Class PhysicalProperties
         Inherits HostObject
@@ -414,6 +415,7 @@ Namespace SolidEdgeAssembly_VALRETIA
                 End If
             Next
             IsUpToDate = True
+            Document.SetPhysicalVariables(Mass, Volume, Area)
         End Sub
 
         Public Sub GetAssemblyPhysicalProperties(ByRef Mass As Double, ByRef Volume As Double, ByRef Area As Double, ByRef CenterOfGravity As Object,

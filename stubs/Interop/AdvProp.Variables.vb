@@ -45,6 +45,25 @@ Namespace SolidEdgeFramework_VALRETIA
         End Sub
     End Class
 
+    ''' <summary>The host's standard property sets always exist; a set asked for by name gets its standard spelling.</summary>
+    Partial Public Class PropertySets
+        Private Shared ReadOnly StandardSets() As String = {"SummaryInformation", "DocumentSummaryInformation", "ExtendedSummaryInformation",
+                                                             "ProjectInformation", "MechanicalModeling", "Custom"}
+
+        Private Shared Function StandardName(ByVal SetName As String) As String
+            Return If(StandardSets.FirstOrDefault(Function(n) String.Equals(n, SetName, StringComparison.OrdinalIgnoreCase)), SetName)
+        End Function
+
+        Public Overrides ReadOnly Property Count As Integer
+            Get
+                For Each n As String In StandardSets
+                    If Not List.Exists(Function(p) String.Equals(p.Name, n, StringComparison.OrdinalIgnoreCase)) Then AddItem(New Properties With {.Name = n})
+                Next
+                Return List.Count
+            End Get
+        End Property
+    End Class
+
     ''' <summary>Host type codes of file property values.</summary>
     Partial Public Class [Property]
         Public ReadOnly Property Type As Integer

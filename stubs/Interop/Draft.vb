@@ -13,17 +13,17 @@ Namespace SolidEdgeDraft_VALRETIA
     End Enum
 
     Public Enum PaperSizeConstants
-        igIsoA4Tall = 0
-        igIsoA4Wide = 1
-        igIsoA3Wide = 2
-        igIsoA2Wide = 3
-        igIsoA1Wide = 4
-        igIsoA0Wide = 5
-        igIsoA3Tall = 6
-        igIsoA2Tall = 7
-        igIsoA1Tall = 8
-        igIsoA0Tall = 9
-        igSheetSizeCustom = 99
+        igIsoA4Tall = 28
+        igIsoA4Wide = 29
+        igIsoA3Wide = 31
+        igIsoA2Wide = 33
+        igIsoA1Wide = 35
+        igIsoA0Wide = 37
+        igIsoA3Tall = 30
+        igIsoA2Tall = 32
+        igIsoA1Tall = 34
+        igIsoA0Tall = 36
+        igSheetSizeCustom = -2
     End Enum
 
     ''' <summary>

@@ -433,7 +433,7 @@ Namespace SolidEdgeFramework_VALRETIA
         Public Overrides ReadOnly Property Item(ByVal Index As Object) As Properties
             Get
                 If TypeOf Index Is String AndAlso Not List.Exists(Function(p) String.Equals(p.Name, CStr(Index), StringComparison.OrdinalIgnoreCase)) Then
-                    AddItem(New Properties With {.Name = CStr(Index)})
+                    AddItem(New Properties With {.Name = StandardName(CStr(Index))})
                 End If
                 Return MyBase.Item(Index)
             End Get

@@ -1,0 +1,134 @@
+Imports AdvPropPublish
+
+''' <summary>The rules the AdvProp jobs rest on: units, names, recalculation, sums, draft, mapping, dialog, options.</summary>
+<TestFixture> Public Class Rules
+    Inherits HostSide
+
+    Private Const DRAFT_XML As String = "<DraftDocument><Sheets><Sheet Name=""Sheet1""><SheetSetup SheetSizeOption=""{0}"" /><DrawingViews>" &
+                                    "<DrawingView Name=""A"" ScaleFactor=""5"" DisplayScale=""true"" /><DrawingView Name=""B"" ScaleFactor=""{1}"" />" &
+                                    "</DrawingViews></Sheet></Sheets></DraftDocument>"
+
+    <Test> Public Sub SplitValuesAreRoundedInTheConfiguredUnits()
+        Init("ToolOptions\SplitNumberAndUnit=True", "ToolOptions\RoundNumbers=2", "ToolOptions\MassUnit=g", "ToolOptions\VolumeUnit=cm^3")
+        Open("p.par", PartXml("0.0001234567")).Save()
+        Assert.AreEqual({"969.14", "g", "123.46", "cm^3", "60000", "mm^2"}, {FileProp("p.par", "MassNumber"), FileProp("p.par", "MassUnit"),
+                        FileProp("p.par", "VolumeNumber"), FileProp("p.par", "VolumeUnit"), FileProp("p.par", "SurfaceNumber"), FileProp("p.par", "SurfaceUnit")})
+    End Sub
+
+    <Test> Public Sub SplitValuesCanUseTheDocumentUnits()
+        Init("ToolOptions\SplitNumberAndUnit=True", "ToolOptions\UseSolidEdgeUnits=True")
+        Open("p.par", PartXml("0.0001234567", Inner:="<UnitsOfMeasure><UnitOfMeasure Type=""3"" Name=""g"" Factor=""1000"" Digits=""1"" /></UnitsOfMeasure>")).Save()
+        Assert.AreEqual({"969.1", "g"}, {FileProp("p.par", "MassNumber"), FileProp("p.par", "MassUnit")})
+    End Sub
+
+    <Test> Public Sub PhysicalValuesOfAnInactivePartAreRecalculatedOnlyAfterAGeometryChange()
+        Init()
+        Dim Part = Open("p.par", PartXml("0.001"))
+        Part.Save()
+        Open("other.par", PartXml("0.001"))
+        Part.Models.Item(1).Volume = 0.002
+        Part.Save()
+        Assert.AreEqual(7.85, Num(FileVar("p.par", "Mass")), 0.000001)
+        Part.GeometricVersion = 4
+        Part.Save()
+        Assert.AreEqual(15.7, Num(FileVar("p.par", "Mass")), 0.000001)
+        Assert.AreEqual("4", FileProp("p.par", "__PAP_Phys_Version"))
+    End Sub
+
+    <Test> Public Sub AnActiveDraftLocksThePartsUntilItIsSaved()
+        Init()
+        Dim Part = Open("p.par", PartXml("0.001"))
+        Dim Draft = Open("d.dft", String.Format(DRAFT_XML, "igIsoA4Tall", "1"))
+        Draft.PrintOut()
+        Part.Save()
+        Assert.IsNull(FileVar("p.par", "Mass"))
+        Draft.Save()
+        Part.Save()
+        Assert.AreEqual(7.85, Num(FileVar("p.par", "Mass")), 0.000001)
+    End Sub
+
+    <TestCase(-1, 0)>
+    <TestCase(0, 1)>
+    Public Sub AnAssemblyOutOfDateIsReportedByErrorModeAndNotSummed(ByVal ErrorMode As Integer, ByVal Shown As Integer)
+        Init("ToolOptions\EnableAssemblyCalculation=True", "AssemblyOptions\SumErrorMode=" & ErrorMode)
+        OpenAssembly().Save()
+        Assert.AreEqual(Shown, Messages.Count)
+        Assert.IsNull(FileVar("asm.asm", "Mass"))
+        Assert.IsNull(FileProp("asm.asm", "__PAP_Phys_Version"))
+    End Sub
+
+    <Test> Public Sub ReadOnlyPartsAreReportedUnlessSkippedByTheirProperty()
+        Init("ToolOptions\EnableAssemblyCalculation=True", "AssemblyOptions\SkipRecalculateParProp=Typ", "AssemblyOptions\SkipRecalculateParPropValue=Standard")
+        OpenAssembly("<Properties><Properties Name=""Custom""><Property Name=""Typ"">Standard</Property></Properties></Properties>")
+        File.SetAttributes(Path.Combine(Dir, "p1.par"), FileAttributes.ReadOnly)
+        File.SetAttributes(Path.Combine(Dir, "p2.par"), FileAttributes.ReadOnly)
+        Answer = DialogResult.Yes
+        App.StartCommand(25038)
+        Assert.AreEqual(2, Messages.Count)
+        StringAssert.Contains("p1.par is read-only.", Messages(1))
+        StringAssert.DoesNotContain("p2.par", Messages(1))
+    End Sub
+
+    <TestCase("igIsoA4Tall", "2", "A4", "2:1")>
+    <TestCase("igSheetSizeCustom", "0.25", "Custom", "1:4")>
+    Public Sub DraftPaperSizeNameAndScaleOfTheFirstViewWithoutShownScale(ByVal Size As String, ByVal Scale As String, ByVal SizeName As String, ByVal ScaleText As String)
+        Init("ToolOptions\EnableDraftCalculation=True")
+        Open("d.dft", String.Format(DRAFT_XML, Size, Scale)).Save()
+        Assert.AreEqual({SizeName, ScaleText, Scale}, {FileProp("d.dft", "SheetSize"), FileProp("d.dft", "MainScale"), FileVar("d.dft", "MainScale")})
+    End Sub
+
+    <TestCase("DIN", "DIN Schraube", 0)>
+    <TestCase("ISO", Nothing, 1)>
+    Public Sub AMappingWithAKeyValueMapsAndSkipsTheDialogOnlyWhenTheKeyMatches(ByVal Norm As String, ByVal Mapped As String, ByVal Shown As Integer)
+        Init("ToolOptions\EnablePropertyMapping=True", "ToolOptions\EnablePropertyDialog=True", "Mappings\KeyProperty1=Custom|Norm|DIN",
+             "Mappings\NoDialogWhenKeyMatch1=True", "Mappings\Mapping1=Custom|Benennung:<Custom|Norm> <SummaryInformation|Title>")
+        Open("s.par", PartXml("0.001", Inner:="<Properties><Properties Name=""Custom""><Property Name=""Norm"">" & Norm & "</Property></Properties>" &
+             "<Properties Name=""SummaryInformation""><Property Name=""Titel"">Schraube</Property></Properties></Properties>")).Save()
+        Assert.AreEqual(Mapped, FileProp("s.par", "Benennung"))
+        Assert.AreEqual(Shown, Dialogs)
+    End Sub
+
+    <Test> Public Sub TheDialogTakesTheFileNameOnFirstSaveAndInsistsOnMandatoryFields()
+        Init("ToolOptions\EnablePropertyDialog=True", "PropDialog\PropertyName1=Custom|Zeichnungsnummer", "PropDialog\PropertyFilenameConnect1=True",
+             "PropDialog\PropertyName2=Custom|Benennung", "PropDialog\PropertyAlias2=Name", "PropDialog\PropertyMadatory2=1")
+        Dim FromName As String = Nothing
+        OnDialog = Sub(d)
+                       FromName = d.InnerTableLayout.GetControlFromPosition(1, 0).Text
+                       d.BtnOK.PerformClick()
+                       SetField(d, 1, "Welle")
+                       d.BtnOK.PerformClick()
+                   End Sub
+        Open("4711-001.par", PartXml("0.001")).Save()
+        Assert.AreEqual("4711-001", FromName)
+        Assert.AreEqual("The mandatory field ""Name"" is empty.", Messages.Single)
+        Assert.AreEqual({"4711-001", "Welle"}, {FileProp("4711-001.par", "Zeichnungsnummer"), FileProp("4711-001.par", "Benennung")})
+    End Sub
+
+    <Test> Public Sub AnOldOptionFileIsMovedIntoSections()
+        Dim IniFile As String = Path.Combine(Dir, "old.ini")
+        WriteIni(IniFile, {"ToolOptions\MassPropertyName=Gewicht", "ToolOptions\EnableDraftCalculation=1"})
+        Microsoft.Win32.Registry.CurrentUser.CreateSubKey(REG_PATH).SetValue("OptionsFile", IniFile)
+        Tool = New AdvPropPublish.VALRETIATool
+        Tool.InitializeTool("de-DE", App)
+        Dim Text As String = File.ReadAllText(IniFile)
+        StringAssert.Contains("[PhysicalOptions]" & vbLf & "MassPropertyName=Gewicht", Text.Replace(vbCr, ""))
+        StringAssert.Contains("EnableDraftCalculation=True", Text)
+        StringAssert.Contains("Version=V102", Text)
+        Open("p.par", PartXml("0.001")).Save()
+        Assert.AreEqual(7.85, Num(FileProp("p.par", "Gewicht")), 0.000001)
+    End Sub
+
+    <Test> Public Sub AWrongOptionFileVersionIsRefusedAndNothingIsPublished()
+        Init("ToolOptions\Version=V999")
+        Open("p.par", PartXml("0.001")).Save()
+        StringAssert.StartsWith("Wrong Option File: ", Messages.Single)
+        Assert.IsNull(FileVar("p.par", "Mass"))
+    End Sub
+
+    <Test> Public Sub AnotherHostVersionLeavesTheToolUnattached()
+        Environment.SetEnvironmentVariable("CADHOST_VERSION", "106")
+        Assert.IsFalse(Init())
+        Open("p.par", PartXml("0.001")).Save()
+        Assert.IsNull(FileVar("p.par", "Mass"))
+    End Sub
+End Class
