@@ -3,13 +3,13 @@ Imports VALRETIATool
 
 ''' <summary>
 ''' Gives the host the tool's name, description and identity. Name and description come from the
-''' language file, with built-in German texts as fallback.
+''' language file, with the tool's constants as fallback.
 ''' </summary>
 Public Class VALRETIAToolInfo
     Implements VALRETIAToolInterfaces1.IPBUToolInfo
 
-    Dim _ToolName As String = "Passmaßtabelle"             'Hardcoded Name used if error in Language File
-    Dim _ToolDescription As String = "Erzeugt eine Tabelle der Passungen auf der Zeichnung"
+    Dim _ToolName As String = MY_NAME                      'Hardcoded Name used if error in Language File
+    Dim _ToolDescription As String = MY_DESC
 
     ''' <summary>
     ''' Shared, so all instances use one NLS object; the first GetLanguage or SetLanguage creates
