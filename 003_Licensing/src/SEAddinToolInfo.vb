@@ -17,7 +17,8 @@ Friend Class SEAddinToolInfo
     Private Const VALRETIA_TOOL_NAME As String = "VALRETIATool"
     ''' <summary>
     ''' A tool's public classes whose names end with this hold its global preferences, one
-    ''' property grid tab each (e.g. ToolGlobalProperties).
+    ''' property grid tab each (e.g. ToolGlobalProperties); so does a public class that the
+    ''' default global preferences file holds as an option element (e.g. TolTableProperties).
     ''' </summary>
     Private Const GLOBAL_PREF_TYPE_SUFFIX As String = "GlobalProperties"
     Private Const GLOBAL_PREF_FILE_EXT As String = ".xml"
@@ -75,9 +76,10 @@ Friend Class SEAddinToolInfo
 
     ''' <summary>
     ''' Loads the DLL and reads the tool's information in the given culture. A file without a
-    ''' VALRETIAToolInfo class (or not an assembly) leaves IsAddinTool False.
+    ''' VALRETIAToolInfo class (or not an assembly) leaves IsAddinTool False. DefaultPrefsPath is
+    ''' the folder of the default global preferences files.
     ''' </summary>
-    Public Sub New(ByVal ToolFile As String, ByVal Culture As String)
+    Public Sub New(ByVal ToolFile As String, ByVal Culture As String, Optional ByVal DefaultPrefsPath As String = "")
         Dim Asm As Assembly
         Dim Types As Type()
         _Culture = Culture
@@ -126,6 +128,7 @@ Friend Class SEAddinToolInfo
             ToolSEVersion = _ToolInfo.GetToolSEVersion
         Catch ex As Exception
         End Try
+        AddPrefTypesOfFile(Types, Item(DefaultPrefsPath))
         ToolKeyIndex = ToolIndex
         ' Tools with an index need a licence, auto-numbered tools (index 0) are free.
         NeedsLicense = ToolIndex <> 0
@@ -215,6 +218,21 @@ Friend Class SEAddinToolInfo
 #End Region
 
 #Region "Methods"
+
+    ''' <summary>Adds the public classes named by the option elements of a preferences file.</summary>
+    Private Sub AddPrefTypesOfFile(ByVal Types As Type(), ByVal FileName As String)
+        If FileName = "" Then Exit Sub
+        Try
+            For Each Node As Xml.Linq.XElement In Xml.Linq.XDocument.Load(FileName).Root.Elements
+                Dim Tp As Type = Types.FirstOrDefault(Function(T) T.IsClass AndAlso T.Name = Node.Name.LocalName)
+                If Tp IsNot Nothing AndAlso Not ToolGlobalPrefTypes.Contains(Tp) Then
+                    ToolGlobalPrefTypes.Add(Tp)
+                    ToolGlobalPrefNames.Add(Tp.Name)
+                End If
+            Next
+        Catch ex As Exception
+        End Try
+    End Sub
 
     ''' <summary>Full name of the tool's global preferences file in Folder, or "" if it is not there.</summary>
     Public Function Item(ByVal Folder As String) As String

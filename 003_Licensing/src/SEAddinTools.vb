@@ -818,7 +818,7 @@ Friend Sub LoadPBUSETools(ByVal SEAppl As SolidEdgeFramework_VALRETIA.Applicatio
 
       For Each CurrentPath As String In files
 
-        MyVALRETIATool = New SEAddinToolInfo(CurrentPath, Culture)
+        MyVALRETIATool = New SEAddinToolInfo(CurrentPath, Culture, _GlobalPrefsPathDefault)
         If MyVALRETIATool.IsAddinTool Then
 
           If MyVALRETIATool.ToolShortName <> "" Then

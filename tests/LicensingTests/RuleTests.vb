@@ -26,6 +26,17 @@ Public Class RuleTests
     End Function
 
     <Test>
+    Public Sub Texts_OfACultureWithoutFile_AreTheDefaultLanguage()
+        Registry.SetValue(USER_KEY, "DefaultCulture", "fr-FR")
+        Main = OpenMain()
+
+        Assert.That(Dialogs.Texts(0), Does.StartWith("Error while loading texts").And.Contain("Licensing_lan_fr-FR.txt"))
+        Assert.That(Main.btnSave.Text, [Is].EqualTo("Speichern"))
+        Dim Menu As ToolStripItemCollection = Main.ToolStripMenuItem1.DropDownItems
+        Assert.That(Menu.Cast(Of ToolStripMenuItem).Select(Function(M) M.Text & If(M.Checked, "*", "")), [Is].EqualTo({"Deutsch*", "English"}))
+    End Sub
+
+    <Test>
     Public Sub GlobalPath_FallsBackToTheDefault()
         ' An empty saved path means the default, here missing; a missing folder or an unreachable
         ' network path without offline copy falls back to it.
@@ -157,6 +168,22 @@ Public Class RuleTests
             Assert.That(Prefs.LblStatus.Text, [Is].EqualTo("Global preferences LicFree.xml not found, the defaults are shown"))
             Dim Options As Object = CType(Prefs.TabControl1.TabPages(0).Controls(0), PropertyGrid).SelectedObject
             Assert.That(Options.Setting, [Is].EqualTo("default file"))
+        End Using
+    End Sub
+
+    <Test>
+    Public Sub Preferences_OfClsTab_AreTheOptionTypesOfItsDefaultFile()
+        Main = OpenMain()
+        Dim Tools As SEAddinTools = ToolsOf(Main)
+        Tools.ToolPath = Path.Combine(Path.GetDirectoryName(GetType(RuleTests).Assembly.Location), "ClsTab")
+        Tools.LoadPBUSETools(Nothing, Nothing, False, Nothing)
+
+        Using Prefs As New Preferences With {.ProgramOptions = New MyProgramOptions(""), .Tools = Tools, .ToolIndex = 4,
+                                             .MsgNLS = CType(FieldOf(Main, "MyNLS"), NLS), .ToolName = "ClsTab"}
+            Prefs.InitForm()
+            Assert.That(Prefs.IsInitialized, [Is].True)
+            Assert.That(Prefs.TabControl1.TabPages.Cast(Of TabPage).Select(Function(T) T.Text), [Is].EqualTo({"TolTableProperties"}))
+            Assert.That(Prefs.LblPrefPath.Text, [Is].EqualTo(Path.Combine(Tools.ToolPath, "..", "Preferences")).Or.EqualTo(Tools.DefaultGlobalPreferencesPath))
         End Using
     End Sub
 

@@ -30,7 +30,8 @@ Namespace VALRETIA.Framework.Text
             End Get
         End Property
 
-        ''' <summary>Setting it loads that language's file; LastError tells why it failed.</summary>
+        ''' <summary>Setting it loads that language's file; LastError tells why it failed, and then the
+        ''' product's default language (de-DE) is loaded instead where it has a file.</summary>
         Public Property Language As String
             Get
                 Return _Language
@@ -38,19 +39,29 @@ Namespace VALRETIA.Framework.Text
             Set(value As String)
                 _Language = value
                 LastError = ""
-                Dim texts As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-                Try
-                    For Each line As String In IO.File.ReadAllLines(LangFileName, System.Text.Encoding.UTF8)
-                        Dim pos As Integer = line.IndexOf("="c)
-                        If pos <= 0 OrElse line.StartsWith(";") OrElse line.StartsWith("#") Then Continue For
-                        texts(line.Substring(0, pos).Trim) = line.Substring(pos + 1).Replace("\n", vbLf)
-                    Next
-                    _Texts = texts
-                Catch ex As Exception
-                    LastError = "Language file not found: " & LangFileName
-                End Try
+                If LoadTexts() Then Return
+                LastError = "Language file not found: " & LangFileName
+                _Language = DEFAULT_LANGUAGE
+                If Not LoadTexts() Then _Language = value
             End Set
         End Property
+
+        Private Const DEFAULT_LANGUAGE As String = "de-DE"
+
+        Private Function LoadTexts() As Boolean
+            Dim texts As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+            Try
+                For Each line As String In IO.File.ReadAllLines(LangFileName, System.Text.Encoding.UTF8)
+                    Dim pos As Integer = line.IndexOf("="c)
+                    If pos <= 0 OrElse line.StartsWith(";") OrElse line.StartsWith("#") Then Continue For
+                    texts(line.Substring(0, pos).Trim) = line.Substring(pos + 1).Replace("\n", vbLf)
+                Next
+                _Texts = texts
+                Return True
+            Catch ex As Exception
+                Return False
+            End Try
+        End Function
 
         Public Function GetNLString(ByVal Key As String, ByRef ErrorCode As Integer, ByVal ParamArray Parameters() As Object) As String
             ErrorCode = 0
