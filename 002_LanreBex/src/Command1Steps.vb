@@ -83,6 +83,7 @@ Friend Class Command1Steps
                 CurrentCommand.Dialog = Nothing
             End With
         End If
+        TolTabelle.ReleaseObjects()
         MyBase.TerminateFunction()
     End Sub
 End Class

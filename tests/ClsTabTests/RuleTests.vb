@@ -155,6 +155,20 @@ Public Class RuleTests
         Assert.That(TolTableProperties.HasPasTabAttributes(Sheet(Doc)), [Is].False)
     End Sub
 
+    ''' <summary>The dialog works in mm; ended with OK or Cancel it leaves the draft in its own unit (inch, code 59 here).</summary>
+    <TestCase(True), TestCase(False)>
+    Public Sub Properties_EndKeepsDraftUnit(ByVal PressOK As Boolean)
+        Dim Doc As DraftDocument = OpenDraft()
+        Dim Distance As UnitOfMeasure = Doc.UnitsOfMeasure.Item(1)
+        Distance.Units = 59
+        InitTool()
+        RunCommand(Doc, 1)
+        Assert.That(Distance.Units, [Is].EqualTo(17))
+        Dim Dialog As frmMain = CType(LanreBex.VALRETIATool.MyCommands.CurrentCommand.Dialog, frmMain)
+        If PressOK Then Dialog.BtnOK.PerformClick() Else Dialog.BtnCancel.PerformClick()
+        Assert.That(Distance.Units, [Is].EqualTo(59))
+    End Sub
+
     ''' <summary>Left, bottom, right and top edge of the drawn table.</summary>
     Private Function Bounds(ByVal OnSheet As Sheet) As Double()
         Dim r() As Double = {Double.MaxValue, Double.MaxValue, Double.MinValue, Double.MinValue}
