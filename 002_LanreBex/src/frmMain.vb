@@ -1,6 +1,7 @@
 ''' <summary>
-''' Table properties dialog of command 1: a property grid on the command's TabAttributes. OK saves
-''' them on the sheet, redraws the table and ends the command; Cancel only ends the command.
+''' Table properties dialog of command 1: a property grid on the command's TabAttributes. OK loads
+''' the second language's headers (the dialog stays open when that fails), saves the attributes on
+''' the sheet, redraws the table and ends the command; Cancel only ends the command.
 ''' </summary>
 Friend Class frmMain
     Inherits System.Windows.Forms.Form
@@ -52,6 +53,7 @@ Friend Class frmMain
 
     Private Sub BtnOK_Click(sender As Object, e As EventArgs) Handles BtnOK.Click
         Dim TabAttributes As TolTableProperties = CType(_TCmd.TCommandInfo.ToolSteps, Command1Steps).TabAttributes
+        If Not TabAttributes.UpdateSecondLanguage(TabAttributes.SecondLanguage) Then Exit Sub
         GetCurrentLocation(Me, _TCmd.TCommandInfo.DialogFloating, _FormLeft, _FormTop)
         TolTabelle.SavePassTabAttributes(TabAttributes, False)
         TolTabelle.PasTab_Zeichnen(_TCmd, TabAttributes, Nothing)

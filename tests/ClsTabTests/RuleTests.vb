@@ -98,6 +98,16 @@ Public Class RuleTests
         Assert.That(Cells, Has.Member("Fit").And.Member("Passmaß").And.Member("Deviation").And.Member("Abmaß"))
     End Sub
 
+    <Test> Public Sub Headers_SecondLanguageSetInDialog()
+        Dim Doc As DraftDocument = OpenDraft()
+        InitTool()
+        RunCommand(Doc, 1)
+        Dim Dialog As frmMain = CType(LanreBex.VALRETIATool.MyCommands.CurrentCommand.Dialog, frmMain)
+        CType(Dialog.PropGrid.SelectedObject, TolTableProperties).SecondLanguage = "de-DE"
+        Dialog.BtnOK.PerformClick()
+        Assert.That(Cell(Sheet(Doc), "Abmaß").y, [Is].LessThan(Cell(Sheet(Doc), "Deviation").y))
+    End Sub
+
     ''' <summary>Ascending puts the smallest size at the top whether the table hangs from a top or stands on a bottom corner.</summary>
     <TestCase(TolTableProperties.TablePosition.TopLeft, True)>
     <TestCase(TolTableProperties.TablePosition.BottomLeft, True)>
