@@ -228,7 +228,6 @@ Friend Module AutoDoc
         Dim bLineAdd As Boolean = False
         ' A copy is moved, so rcCheck can be returned unshifted when the search gives up.
         Dim rcResult As New MyRectangle(rcCheck)
-        Dim workWidth As Double = rcResult.width 'as we want minimum overlapping ignore line width
 
         While bSearch
             bHit = False
@@ -241,7 +240,7 @@ Friend Module AutoDoc
                         ' Moves right by the overlap measured from the obstacle's left edge plus
                         ' one line width. This repeats until nothing is hit.
                         rcResult.Move(rcResult.XMax - shift.XMin + lineWidth, 0)
-                        If rcResult.XMax > workWidth Then
+                        If rcResult.XMax > maxWidth Then
                             Return rcCheck
                         End If
                     Else

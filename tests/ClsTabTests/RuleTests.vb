@@ -8,9 +8,9 @@ Public Class RuleTests
     Private Const FitRow As String = "25.00 H7"
     Private Const TolRow As String = "40.00 "
 
-    ''' <summary>Draws the table of the standard draft with settings saved on Sheet1 and returns its texts.</summary>
-    Private Function Draw(ByVal Change As Action(Of TolTableProperties), Optional ByRef Doc As DraftDocument = Nothing) As List(Of String)
-        Doc = OpenDraft()
+    ''' <summary>Draws the table of the standard draft (or one on the background Back) with settings saved on Sheet1 and returns its texts.</summary>
+    Private Function Draw(ByVal Change As Action(Of TolTableProperties), Optional ByRef Doc As DraftDocument = Nothing, Optional ByVal Back As String = Background) As List(Of String)
+        Doc = OpenDraft(Back:=Back)
         InitTool()
         SaveSettings(Sheet(Doc), Change)
         RunCommand(Doc, 0)
@@ -70,6 +70,17 @@ Public Class RuleTests
              End Sub, Doc)
         Dim Box() As Double = Bounds(Sheet(Doc))
         Assert.That({Box(1), Box(2)}, [Is].EqualTo({0.01, 0.23}).Within(0.000001))
+    End Sub
+
+    <Test> Public Sub Position_AutoDockBottomLeftRightOfCornerBlock()
+        Dim Doc As DraftDocument = Nothing
+        Draw(Sub(p)
+                 p.AutoAlign = True
+                 p.SelectPos = TolTableProperties.TablePosition.BottomLeft
+             End Sub, Doc, Background.Replace("x1='0.23' y1='0.01' x2='0.41'", "x1='0.01' y1='0.01' x2='0.1'"))
+        Dim Box() As Double = Bounds(Sheet(Doc))
+        Assert.That(Box(0), [Is].GreaterThanOrEqualTo(0.1))
+        Assert.That(Box(1), [Is].EqualTo(0.01).Within(0.000001))
     End Sub
 
     <Test> Public Sub Settings_SheetBeforeBackground()

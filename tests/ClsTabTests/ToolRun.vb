@@ -66,13 +66,14 @@ Public MustInherit Class ToolRun
         Return Tool.InitializeToolEx(Language, App, If(PrefsPath, Path.Combine(TestContext.CurrentContext.TestDirectory, "Preferences")))
     End Function
 
-    ''' <summary>Writes and opens a draft whose working sheet Sheet1 (on the A3 background) holds Content.</summary>
-    Protected Function OpenDraft(Optional ByVal Content As String = Dims, Optional ByVal ActiveSheet As String = "Sheet1", Optional ByVal Name As String = "draft") As DraftDocument
+    ''' <summary>Writes and opens a draft whose working sheet Sheet1 (on the A3 background Back) holds Content.</summary>
+    Protected Function OpenDraft(Optional ByVal Content As String = Dims, Optional ByVal ActiveSheet As String = "Sheet1", Optional ByVal Name As String = "draft",
+                                 Optional ByVal Back As String = Background) As DraftDocument
         Dim FileName As String = Path.Combine(Dir, Name & ".dft.xml")
         File.WriteAllText(FileName, ("<DraftDocument Type='igDraftDocument' ActiveSheet='" & ActiveSheet & "'>" &
             "<UnitsOfMeasure><UnitOfMeasure Type='1' Units='17' Name='mm' Factor='1000' Digits='1'/></UnitsOfMeasure><Sheets>" &
             "<Sheet Name='Sheet1' Background='A3' BackgroundVisible='true'><SheetSetup SheetWidth='0.42' SheetHeight='0.297'/>" &
-            Content & "</Sheet>" & Background & "</Sheets></DraftDocument>").Replace("'", """"))
+            Content & "</Sheet>" & Back & "</Sheets></DraftDocument>").Replace("'", """"))
         Return CType(App.Documents.Open(FileName), DraftDocument)
     End Function
 
