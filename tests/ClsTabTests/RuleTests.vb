@@ -8,9 +8,9 @@ Public Class RuleTests
     Private Const FitRow As String = "25.00 H7"
     Private Const TolRow As String = "40.00 "
 
-    ''' <summary>Draws the table of the standard draft with settings saved on Sheet1 and returns its texts.</summary>
-    Private Function Draw(ByVal Change As Action(Of TolTableProperties), Optional ByRef Doc As DraftDocument = Nothing) As List(Of String)
-        Doc = OpenDraft()
+    ''' <summary>Draws the table of the standard draft (or one on the background Back) with settings saved on Sheet1 and returns its texts.</summary>
+    Private Function Draw(ByVal Change As Action(Of TolTableProperties), Optional ByRef Doc As DraftDocument = Nothing, Optional ByVal Back As String = Background) As List(Of String)
+        Doc = OpenDraft(Back:=Back)
         InitTool()
         SaveSettings(Sheet(Doc), Change)
         RunCommand(Doc, 0)
@@ -72,6 +72,17 @@ Public Class RuleTests
         Assert.That({Box(1), Box(2)}, [Is].EqualTo({0.01, 0.23}).Within(0.000001))
     End Sub
 
+    <Test> Public Sub Position_AutoDockBottomLeftRightOfCornerBlock()
+        Dim Doc As DraftDocument = Nothing
+        Draw(Sub(p)
+                 p.AutoAlign = True
+                 p.SelectPos = TolTableProperties.TablePosition.BottomLeft
+             End Sub, Doc, Background.Replace("x1='0.23' y1='0.01' x2='0.41'", "x1='0.01' y1='0.01' x2='0.1'"))
+        Dim Box() As Double = Bounds(Sheet(Doc))
+        Assert.That(Box(0), [Is].GreaterThanOrEqualTo(0.1))
+        Assert.That(Box(1), [Is].EqualTo(0.01).Within(0.000001))
+    End Sub
+
     <Test> Public Sub Settings_SheetBeforeBackground()
         Dim Doc As DraftDocument = OpenDraft()
         InitTool()
@@ -96,6 +107,16 @@ Public Class RuleTests
     <Test> Public Sub Headers_SecondLanguageUnderFirst()
         Dim Cells As List(Of String) = Draw(Sub(p) p.SecondLanguage = "de-DE")
         Assert.That(Cells, Has.Member("Fit").And.Member("Passmaß").And.Member("Deviation").And.Member("Abmaß"))
+    End Sub
+
+    <Test> Public Sub Headers_SecondLanguageSetInDialog()
+        Dim Doc As DraftDocument = OpenDraft()
+        InitTool()
+        RunCommand(Doc, 1)
+        Dim Dialog As frmMain = CType(LanreBex.VALRETIATool.MyCommands.CurrentCommand.Dialog, frmMain)
+        CType(Dialog.PropGrid.SelectedObject, TolTableProperties).SecondLanguage = "de-DE"
+        Dialog.BtnOK.PerformClick()
+        Assert.That(Cell(Sheet(Doc), "Abmaß").y, [Is].LessThan(Cell(Sheet(Doc), "Deviation").y))
     End Sub
 
     ''' <summary>Ascending puts the smallest size at the top whether the table hangs from a top or stands on a bottom corner.</summary>
@@ -153,6 +174,20 @@ Public Class RuleTests
         CType(LanreBex.VALRETIATool.MyCommands.CurrentCommand.Dialog, frmMain).BtnCancel.PerformClick()
         Assert.That(LanreBex.VALRETIATool.MyCommands.CurrentCommand, [Is].Null)
         Assert.That(TolTableProperties.HasPasTabAttributes(Sheet(Doc)), [Is].False)
+    End Sub
+
+    ''' <summary>The dialog works in mm; ended with OK or Cancel it leaves the draft in its own unit (inch, code 59 here).</summary>
+    <TestCase(True), TestCase(False)>
+    Public Sub Properties_EndKeepsDraftUnit(ByVal PressOK As Boolean)
+        Dim Doc As DraftDocument = OpenDraft()
+        Dim Distance As UnitOfMeasure = Doc.UnitsOfMeasure.Item(1)
+        Distance.Units = 59
+        InitTool()
+        RunCommand(Doc, 1)
+        Assert.That(Distance.Units, [Is].EqualTo(17))
+        Dim Dialog As frmMain = CType(LanreBex.VALRETIATool.MyCommands.CurrentCommand.Dialog, frmMain)
+        If PressOK Then Dialog.BtnOK.PerformClick() Else Dialog.BtnCancel.PerformClick()
+        Assert.That(Distance.Units, [Is].EqualTo(59))
     End Sub
 
     ''' <summary>Left, bottom, right and top edge of the drawn table.</summary>
