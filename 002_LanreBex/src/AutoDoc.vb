@@ -237,9 +237,10 @@ Friend Module AutoDoc
                 If shift.AreaIntersects(rcResult) Then
 
                     If XIncrement Then
-                        ' Moves right by the overlap measured from the obstacle's left edge plus
-                        ' one line width. This repeats until nothing is hit.
-                        rcResult.Move(rcResult.XMax - shift.XMin + lineWidth, 0)
+                        ' Moves right by the overlap measured from the obstacle's right edge plus
+                        ' one line width, so XMin lies just right of the obstacle. This repeats
+                        ' until nothing is hit.
+                        rcResult.Move(shift.XMax - rcResult.XMin + lineWidth, 0)
                         If rcResult.XMax > maxWidth Then
                             Return rcCheck
                         End If

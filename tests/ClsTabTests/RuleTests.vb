@@ -79,8 +79,7 @@ Public Class RuleTests
                  p.SelectPos = TolTableProperties.TablePosition.BottomLeft
              End Sub, Doc, Background.Replace("x1='0.23' y1='0.01' x2='0.41'", "x1='0.01' y1='0.01' x2='0.1'"))
         Dim Box() As Double = Bounds(Sheet(Doc))
-        Assert.That(Box(0), [Is].GreaterThanOrEqualTo(0.1))
-        Assert.That(Box(1), [Is].EqualTo(0.01).Within(0.000001))
+        Assert.That({Box(0), Box(1)}, [Is].EqualTo({0.1, 0.01}).Within(0.000001))
     End Sub
 
     <Test> Public Sub Settings_SheetBeforeBackground()
