@@ -266,6 +266,8 @@ Module ModuleDrawSymbols
                     MySurfaceSymbol(0).RoughnessWidthCutOff = .RoughnessWidthCutOff
                 End If
             End If
+            ' A placeholder with a key shows its letter, as on the sheet.
+            If .IsPlaceholder And .PlaceholderKey <> "" Then MySurfaceSymbol(0).Requirements = .PlaceholderKey
 
 
             ' Empty values are skipped so the new symbol keeps its own defaults for them.

@@ -152,13 +152,13 @@ Public Class SurfFinishSymb
         Get
 
             If Me._ValidSymbol Then
-                ' The key joins the same eight fields that = compares, with the enum values as
+                ' The key joins the same nine fields that = compares, with the enum values as
                 ' numbers and no separator between fields. For example, method "ab" with an empty
                 ' maximum gives the same key as method "a" with maximum "b". RoughnessValue,
                 ' RoughnessMeasureType and IsCompact are not part of it. Keep this field list in
                 ' step with the = operator.
                 Return CInt(SurfaceFinishSymbol).ToString + Me._ProductionMethod + Me._MaximumRoughnessValue + Me._MinimumRoughnessValue +
-                 Me._MachiningAllowance + CInt(Me._SurfaceLaySymbol).ToString + Me._RoughnessWidthCutOff + Me._SamplingLength
+                 Me._MachiningAllowance + CInt(Me._SurfaceLaySymbol).ToString + Me._RoughnessWidthCutOff + Me._SamplingLength + Me._PlaceholderKey
             Else
                 Return ""
             End If
@@ -174,7 +174,7 @@ Public Class SurfFinishSymb
 
     ''' <summary>
     ''' Both operands are dereferenced, so Nothing on either side throws NullReferenceException. Two
-    ''' symbols are equal only when both are valid and all eight Key fields match.
+    ''' symbols are equal only when both are valid and all nine Key fields match.
     ''' </summary>
     Public Shared Operator =(ByVal val1 As SurfFinishSymb, ByVal Val2 As SurfFinishSymb)
 
@@ -182,7 +182,7 @@ Public Class SurfFinishSymb
             If val1._SurfaceFinishSymbol = Val2._SurfaceFinishSymbol And val1._ProductionMethod = Val2._ProductionMethod And val1._SamplingLength = Val2._SamplingLength And
                 val1._RoughnessWidthCutOff = Val2._RoughnessWidthCutOff And val1._SurfaceLaySymbol = Val2._SurfaceLaySymbol And
                 val1._MachiningAllowance = Val2._MachiningAllowance And val1._MaximumRoughnessValue = Val2._MaximumRoughnessValue And
-                val1._MinimumRoughnessValue = Val2._MinimumRoughnessValue Then
+                val1._MinimumRoughnessValue = Val2._MinimumRoughnessValue And val1._PlaceholderKey = Val2._PlaceholderKey Then
                 Return True
             Else
                 Return False

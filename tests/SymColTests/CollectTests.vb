@@ -35,7 +35,7 @@ Public Class CollectTests
         Dim g As Group = Note(draft)
         Assert.AreEqual({0.087, 0.1}, {g.Points2d.Item(1).x, g.Points2d.Item(1).y})
         Assert.AreEqual("( = )", Texts(g))
-        Assert.AreEqual({"Ra  12,5", "Ra 3,2", "", "Ra  6,3"}, g.SurfaceFinishSymbols.List.Select(Function(s) s.Requirements & s.SamplingLength).ToArray)
+        Assert.AreEqual({"Ra  12,5", "Ra 3,2", "y", "Ra  6,3"}, g.SurfaceFinishSymbols.List.Select(Function(s) s.Requirements & s.SamplingLength).ToArray)
         Assert.AreEqual(2, draft.ActiveSheet.SurfaceFinishSymbols.Count)
         Dim offset As Point2D = SymColTool.ToolOptions.ReadAttributesFromSheet(Of Point2D)(draft.ActiveSheet, "SymColDefault", "SymbolPosDiff")
         Assert.AreEqual(0.6 * 0.0025, offset.x, 0.0000001)
@@ -74,6 +74,19 @@ Public Class CollectTests
         Assert.AreEqual(2, g.TextBoxes.List.Where(Function(t) t.Text = "=").Count)
         Dim vee As SurfaceFinishSymbol = g.SurfaceFinishSymbols.List.Single(Function(s) s.SurfaceFinishSymbol = DimSurfTextureSymTypeConstants.igDimSurfTextureSymTypeVee)
         Assert.AreEqual("Rz10", vee.Requirements)
+    End Sub
+
+    <Test>
+    Public Sub TwoPlaceholdersAppearEachWithItsLetterAndDefinition()
+        Dim app As New Application
+        InitTool(app, "ListPlaceholderDefinitions=(x)(2)Ra 1,6|(y)(2)Rz 25")
+        Dim draft As DraftDocument = OpenDraft(app, Sym(MR, "Requirements=""x""") & Sym(MR, "Requirements=""y"""))
+
+        Draw(draft)
+
+        Dim shown As List(Of String) = Note(draft).SurfaceFinishSymbols.List.Select(Function(s) s.Requirements).ToList
+        Assert.AreEqual("Ra  1,6", shown(shown.IndexOf("x") + 1))
+        Assert.AreEqual("Rz  25", shown(shown.IndexOf("y") + 1))
     End Sub
 
     <Test>
@@ -139,7 +152,7 @@ Public Class CollectTests
         Dim g As Group = saved.ActiveSheet.Groups.Item(1)
         Assert.AreEqual("Oberflaechensymbole", g.UserDefinedName)
         Assert.AreEqual("( = )", Texts(g))
-        Assert.AreEqual({"Ra  3,2|ground", "Ra 1,6|", "Rz 6,3|milled", "|", "Rz  25|"},
+        Assert.AreEqual({"Ra  3,2|ground", "Ra 1,6|", "Rz 6,3|milled", "x|", "Rz  25|"},
                         g.SurfaceFinishSymbols.List.Select(Function(s) s.Requirements & s.SamplingLength & "|" & s.ProductionMethod).ToArray)
         Assert.AreEqual(3, saved.ActiveSheet.SurfaceFinishSymbols.Count)
     End Sub
