@@ -14,7 +14,7 @@ Friend Class Command0Steps
         If FuncStepsResult <> CommandStepsResult.ContinueCommand Then Return FuncStepsResult
 
         Dim UngekennzOberflaechen As String = ""
-        Dim PlaceholderSymbols As List(Of String) = Nothing
+        Dim PlaceholderSymbols As New List(Of String)
         Dim ErrorMessage As String = ""
         Dim DefaultSymbol As New SurfFinishSymb
 

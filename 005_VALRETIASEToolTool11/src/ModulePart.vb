@@ -81,7 +81,7 @@ Module ModulePart
         ' The list always holds exactly one entry, which is empty when the property is empty.
         PlaceholderSymbols.Add(GetDocCustomProperty(objPart, NamePlaceholderSymbol).Trim)
 
-        If UngekennzOberflaechen <> "" Or PlaceholderSymbols.Count > 0 Then
+        If UngekennzOberflaechen <> "" Or PlaceholderSymbols(0) <> "" Then
             Return True
         Else
             ' On this path the message is always shown and ErrorMessage is left unchanged.

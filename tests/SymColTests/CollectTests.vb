@@ -170,6 +170,23 @@ Public Class CollectTests
         Assert.IsNull(Note(draft))
     End Sub
 
+    <TestCase(True)>
+    <TestCase(False)>
+    Public Sub ModelWithoutValuesGivesItsMessage(ByVal StopAtModelError As Boolean)
+        Dim app As New Application
+        InitTool(app, "DataSourceForGeneralData=Model", "DataSourceStopAtModelError=" & StopAtModelError.ToString.ToLower)
+        Dim folder As String = NewDir()
+        WriteModel(Path.Combine(folder, "block.par.xml"), "PartDocument")
+        Dim draft As DraftDocument = OpenDraft(app, Sym(MR, "Requirements=""x"""), "<ModelLink FileName=""block.par.xml"" />", Folder:=folder)
+        Dim tci As New ToolCommandInfo(CommandId.CmdGenList, NewCommands(app)) With {.ToolSteps = New Command0Steps, .RunAndTerminate = True}
+
+        Dim captions As List(Of String) = AnswerBoxes(Sub() Call New ClsToolCommand().StartCommand(tci))
+
+        ' The message alone: an exception would show its own box.
+        Assert.AreEqual(1, captions.Count)
+        Assert.AreEqual(StopAtModelError, Note(draft) Is Nothing)
+    End Sub
+
     <Test>
     Public Sub FailedLinkCheckStartsTheInteractiveCommandAndAbortDrawsNothing()
         Dim app As New Application
