@@ -512,6 +512,7 @@ Public Class ClsOptions
         ' custom settings for generic property-change routines
         '
         AddOptionEntryX(OptionScope.GlobalOption, CONF_PROPS_SPECIAL_CUSTOMER, "", SaveDefaults)
+        AddOptionEntryX(OptionScope.GlobalOption, CONF_PROPS_SHOW_FAVORITE_MATERIALS, False, SaveDefaults)
 
         ' Layout settings
         '

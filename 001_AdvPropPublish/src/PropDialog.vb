@@ -20,6 +20,8 @@ Public Class PropDialog
     Private CboMaterial As ComboBox
     Private MaterialButton As Button
     Private myFont As New Font("Arial", 10, FontStyle.Regular)
+    ''' <summary>The width options are in twips.</summary>
+    Private Const TWIPS_PER_PIXEL As Integer = 15
 
     Private MatTableNames As List(Of String) = Nothing
     Property SEAppl As SolidEdgeFramework_VALRETIA.Application
@@ -125,8 +127,8 @@ Public Class PropDialog
         BtnGetFromFilename.Visible = False
 
         Me.Text = g_NLS.GetNLString("PropertyDialog.Title")
-        ' Example: field widths 150 and 250 give a form width of 470.
-        Me.Width = SE_AskProperties.DialogData.nFieldWidth1 + SE_AskProperties.DialogData.nFieldWidth2 + 70
+        ' Example: field widths 1400 and 3600 twips give a form width of 333 + 70 = 403 pixels.
+        Me.Width = (SE_AskProperties.DialogData.nFieldWidth1 + SE_AskProperties.DialogData.nFieldWidth2) \ TWIPS_PER_PIXEL + 70
 
         BtnOK.Text = g_NLS.GetNLString("PropertyDialog.CommandOK")
         BtnCancel.Text = g_NLS.GetNLString("PropertyDialog.CommandCancel")
@@ -138,10 +140,10 @@ Public Class PropDialog
         InnerTableLayout.ColumnCount = 3
 
         InnerTableLayout.ColumnStyles(0).SizeType = SizeType.Absolute
-        InnerTableLayout.ColumnStyles(0).Width = SE_AskProperties.DialogData.nFieldWidth1
+        InnerTableLayout.ColumnStyles(0).Width = SE_AskProperties.DialogData.nFieldWidth1 / TWIPS_PER_PIXEL
 
         InnerTableLayout.ColumnStyles(1).SizeType = SizeType.Absolute
-        InnerTableLayout.ColumnStyles(1).Width = SE_AskProperties.DialogData.nFieldWidth2
+        InnerTableLayout.ColumnStyles(1).Width = SE_AskProperties.DialogData.nFieldWidth2 / TWIPS_PER_PIXEL
 
         rc = 0
         pos = New TableLayoutPanelCellPosition()

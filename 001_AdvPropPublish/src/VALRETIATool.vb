@@ -77,6 +77,7 @@ Public Class VALRETIATool
         g_NLS = Nothing
         g_SEApp = Nothing
         ToolBase.ReleaseCOM(Me.m_EdgeAppEvents)
+        Me.m_EdgeAppEvents = Nothing
         m_SEApplication = Nothing
 
     End Function

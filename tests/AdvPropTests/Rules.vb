@@ -104,6 +104,36 @@ Imports AdvPropPublish
         Assert.AreEqual({"4711-001", "Welle"}, {FileProp("4711-001.par", "Zeichnungsnummer"), FileProp("4711-001.par", "Benennung")})
     End Sub
 
+    <Test> Public Sub FavoriteMaterialsAreShownWhenTheOptionIsOn()
+        Dim MatDir As String = Path.Combine(Dir, "mat")
+        Directory.CreateDirectory(MatDir)
+        File.WriteAllLines(Path.Combine(MatDir, "Metals.mtl"), {"Steel=7850", "Aluminium=2700"})
+        Environment.SetEnvironmentVariable("CADHOST_MATERIALS", MatDir)
+        Init("ToolOptions\EnablePropertyDialog=True", "PropDialog\ShowFavoriteMaterials=True", "PropDialog\PropertyName1=MechanicalModeling|Material",
+             "PropDialog\PropertyOption1=MATERIAL")
+        Dim Shown As String = Nothing
+        OnDialog = Sub(d)
+                       Shown = String.Join(",", CType(d.InnerTableLayout.GetControlFromPosition(1, 0), ComboBox).Items.Cast(Of Object))
+                       d.BtnCancel.PerformClick()
+                   End Sub
+        Dim Part = Open("shaft.par", PartXml("0.001"))
+        App.GetMaterialTable().ApplyMaterial(Part, "Steel")
+        Part.Save()
+        Assert.AreEqual("-- Recently used --,Steel,-- Favorites --", Shown)
+    End Sub
+
+    <Test> Public Sub TheDialogWithDefaultWidthsFitsTheScreen()
+        Init("ToolOptions\EnablePropertyDialog=True", "PropDialog\PropertyName1=Custom|Benennung")
+        Dim Form, Field As Drawing.Rectangle
+        OnDialog = Sub(d)
+                       Form = d.Bounds
+                       Field = d.InnerTableLayout.RectangleToScreen(d.InnerTableLayout.GetControlFromPosition(1, 0).Bounds)
+                       d.BtnCancel.PerformClick()
+                   End Sub
+        Open("p.par", PartXml("0.001")).Save()
+        Assert.IsTrue(Screen.PrimaryScreen.Bounds.Contains(Form) AndAlso Screen.PrimaryScreen.Bounds.Contains(Field), Form.ToString & " " & Field.ToString)
+    End Sub
+
     <Test> Public Sub AnOldOptionFileIsMovedIntoSections()
         Dim IniFile As String = Path.Combine(Dir, "old.ini")
         WriteIni(IniFile, {"ToolOptions\MassPropertyName=Gewicht", "ToolOptions\EnableDraftCalculation=1"})
@@ -130,5 +160,14 @@ Imports AdvPropPublish
         Assert.IsFalse(Init())
         Open("p.par", PartXml("0.001")).Save()
         Assert.IsNull(FileVar("p.par", "Mass"))
+    End Sub
+
+    <Test> Public Sub NothingIsPublishedAfterTerminateTool()
+        Init("ToolOptions\EnablePropertyDialog=True", "PropDialog\PropertyName1=Custom|Benennung")
+        Tool.TerminateTool()
+        Tool = Nothing
+        Open("p.par", PartXml("0.001")).Save()
+        Assert.IsNull(FileVar("p.par", "Mass"))
+        Assert.AreEqual(0, Dialogs)
     End Sub
 End Class
