@@ -150,7 +150,7 @@ Module SEVariablesFunctions
                     If DoCreate Then
                         'Create the Variable
                         Tool_Commons.g_Logging.WriteLog("VARS", 4, "Variable create: " & VariableName)
-                        ' A new variable starts with the formula "0" in the given unit type.
+                        ' A new variable starts with the value 0 (no formula) in the given unit type.
                         SEVariable = SEVariables.Add(VariableName, "0", UnitType)
                     End If
                 Else

@@ -17,6 +17,11 @@ Namespace SolidEdgeFramework_VALRETIA
         igAssemblyDocument = 3
     End Enum
 
+    Partial Public Class Application
+        ''' <summary>The documents read through occurrences, by full path.</summary>
+        Friend ReadOnly OccurrenceDocuments As New Dictionary(Of String, SolidEdgeDocument)
+    End Class
+
     ''' <summary>Global parameters and models of a 3D document (a draft or assembly has none).</summary>
     Partial Public Class SolidEdgeDocument
         <XmlAttribute, DefaultValue("")> Public Material As String = ""
@@ -316,18 +321,24 @@ End Namespace
 
 Namespace SolidEdgeAssembly_VALRETIA
 
-    ''' <summary>An assembly; saving it also writes the occurrence documents it has read.</summary>
+    ''' <summary>
+    ''' An assembly; saving it also writes the occurrence documents read below it, each file once
+    ''' however often it occurs.
+    ''' </summary>
     Partial Public Class AssemblyDocument
         Public Occurrences As New Occurrences
         Public PhysicalProperties As New PhysicalProperties
 
         Protected Friend Overrides Sub OnSaving()
+            SaveOccurrences(New HashSet(Of SolidEdgeDocument) From {Me})
+        End Sub
+
+        Private Sub SaveOccurrences(ByVal Saved As HashSet(Of SolidEdgeDocument))
             MyBase.OnSaving()
             For Each o As Occurrence In Occurrences
-                If o.Loaded IsNot Nothing Then
-                    o.Loaded.OnSaving()
-                    HostStorage.Save(o.Loaded, o.Loaded.FullName)
-                End If
+                If o.Loaded Is Nothing OrElse Not Saved.Add(o.Loaded) Then Continue For
+                If TypeOf o.Loaded Is AssemblyDocument Then CType(o.Loaded, AssemblyDocument).SaveOccurrences(Saved) Else o.Loaded.OnSaving()
+                HostStorage.Save(o.Loaded, o.Loaded.FullName)
             Next
         End Sub
     End Class
@@ -338,7 +349,8 @@ Namespace SolidEdgeAssembly_VALRETIA
 
     ''' <summary>
     ''' An occurrence of a document file, named relative to the assembly's folder (or in full); the
-    ''' document is read when first asked for. A read-only file cannot be made writable.
+    ''' document is read when first asked for, and the occurrences of one file share it. A read-only
+    ''' file cannot be made writable.
     ''' </summary>
     Public Class Occurrence
         Inherits HostObject
@@ -365,11 +377,12 @@ Namespace SolidEdgeAssembly_VALRETIA
 
         Public ReadOnly Property OccurrenceDocument As Object
             Get
-                If Loaded Is Nothing Then
+                If Loaded Is Nothing AndAlso Not Document.Application.OccurrenceDocuments.TryGetValue(FilePath, Loaded) Then
                     Loaded = HostStorage.Load(FilePath)
                     Loaded.FullName = FilePath
                     Loaded.Application = Document.Application
                     Loaded.Parent = Document.Parent
+                    Document.Application.OccurrenceDocuments.Add(FilePath, Loaded)
                 End If
                 Return Loaded
             End Get

@@ -1,7 +1,7 @@
 ' Stand-in for the CAD host (no code of the host): what the property publisher reads and writes
 ' beside the core documents: variable queries, exposed variables shown as custom properties,
-' typed file properties and properties by id, units of measure, the geometry version, the
-' application's status bar and material tables. Only the members this project calls.
+' variable formulas, typed file properties and properties by id, units of measure, the geometry
+' version, the application's status bar and material tables. Only the members this project calls.
 Imports System.ComponentModel
 Imports System.Globalization
 Imports System.Xml.Serialization
@@ -175,6 +175,88 @@ Namespace SolidEdgeFramework_VALRETIA
             Dim p As [Property] = custom.List.Find(Function(x) String.Equals(x.Name, ExposeName, StringComparison.OrdinalIgnoreCase))
             If p Is Nothing Then custom.Add(ExposeName, Value) Else p.Value = Value
         End Sub
+    End Class
+
+    ''' <summary>
+    ''' Evaluates a variable formula: numbers, + - * /, brackets and the names (or exposed names) of
+    ''' the document's variables; one pair of enclosing quotes is dropped. An unknown name or a
+    ''' malformed formula throws.
+    ''' </summary>
+    Friend Class VariableFormula
+        Private ReadOnly Text As String
+        Private ReadOnly Vars As Variables
+        Private Pos As Integer
+
+        Private Sub New(ByVal Text As String, ByVal Vars As Variables)
+            Me.Text = Text
+            Me.Vars = Vars
+        End Sub
+
+        Public Shared Function Evaluate(ByVal Formula As String, ByVal Vars As Variables) As Double
+            Dim f As String = Formula.Trim
+            If f.Length > 1 AndAlso f.StartsWith("""") AndAlso f.EndsWith("""") Then f = f.Substring(1, f.Length - 2)
+            Dim p As New VariableFormula(f, Vars)
+            Dim result As Double = p.Sum()
+            If p.Pos < f.Length Then Throw New FormatException("Formula error at """ & f.Substring(p.Pos) & """: " & Formula)
+            Return result
+        End Function
+
+        Private Function Sum() As Double
+            Dim result As Double = Product()
+            Do
+                If Take("+"c) Then
+                    result += Product()
+                ElseIf Take("-"c) Then
+                    result -= Product()
+                Else
+                    Return result
+                End If
+            Loop
+        End Function
+
+        Private Function Product() As Double
+            Dim result As Double = Factor()
+            Do
+                If Take("*"c) Then
+                    result *= Factor()
+                ElseIf Take("/"c) Then
+                    result /= Factor()
+                Else
+                    Return result
+                End If
+            Loop
+        End Function
+
+        ''' <summary>A negated factor, a bracket, a number or a variable's name.</summary>
+        Private Function Factor() As Double
+            If Take("-"c) Then Return -Factor()
+            If Take("("c) Then
+                Dim result As Double = Sum()
+                If Not Take(")"c) Then Throw New FormatException("Missing "")"" in formula: " & Text)
+                Return result
+            End If
+            Dim start As Integer = Pos
+            While Pos < Text.Length AndAlso (Char.IsLetterOrDigit(Text(Pos)) OrElse Text(Pos) = "_"c OrElse Text(Pos) = "."c)
+                Pos += 1
+            End While
+            Dim word As String = Text.Substring(start, Pos - start)
+            Dim number As Double
+            If Double.TryParse(word, NumberStyles.Float, CultureInfo.InvariantCulture, number) Then Return number
+            Dim v As variable = Vars.List.Find(Function(x) word <> "" AndAlso (String.Equals(x.Name, word, StringComparison.OrdinalIgnoreCase) OrElse
+                                                                               String.Equals(x.ExposeName, word, StringComparison.OrdinalIgnoreCase)))
+            If v Is Nothing Then Throw New ArgumentException("Unknown name """ & word & """ in formula: " & Text)
+            Return v.Value
+        End Function
+
+        ''' <summary>Skips blanks; takes the character c when it comes next.</summary>
+        Private Function Take(ByVal c As Char) As Boolean
+            While Pos < Text.Length AndAlso Char.IsWhiteSpace(Text(Pos))
+                Pos += 1
+            End While
+            If Pos >= Text.Length OrElse Text(Pos) <> c Then Return False
+            Pos += 1
+            Return True
+        End Function
     End Class
 
     ''' <summary>

@@ -248,13 +248,16 @@ Namespace SolidEdgeFramework_VALRETIA
             End Get
         End Property
 
+        ''' <summary>A change of the active document raises AfterDocumentChange.</summary>
         Public Property ActiveDocument As Object
             Get
                 Return _ActiveDocument
             End Get
             Set(value As Object)
+                Dim changed As Boolean = value IsNot _ActiveDocument
                 _ActiveDocument = CType(value, SolidEdgeDocument)
                 _ActiveEnvironment = Nothing
+                If changed Then Events.OnChange(_ActiveDocument)
             End Set
         End Property
 
@@ -328,9 +331,10 @@ Namespace SolidEdgeFramework_VALRETIA
             Return doc
         End Function
 
-        ''' <summary>A new document of the type named by the ProgID, e.g. "SolidEdge.DraftDocument".</summary>
+        ''' <summary>A new document of the type named by the ProgID, e.g. "SolidEdge.DraftDocument" (with a working sheet "Sheet1").</summary>
         Public Function Add(ByVal ProgID As String) As Object
             Dim doc As SolidEdgeDocument = CType(Activator.CreateInstance(HostStorage.TypeByName(ProgID.Substring(ProgID.LastIndexOf("."c) + 1))), SolidEdgeDocument)
+            If TypeOf doc Is SolidEdgeDraft_VALRETIA.DraftDocument Then CType(doc, SolidEdgeDraft_VALRETIA.DraftDocument).Sheets.AddSheet("Sheet1")
             HostStorage.Attach(doc, Nothing, doc)
             doc.Name = "Document" & (_List.Count + 1)
             Register(doc)
@@ -421,7 +425,7 @@ Namespace SolidEdgeFramework_VALRETIA
         End Sub
 
         Public Sub Activate()
-            If Application IsNot Nothing Then Application.ActiveDocument = Me : Application.Events.OnChange(Me)
+            If Application IsNot Nothing Then Application.ActiveDocument = Me
         End Sub
     End Class
 
@@ -500,28 +504,35 @@ Namespace SolidEdgeFramework_VALRETIA
     Public Class Variables
         Inherits HostCollection(Of variable)
 
+        ''' <summary>A plain number gives the variable that value and no formula; anything else is its formula.</summary>
         Public Function Add(ByVal pName As String, ByVal pFormula As String, Optional ByVal UnitsType As Object = Nothing) As variable
-            Return AddItem(New variable With {.Name = pName, .Formula = pFormula, .UnitsType = If(UnitsType Is Nothing, 0, CInt(UnitsType))})
+            Dim v As variable = AddItem(New variable With {.Name = pName, .UnitsType = If(UnitsType Is Nothing, 0, CInt(UnitsType))})
+            If Not Double.TryParse(pFormula, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, v.Value) Then v.Formula = pFormula
+            Return v
         End Function
     End Class
 
-    ''' <summary>A variable: name, formula (a number in file units or text), value, comment, unit type.</summary>
+    ''' <summary>
+    ''' A variable: name, value (database units), formula ("" for a plain value), comment, unit type.
+    ''' Setting a formula evaluates it over the document's variables (see VariableFormula); the file
+    ''' keeps both, so a formula read back keeps its value.
+    ''' </summary>
     Public Class variable
         Inherits HostObject
 
         <XmlAttribute> Public Name As String = ""
-        <XmlAttribute> Public Formula As String = ""
+        <XmlAttribute> Public Value As Double
         <XmlAttribute> Public Comment As String = ""
         <XmlAttribute> Public UnitsType As Integer
+        Private _Formula As String = ""
 
-        <XmlIgnore> Public Property Value As Double
+        <XmlAttribute, ComponentModel.DefaultValue("")> Public Property Formula As String
             Get
-                Dim d As Double
-                Double.TryParse(Formula, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, d)
-                Return d
+                Return _Formula
             End Get
-            Set(value As Double)
-                Formula = value.ToString("R", Globalization.CultureInfo.InvariantCulture)
+            Set(value As String)
+                If value <> "" AndAlso Document IsNot Nothing Then Me.Value = VariableFormula.Evaluate(value, Document.Variables)
+                _Formula = value
             End Set
         End Property
 

@@ -126,10 +126,10 @@ Public MustInherit Class HostSide
         Return If(p Is Nothing, Nothing, p.Value)
     End Function
 
-    ''' <summary>The formula (value) of a variable of the saved file, or Nothing.</summary>
+    ''' <summary>The value of a variable of the saved file, or Nothing.</summary>
     Protected Function FileVar(ByVal FileName As String, ByVal Name As String) As String
         Dim v = XDocument.Load(Path.Combine(Dir, FileName)).Descendants("variable").FirstOrDefault(Function(x) x.@Name = Name)
-        Return If(v Is Nothing, Nothing, v.@Formula)
+        Return If(v Is Nothing, Nothing, v.@Value)
     End Function
 
     Protected Shared Function Num(ByVal Text As String) As Double

@@ -51,15 +51,20 @@ Imports AdvPropPublish
         Return "<Body><FaceList>" & Faces.ToString & "</FaceList><EdgeList>" & Edges.ToString & "</EdgeList></Body>"
     End Function
 
+    ''' <summary>A sheet-metal part 2 mm thick with that flat pattern.</summary>
+    Public Shared Function SheetMetalXml() As String
+        Return "<SheetMetalDocument Density=""7850"" Thickness=""0.002""><Variables><variable Name=""MaterialThickness"" Value=""0.002"" />" &
+               "<variable Name=""BendRadius"" Value=""0.001"" /><variable Name=""Flat_Pattern_Model_CutSizeX"" Value=""0.1"" />" &
+               "<variable Name=""Flat_Pattern_Model_CutSizeY"" Value=""0.05"" /></Variables><Models><Model Volume=""0.00001"" Area=""0.0103"" /></Models>" &
+               "<FlatPatternModels><FlatPatternModel CutSizeX=""0.1"" CutSizeY=""0.05"">" & FlatBody() & "</FlatPatternModel></FlatPatternModels>" &
+               "<BendTable BendCount=""1"" /></SheetMetalDocument>"
+    End Function
+
     <Test> Public Sub P3_SavingASheetMetalPartPublishesFlatSizeThicknessAndBends()
         Init("ToolOptions\EnableSheetMetalCalculation=True", "ToolOptions\SplitNumberAndUnit=True",
              "SheetMetalOptions\EnableSheetMetalPublishFlatDimension=True", "SheetMetalOptions\CutVelocityVariableName=",
              "SheetMetalOptions\CutTimeVariableName=")
-        Open("sheet.psm", "<SheetMetalDocument Density=""7850"" Thickness=""0.002""><Variables><variable Name=""MaterialThickness"" Formula=""0.002"" />" &
-             "<variable Name=""BendRadius"" Formula=""0.001"" /><variable Name=""Flat_Pattern_Model_CutSizeX"" Formula=""0.1"" />" &
-             "<variable Name=""Flat_Pattern_Model_CutSizeY"" Formula=""0.05"" /></Variables><Models><Model Volume=""0.00001"" Area=""0.0103"" /></Models>" &
-             "<FlatPatternModels><FlatPatternModel CutSizeX=""0.1"" CutSizeY=""0.05"">" & FlatBody() & "</FlatPatternModel></FlatPatternModels>" &
-             "<BendTable BendCount=""1"" /></SheetMetalDocument>").Save()
+        Open("sheet.psm", SheetMetalXml()).Save()
         Assert.AreEqual({"100", "50", "2", "mm", "1"}, {FileProp("sheet.psm", "Abwicklung_x_SchnittgrößeNumber"), FileProp("sheet.psm", "Abwicklung_y_SchnittgrößeNumber"),
                         FileProp("sheet.psm", "MaterialstärkeNumber"), FileProp("sheet.psm", "MaterialstärkeUnit"), FileProp("sheet.psm", "Bends")})
         Assert.AreEqual(0.002, Num(FileProp("sheet.psm", "Materialstärke")))

@@ -35,6 +35,16 @@ Imports AdvPropPublish
         Assert.AreEqual("4", FileProp("p.par", "__PAP_Phys_Version"))
     End Sub
 
+    <TestCase("""Materialstärke * 5.8""", 0.0116, 0)>
+    <TestCase("Dicke * 5.8", 1.0, 1)>
+    Public Sub SheetMetalCutVelocityAndCutTimeComeFromTheirFormulas(ByVal VelocityFormula As String, ByVal Velocity As Double, ByVal Shown As Integer)
+        Init("ToolOptions\EnableSheetMetalCalculation=True", "SheetMetalOptions\CutVelocityFormula=" & VelocityFormula)
+        Open("sheet.psm", Jobs.SheetMetalXml()).Save()
+        Assert.AreEqual(Velocity, Num(FileVar("sheet.psm", "CutVelocity")), 0.0000001)
+        Assert.AreEqual(0.3 / Velocity, Num(FileVar("sheet.psm", "CutTime")), 0.0000001)
+        Assert.AreEqual(Shown, Messages.Where(Function(m) m.StartsWith("Fehler in der Formel für CutVelocity")).Count)
+    End Sub
+
     <Test> Public Sub AnActiveDraftLocksThePartsUntilItIsSaved()
         Init()
         Dim Part = Open("p.par", PartXml("0.001"))
@@ -69,12 +79,33 @@ Imports AdvPropPublish
         StringAssert.DoesNotContain("p2.par", Messages(1))
     End Sub
 
+    <Test> Public Sub APartInTwoSubAssembliesIsOneDocumentAndGetsItsMass()
+        Init("ToolOptions\EnableAssemblyCalculation=True")
+        WriteDoc("shaft.par", PartXml("0.001"))
+        For Each SubAsm As String In {"sub1.asm", "sub2.asm"}
+            WriteDoc(SubAsm, "<AssemblyDocument><Occurrences><Occurrence Name=""shaft.par:1"" OccurrenceFileName=""shaft.par"" /></Occurrences></AssemblyDocument>")
+        Next
+        Dim Top = Open("top.asm", "<AssemblyDocument><Occurrences><Occurrence Name=""sub1.asm:1"" OccurrenceFileName=""sub1.asm"" />" &
+                                  "<Occurrence Name=""sub2.asm:1"" OccurrenceFileName=""sub2.asm"" /></Occurrences></AssemblyDocument>")
+        Answer = DialogResult.Yes
+        App.StartCommand(25038)
+        Top.Save()
+        Assert.AreEqual(7.85, Num(FileProp("shaft.par", "Mass")), 0.000001)
+        Assert.AreEqual(15.7, Num(FileVar("top.asm", "Mass")), 0.000001)
+    End Sub
+
     <TestCase("igIsoA4Tall", "2", "A4", "2:1")>
     <TestCase("igSheetSizeCustom", "0.25", "Custom", "1:4")>
     Public Sub DraftPaperSizeNameAndScaleOfTheFirstViewWithoutShownScale(ByVal Size As String, ByVal Scale As String, ByVal SizeName As String, ByVal ScaleText As String)
         Init("ToolOptions\EnableDraftCalculation=True")
         Open("d.dft", String.Format(DRAFT_XML, Size, Scale)).Save()
         Assert.AreEqual({SizeName, ScaleText, Scale}, {FileProp("d.dft", "SheetSize"), FileProp("d.dft", "MainScale"), FileVar("d.dft", "MainScale")})
+    End Sub
+
+    <Test> Public Sub ANewDraftGetsItsPaperSize()
+        Init("ToolOptions\EnableDraftCalculation=True")
+        Dim Draft As Object = App.Documents.Add("SolidEdge.DraftDocument")
+        Assert.AreEqual("A3", Draft.Properties.Item("Custom").Item("SheetSize").Value)
     End Sub
 
     <TestCase("DIN", "DIN Schraube", 0)>
@@ -102,6 +133,14 @@ Imports AdvPropPublish
         Assert.AreEqual("4711-001", FromName)
         Assert.AreEqual("The mandatory field ""Name"" is empty.", Messages.Single)
         Assert.AreEqual({"4711-001", "Welle"}, {FileProp("4711-001.par", "Zeichnungsnummer"), FileProp("4711-001.par", "Benennung")})
+    End Sub
+
+    <Test> Public Sub SavingAnOpenedPartKeepsItsFileNameFieldAndAuthor()
+        Init("ToolOptions\EnablePropertyDialog=True", "PropDialog\PropertyName1=Custom|Zeichnungsnummer", "PropDialog\PropertyFilenameConnect1=True")
+        OnDialog = Sub(d) d.BtnOK.PerformClick()
+        Open("4711-002.par", PartXml("0.001", Inner:="<Properties><Properties Name=""Custom""><Property Name=""Zeichnungsnummer"">ALT-1</Property></Properties>" &
+             "<Properties Name=""SummaryInformation""><Property Name=""Author"">Erika</Property></Properties></Properties>")).Save()
+        Assert.AreEqual({"ALT-1", "Erika"}, {FileProp("4711-002.par", "Zeichnungsnummer"), FileProp("4711-002.par", "Author", "SummaryInformation")})
     End Sub
 
     <Test> Public Sub FavoriteMaterialsAreShownWhenTheOptionIsOn()
