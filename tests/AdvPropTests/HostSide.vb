@@ -91,6 +91,14 @@ Public MustInherit Class HostSide
         File.WriteAllLines(FileName, Lines)
     End Sub
 
+    ''' <summary>A material table "Metals" (Steel, Aluminium) where the host stand-in reads material tables.</summary>
+    Protected Sub WriteMaterialTable()
+        Dim MatDir As String = Path.Combine(Dir, "mat")
+        Directory.CreateDirectory(MatDir)
+        File.WriteAllLines(Path.Combine(MatDir, "Metals.mtl"), {"Steel=7850", "Aluminium=2700"})
+        Environment.SetEnvironmentVariable("CADHOST_MATERIALS", MatDir)
+    End Sub
+
     ''' <summary>Writes a document file of the host stand-in and returns its path.</summary>
     Protected Function WriteDoc(ByVal Name As String, ByVal Xml As String) As String
         Dim FileName As String = Path.Combine(Dir, Name)

@@ -103,10 +103,7 @@ Imports AdvPropPublish
     End Sub
 
     <Test> Public Sub P7_AskPropertiesDialogWritesItsFieldsAndTheMaterial()
-        Dim MatDir As String = Path.Combine(Dir, "mat")
-        Directory.CreateDirectory(MatDir)
-        File.WriteAllLines(Path.Combine(MatDir, "Metals.mtl"), {"Steel=7850", "Aluminium=2700"})
-        Environment.SetEnvironmentVariable("CADHOST_MATERIALS", MatDir)
+        WriteMaterialTable()
         Init("ToolOptions\EnablePropertyDialog=True", "PropDialog\PropertyName1=Custom|Benennung", "PropDialog\PropertyAlias1=Name",
              "PropDialog\PropertyName2=MechanicalModeling|Material", "PropDialog\PropertyOption2=MATERIAL")
         Dim Shown As String = Nothing

@@ -144,10 +144,7 @@ Imports AdvPropPublish
     End Sub
 
     <Test> Public Sub FavoriteMaterialsAreShownWhenTheOptionIsOn()
-        Dim MatDir As String = Path.Combine(Dir, "mat")
-        Directory.CreateDirectory(MatDir)
-        File.WriteAllLines(Path.Combine(MatDir, "Metals.mtl"), {"Steel=7850", "Aluminium=2700"})
-        Environment.SetEnvironmentVariable("CADHOST_MATERIALS", MatDir)
+        WriteMaterialTable()
         Init("ToolOptions\EnablePropertyDialog=True", "PropDialog\ShowFavoriteMaterials=True", "PropDialog\PropertyName1=MechanicalModeling|Material",
              "PropDialog\PropertyOption1=MATERIAL")
         Dim Shown As String = Nothing
