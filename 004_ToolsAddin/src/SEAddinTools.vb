@@ -173,6 +173,7 @@ Friend Class SEAddinTools
                             Exit For
                         End If
                     Catch ex As Exception
+                        logger.Error("Tool (" & i & ") " & _SEAddinTools.Values(i).ToolName & ": " & ex.Message)
                     End Try
                 End If
                 _SEAddinTools.Values(i).Initalised = Res

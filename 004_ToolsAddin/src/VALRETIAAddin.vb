@@ -96,6 +96,7 @@ Imports log4net
             GenerateEnvironmentCommands(Env.CATID)
             With m_Environments.Item(Env.CATID)
                 For I = 0 To .CommandIds.Count - 1
+                    ReleaseCOM(cmd)
                     cmd = CType(cbars.FindControl(SolidEdgeFramework_VALRETIA.SeControlType.seControlTypeButton, .SECommandIds(I), Nothing, Nothing), SolidEdgeFramework_VALRETIA.CommandBarButton)
                     If cmd IsNot Nothing Then
                         _DoInitButtons = False
@@ -206,12 +207,12 @@ Imports log4net
                 regSummary.Close()
             End If
             ' Category register
-            regKey.CreateSubKey("Implemented Categories\{26B1D2D1-2B03-11d2-B589-080036E8B802}")
+            regKey.CreateSubKey("Implemented Categories\{26B1D2D1-2B03-11d2-B589-080036E8B802}").Close()
             ' One Environment Categories subkey per entry of GetMyEnvironments, the same list used
             ' at runtime.
             For i = 0 To MyEnvironments.Count - 1
                 Console.WriteLine("Register for environment " & MyEnvironments.Values(i).ID & "(" & MyEnvironments.Values(i).Name & ")")
-                regKey.CreateSubKey("Environment Categories\" & MyEnvironments.Values(i).ID)
+                regKey.CreateSubKey("Environment Categories\" & MyEnvironments.Values(i).ID).Close()
             Next
 
             ' get help file
@@ -230,6 +231,8 @@ Imports log4net
             End If
 
         Catch ex As Exception
+            ' A failed registry call fails the registration.
+            Throw
         Finally
             If Not regSummary Is Nothing Then
                 regSummary.Close()

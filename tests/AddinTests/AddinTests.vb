@@ -119,6 +119,16 @@ Public Class AddinTests
             End Using
             VALRETIAAddin.UnregisterFunction(GetType(VALRETIAAddin))
             Assert.That(Registry.ClassesRoot.OpenSubKey(keyName), [Is].Null)
+
+            ' A registry that refuses the key (a file where Mono keeps the key's folder) fails the registration.
+            Dim blocker As String = IO.Path.Combine(If(System.Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH"), "/etc/mono/registry"), "ClassesRoot", keyName.ToLower.Replace("\", "/"))
+            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(blocker))
+            IO.File.WriteAllText(blocker, "")
+            Try
+                Assert.That(Sub() VALRETIAAddin.RegisterFunction(GetType(VALRETIAAddin)), Throws.InstanceOf(Of IO.IOException))
+            Finally
+                IO.File.Delete(blocker)
+            End Try
         Finally
             IO.Directory.Delete(docs, True)
         End Try
