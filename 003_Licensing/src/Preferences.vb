@@ -221,7 +221,7 @@ Friend NotInheritable Class Preferences
                 _IsInitialized = True
             Else
                 _IsInitialized = False
-                tmpstr = MsgNLS.GetNLString("Preferences.PrefWrongVersion", MsgID, _ToolOptions.GlobalFileName) & vbCrLf & tmpstr
+                tmpstr = MsgNLS.GetNLString("Preferences.PrefWrongVersion", MsgID, If(EditMode, _ToolOptions.PrivateFileName, _ToolOptions.GlobalFileName)) & vbCrLf & tmpstr
                 MsgBox(tmpstr, MsgBoxStyle.Exclamation)
             End If
         Else

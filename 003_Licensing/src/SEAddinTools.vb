@@ -608,9 +608,17 @@ Friend Sub LoadPBUSETools(ByVal SEAppl As SolidEdgeFramework_VALRETIA.Applicatio
             'so if offline exists update Offline status
             ManageOnlineStatus(False, ReturnPath)
 
-            ReturnPath = _GlobalOfflinePath
-            _GlobalIsOffline = True
-            _GlobalPathExists = True
+            ' Without a recorded sync ManageOnlineStatus clears the offline path: the default
+            ' path is used then.
+            If _GlobalOfflinePath = "" Then
+              ReturnPath = DefaultPath
+              _GlobalPathFallbackToDefault = True
+              _GlobalPathExists = False
+            Else
+              ReturnPath = _GlobalOfflinePath
+              _GlobalIsOffline = True
+              _GlobalPathExists = True
+            End If
           Else
             'No global offline Path available, default
             ReturnPath = DefaultPath
@@ -701,7 +709,7 @@ Friend Sub LoadPBUSETools(ByVal SEAppl As SolidEdgeFramework_VALRETIA.Applicatio
 
       If Not OldSynchString = "" Then
         ' A Finally block runs even after Exit Sub in the Catch, so the offline flag is written
-        ' whenever a sync date string was found.
+        ' whenever a sync date string was found; the hours only when it was read.
         Try
           OldSynchDate = CDate(OldSynchString)
         Catch ex As Exception
@@ -713,16 +721,18 @@ Friend Sub LoadPBUSETools(ByVal SEAppl As SolidEdgeFramework_VALRETIA.Applicatio
           'Not set but Used include info....
           Registry.SetValue(registryKeySEv, REG_VAL_GLOB_OFFLINE, Not Online)
           'Get date, last sync
-          Dim Dif = Now.ToUniversalTime.Subtract(OldSynchDate.ToUniversalTime)
-          ' CInt rounds halves to even: 6.5 hours since the last sync gives 6, and 7.5 gives 8.
-          _OfflineHours = CInt(Dif.TotalHours)
+          If _GlobalOfflinePath <> "" Then
+            Dim Dif = Now.ToUniversalTime.Subtract(OldSynchDate.ToUniversalTime)
+            ' CInt rounds halves to even: 6.5 hours since the last sync gives 6, and 7.5 gives 8.
+            _OfflineHours = CInt(Dif.TotalHours)
 
-          ' A sync date in the future, for example after a clock change, gives negative hours.
-          ' The date is then reset to now so the next count starts again.
-          If _OfflineHours < 0 Then
-            Registry.SetValue(registryKeySEv, REG_VAL_GLOB_SYNC_Date, Now)
+            ' A sync date in the future, for example after a clock change, gives negative hours.
+            ' The date is then reset to now so the next count starts again.
+            If _OfflineHours < 0 Then
+              Registry.SetValue(registryKeySEv, REG_VAL_GLOB_SYNC_Date, Now)
+            End If
+            logger.InfoFormat("Global preferences Offline for {0} days (total {1} hours)", Dif.Days, Dif.TotalHours)
           End If
-          logger.InfoFormat("Global preferences Offline for {0} days (total {1} hours)", Dif.Days, Dif.TotalHours)
 
         End Try
       Else

@@ -72,6 +72,11 @@ Public Class RuleTests
         Assert.That(ToolsOf(Main).OfflineHours, [Is].EqualTo(-3))
         Dim Synced As Date = CDate(Registry.GetValue(VersionKey(TEST_SE), "GlobalsLastSyncDate", Nothing))
         Assert.That(Synced, [Is].EqualTo(Now).Within(TimeSpan.FromMinutes(1)))
+
+        ' Without a recorded sync (a partial copy) the offline copy is not used: the default is.
+        Registry.SetValue(VersionKey(TEST_SE), "GlobalsLastSyncDate", "")
+        Assert.That(StartMessages(Nothing), [Is].EqualTo({USE_DEFAULT, NO_DEFAULT}))
+        Assert.That(ToolsOf(Main).GlobalPreferencesPath, [Is].EqualTo(ToolsOf(Main).DefaultGlobalPreferencesPath))
     End Sub
 
     <Test>
