@@ -93,7 +93,7 @@ Partial Friend Class ClsToolCommand
             AddAllHandlers(TCommandInfo.HasDialog, _TCommandInfo.DoMouseEvents, _TCommandInfo.DoKeyboardEvents)
             _SECommand.Start()
         End If
-
+        Return True
     End Function
 
     Public Sub TerminateCommand()

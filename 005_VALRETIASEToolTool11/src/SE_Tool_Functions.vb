@@ -36,9 +36,9 @@ Module SE_Tool_Functions
         Dim oDoc As SolidEdgeFramework_VALRETIA.SolidEdgeDocument = Nothing
         Dim oHighlights As SolidEdgeFramework_VALRETIA.HighlightSets = Nothing
 
-        ' On first use, the first two sets of the active document are reused and emptied, or two
-        ' new ones are created. A call while the sets are held deletes them in the document. The
-        ' fields keep their values; only DeleteHighlight resets them.
+        ' On first use, the first two sets of the active document are reused and emptied, and
+        ' those missing are created. A call while the sets are held deletes them in the
+        ' document. The fields keep their values; only DeleteHighlight resets them.
         If oHighlight1 Is Nothing Then
             Try
                 oDoc = oAppl.ActiveDocument
@@ -51,7 +51,7 @@ Module SE_Tool_Functions
                     oHighlight2 = oHighlights.Add
                 Else
                     oHighlight1 = oHighlights.Item(1)
-                    oHighlight2 = oHighlights.Item(2)
+                    oHighlight2 = If(oHighlights.Count > 1, oHighlights.Item(2), oHighlights.Add)
                     oHighlight1.RemoveAll()
                     oHighlight2.RemoveAll()
                 End If

@@ -28,10 +28,10 @@ Public Class SurfFinishSymb
     ''' </summary>
     Private _ISOVersion As Integer = 4
     ''' <summary>
-    ''' This has no initial value, so it is Nothing until ReadValues or GetSymbolFromString runs.
-    ''' CompareTo calls Equals on it.
+    ''' Empty until ReadValues or GetSymbolFromString runs, so CompareTo ranks an unread symbol
+    ''' after Ra and Rz.
     ''' </summary>
-    Private _RoughnessMeasureType As String
+    Private _RoughnessMeasureType As String = ""
     Private _RoughnessValue As Double
     Private _SamplingLength As String = ""
     Private _RoughnessWidthCutOff As String = ""
@@ -370,7 +370,7 @@ Public Class SurfFinishSymb
                 'Symbol found
                 Me._SamplingLength = ""
                 Me._ProductionMethod = ""
-                Me._SurfaceFinishSymbol = DimSurfTextureSymTypeConstants.DimSurfTextureSymTypeISONonavailable
+                Me._SurfaceFinishSymbol = DimSurfTextureSymTypeConstants.DimSurfTextureSymTypeISOPreviousProductionState
             Else
                 Me._SurfaceFinishSymbol = DimSurfTextureSymTypeConstants.DimSurfTextureSymTypeISOPreviousProductionState
                 ' Without an id, the text is split on single spaces: the first token is the

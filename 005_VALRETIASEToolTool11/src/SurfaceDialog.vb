@@ -51,7 +51,8 @@ Partial Class SurfaceDialog
         If Not Me.Text.Length > 0 Then
             Me.Text = "Symbol Collection"
         End If
-        Me.Text = Me.MyTCommandInfo.Parent.NLS.GetNLString("SurfaceDialog.DlgHeader", 0)
+        Dim Header As String = Me.MyTCommandInfo.Parent.NLS.GetNLString("SurfaceDialog.DlgHeader", 0)
+        If Header.Length > 0 Then Me.Text = Header
         btnOK.Text = Me.MyTCommandInfo.Parent.NLS.GetNLString("SurfaceDialog.BtnOK", 0)
         BtnAbort.Text = Me.MyTCommandInfo.Parent.NLS.GetNLString("SurfaceDialog.BtnAbort", 0)
 
@@ -81,6 +82,7 @@ Partial Class SurfaceDialog
 
     Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOK.Click
         Dim objSheet As SolidEdgeDraft_VALRETIA.Sheet = Nothing
+        Dim objDraftDoc As SolidEdgeDraft_VALRETIA.DraftDocument = Nothing
         ' Set before Hide so the caller sees OK once the dialog disappears.
         Me.DialogResult = Windows.Forms.DialogResult.OK
         Dim opts As LocalWPFOptions = CType(Me.UcSurface1.DataContext, LocalWPFOptions)
@@ -91,13 +93,14 @@ Partial Class SurfaceDialog
         ' Any exception while reading the document or saving options is dropped; the dialog still
         ' hides and the command still terminates.
         Try
-            Dim objDraftDoc As SolidEdgeDraft_VALRETIA.DraftDocument = Me.MyTCommandInfo.Parent.SEApplication.ActiveDocument
+            objDraftDoc = Me.MyTCommandInfo.Parent.SEApplication.ActiveDocument
             objSheet = objDraftDoc.ActiveSheet
             opts.SaveDataToSheet(objSheet)
-
-            ReleaseCOM(objSheet)
         Catch ex As Exception
 
+        Finally
+            ReleaseCOM(objSheet)
+            ReleaseCOM(objDraftDoc)
         End Try
 
         Me.Hide()
@@ -141,6 +144,7 @@ Partial Class SurfaceDialog
                     opts.Update(VALRETIATool.ToolOptions.GlobalConfig, objSheet)
                 End If
                 ReleaseCOM(objSheet)
+                ReleaseCOM(DraftView)
             End If
         Else
             With Me.MyTCommandInfo

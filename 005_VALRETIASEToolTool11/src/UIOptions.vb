@@ -172,7 +172,7 @@ Public Class LocalWPFOptions
 		End Get
 		Private Set(value As DelegateCommand)
 			_AddProductionMethodCommand = value
-			OnPropertyChanged("AddSurfaceTypeCommand")
+			OnPropertyChanged("AddProductionMethodCommand")
 		End Set
 	End Property
 	''' <summary>

@@ -176,7 +176,7 @@ Public Class CollectTests
         Dim app As New Application
         InitTool(app, "DataSourceForGeneralData=Model", "DataSourceStopAtModelError=" & StopAtModelError.ToString.ToLower)
         Dim folder As String = NewDir()
-        WriteModel(Path.Combine(folder, "block.par.xml"), "PartDocument")
+        WriteModel(Path.Combine(folder, "block.par.xml"), "PartDocument", "Surfaces=", "GeneralSymbol=")
         Dim draft As DraftDocument = OpenDraft(app, Sym(MR, "Requirements=""x"""), "<ModelLink FileName=""block.par.xml"" />", Folder:=folder)
         Dim tci As New ToolCommandInfo(CommandId.CmdGenList, NewCommands(app)) With {.ToolSteps = New Command0Steps, .RunAndTerminate = True}
 
@@ -206,6 +206,22 @@ Public Class CollectTests
         cmds.TerminateCommand()
         Assert.IsNull(cmds.CurrentCommand)
         Assert.IsNull(Note(draft))
+    End Sub
+
+    <Test>
+    Public Sub HighlightReusesTheDocumentsOnlySetAndAddsTheSecond()
+        Dim app As New Application
+        app.SetGlobalParameter(ApplicationGlobalConstants.seApplicationGlobalHighlightColor, 65280)
+        Dim draft As DraftDocument = OpenDraft(app, "")
+        draft.HighlightSets.Add()
+        SE_Tool_Functions.InitSEEnvironment(app)
+
+        SE_Tool_Functions.InitHighlight(app)
+        Try
+            Assert.AreEqual({65280, 255}, draft.HighlightSets.List.Select(Function(h) h.Color).ToArray)
+        Finally
+            SE_Tool_Functions.DeleteHighlight()
+        End Try
     End Sub
 
 End Class

@@ -40,7 +40,7 @@ Public Class SymbolTests
     <TestCase("(1)Rz 6.3/ls 0,8;geschliffen/ground", DimSurfTextureSymTypeConstants.DimSurfTextureSymTypeISONonavailable, "Rz  6.3" & vbCr & "ls 0,8", "geschliffen" & vbCr & "ground", 6.3)>
     <TestCase("(3)WN238", DimSurfTextureSymTypeConstants.DimSurfTextureSymTypeISOPreviousProductionState, "WN238", "", 0.0)>
     <TestCase("Rz6,3 milled", DimSurfTextureSymTypeConstants.DimSurfTextureSymTypeISOPreviousProductionState, "Rz  6,3", "milled", 6.3)>
-    <TestCase("Previous production state", DimSurfTextureSymTypeConstants.DimSurfTextureSymTypeISONonavailable, "", "", 0.0)>
+    <TestCase("Previous production state", DimSurfTextureSymTypeConstants.DimSurfTextureSymTypeISOPreviousProductionState, "", "", 0.0)>
     Public Sub TextFormGivesTypeRoughnessAndMethod(ByVal Text As String, ByVal SymType As DimSurfTextureSymTypeConstants,
                                                    ByVal Sampling As String, ByVal Method As String, ByVal Value As Double)
         Dim s As New SurfFinishSymb
@@ -84,6 +84,14 @@ Public Class SymbolTests
         Next
         list.Sort()
         Assert.AreEqual({"Ra 0,8", "Ra 3,2", "Rz 6,3", "Rz 10", "N 5", "xyz"}, list.Select(Function(s) s.SamplingLength).ToArray)
+    End Sub
+
+    <Test>
+    Public Sub SortPutsASymbolNeverReadAmongTheOthers()
+        Dim list As New List(Of SurfFinishSymb) From {New SurfFinishSymb,
+            Read(DimSurfTextureSymTypeConstants.DimSurfTextureSymTypeISOMaterialRemoval, "Ra3,2")}
+        list.Sort()
+        Assert.AreEqual({"Ra 3,2", ""}, list.Select(Function(s) s.SamplingLength).ToArray)
     End Sub
 
     <Test>
