@@ -90,7 +90,7 @@ Public Class PropDialog
         ' The first input control in column 1 that can take focus gets the focus.
         For r = 0 To InnerTableLayout.RowCount - 1
             ctl = InnerTableLayout.GetControlFromPosition(1, r)
-            If ctl.CanFocus Then
+            If ctl IsNot Nothing AndAlso ctl.CanFocus Then
                 ctl.Focus()
                 Exit For
             End If
@@ -234,7 +234,7 @@ Public Class PropDialog
 
         BtnFrom3D.Visible = SE_AskProperties.DialogData.bIsDraft
         BtnFrom3D.Enabled = SE_AskProperties.DialogData.HasDrawingView
-        firstenabled = 0
+        firstenabled = -1
 
         For idx As Integer = 0 To SE_AskProperties.aPropFields.Length - 1
             With SE_AskProperties.aPropFields(idx)
@@ -247,7 +247,7 @@ Public Class PropDialog
                     t.BackColor = Me.BackColor
                 Else
                     t.Enabled = True
-                    If firstenabled = 0 Then
+                    If firstenabled = -1 Then
                         firstenabled = idx
                     End If
 
@@ -275,7 +275,7 @@ Public Class PropDialog
                         ' past the end of the table list.
                         FillMaterialTableNames(ContextMenuMaterialTables, SE_AskProperties.MatTablesCurrentIndex)
                         ContextMenuMaterialTables.ShowCheckMargin = True
-                        ToolTip1.SetToolTip(LblMatTabs, MatTableNames.Item(SE_AskProperties.MatTablesCurrentIndex))
+                        If MatTableNames.Count > 0 Then ToolTip1.SetToolTip(LblMatTabs, MatTableNames.Item(SE_AskProperties.MatTablesCurrentIndex))
                         FillMaterialNames(CboMaterial)
                     End If
                     If LblMatTabs.Enabled Then
@@ -307,7 +307,7 @@ Public Class PropDialog
         Next
         LblFileInfo.Text = SE_AskProperties.DialogData.sCurrentFile
         LblUserInfo.Text = g_NLS.GetNLString("PropertyDialog.UserInfo", SE_AskProperties.DialogData.sFileAutorName, SE_AskProperties.DialogData.sCalculatedAutorName)
-        t = InnerTableLayout.GetControlFromPosition(1, firstenabled)
+        t = InnerTableLayout.GetControlFromPosition(1, Math.Max(firstenabled, 0))
         If t.CanFocus Then
             t.Focus()
         End If
@@ -340,7 +340,7 @@ Public Class PropDialog
                 If .FieldEnabled Then
                     If .bIsMaterial Then
                         ' sNewMaterial is filled in BtnOK_Click from the combo text.
-                        If Not (SE_AskProperties.DialogData.bIsASM And SE_AskProperties.DialogData.bIsDraft) And
+                        If Not (SE_AskProperties.DialogData.bIsASM Or SE_AskProperties.DialogData.bIsDraft) And
                             SE_AskProperties.sNewMaterial IsNot Nothing Then
                             SE_PropMapping.PropertiesIntern.SetPropertyValue(.PropCol, .PropName, SE_AskProperties.sNewMaterial)
                         End If
@@ -422,6 +422,9 @@ Public Class PropDialog
         If (SE_AskProperties.MatTablesCurrentIndex = 0 And cboList.Items.Count <= 2) Or (cboList.Items.Count = 0) Then
             cboList.Enabled = False
             ToolTip1.SetToolTip(cboList, g_NLS.GetNLString("PropertyDialog.NoMaterials"))
+        Else
+            cboList.Enabled = True
+            ToolTip1.SetToolTip(cboList, "")
         End If
         cboList.EndUpdate()
     End Sub

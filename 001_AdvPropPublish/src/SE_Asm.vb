@@ -528,7 +528,7 @@ Friend Module SE_Asm
                                        If gnDisplayErrors > 0 Or (gnDisplayErrors = 0 And Not bDisplayError) Then
                                           If ofoundVariableError = VariableReturnStatus.NotFound Then
                                              g_Logging.WriteLog(1, "Show User Dialog: no Variable (GetVariableValue)")
-                                             MsgBox(g_NLS.GetNLString("Messages.ErrVariable", nLangId, msSurfaceVarName, oDocument.Name) & IIf(gnDisplayErrors = 0, "", vbCrLf & g_NLS.GetNLString("Messages.MsgNoMoreErrors", nLangId)), MsgBoxStyle.OkOnly, mLocalToolName)
+                                             MsgBox(g_NLS.GetNLString("Messages.ErrVariable", nLangId, msSurfaceVarName, oDocument.Name) & IIf(gnDisplayErrors > 0, "", vbCrLf & g_NLS.GetNLString("Messages.MsgNoMoreErrors", nLangId)), MsgBoxStyle.OkOnly, mLocalToolName)
                                           ElseIf ofoundVariableError = VariableReturnStatus.InvalidValue Then
                                              g_Logging.WriteLog(1, "Show User Dialog: wrong Value (GetVariableValue)")
                                              MsgBox(sSurfaceComment & g_NLS.GetNLString("Messages.ErrVariableValue", nLangId, msSurfaceVarName, dPartSurface, oDocument.Name) & IIf(gnDisplayErrors > 0, "", vbCrLf & g_NLS.GetNLString("Messages.MsgNoMoreErrors", nLangId)), MsgBoxStyle.OkOnly, mLocalToolName)
@@ -757,9 +757,9 @@ Friend Module SE_Asm
                   nAsms += 1
                   oAsmDoc = .OccurrenceDocument
                   oAsmOccs = oAsmDoc.Occurrences
-                  bSuccessful = ProcessAsmOccurrences(oAsmOccs, Level + 1, ForceRecalculation, AsmNodesOnly, VisitEachNode)
+                  bSuccessful = ProcessAsmOccurrences(oAsmOccs, Level + 1, ForceRecalculation, AsmNodesOnly, VisitEachNode) And bSuccessful
                   g_Logging.WriteLog(3, "back from: " & .Name & " (" & .Index & ") level " & Level.ToString)
-                  bSuccessful = ProcessAsmOccurrence(oOcc, ForceRecalculation)
+                  bSuccessful = ProcessAsmOccurrence(oOcc, ForceRecalculation) And bSuccessful
                   ReleaseCOM(oAsmOccs) : oAsmOccs = Nothing
                   ReleaseCOM(oAsmDoc) : oAsmDoc = Nothing
                End If
@@ -791,7 +791,7 @@ Friend Module SE_Asm
                   If bCheckParts Then
                      nParts += 1
                      g_Logging.WriteLog(2, "Process " & .Name)
-                     bSuccessful = ProcessParOccurrence(oOcc, ForceRecalculation)
+                     bSuccessful = ProcessParOccurrence(oOcc, ForceRecalculation) And bSuccessful
                   End If
                End If
             End With

@@ -425,7 +425,7 @@ PPSet_OK:
 
         ' The PhysicalPropertiesStatus property may be UpToDate or OutOfDate
         ' If even one part is OutOfDate, the property PhysicalPropertiesStatus is OutOfDate.
-        If bPropExists Or Not bIsUptoDate Then
+        If bPropExists And bIsUptoDate Then
             GetAssemblyPhysicalProps = True
         End If
         g_Logging.WriteLog(2, "Get Physical Props, Asm physical: " & IIf(bIsUptoDate, "OK", "nicht aktuell"))

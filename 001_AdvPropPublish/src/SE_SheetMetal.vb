@@ -442,6 +442,7 @@ Module SE_SheetMetal
             End If
 
             If mbSplitBendRadiusEnabled = True Then
+                bSaveToFile = True
                 SplitValueProperties.SetSplitUnitProperties(1, dBendRadius, oDoc, oUOM, _
                                             msBendRadiusPropertyNumName, msBendRadiusPropertyUOMName, g_UseSolidEdgeUnits, 1)
             End If

@@ -45,6 +45,16 @@ Imports AdvPropPublish
         Assert.AreEqual(Shown, Messages.Where(Function(m) m.StartsWith("Fehler in der Formel für CutVelocity")).Count)
     End Sub
 
+    <Test> Public Sub ABendRadiusSplitAloneStampsTheGeometryVersion()
+        Init("ToolOptions\EnablePhysicalCalculation=False", "ToolOptions\EnableSheetMetalCalculation=True", "ToolOptions\SplitNumberAndUnit=True",
+             "SheetMetalOptions\ThicknessPropertyName=", "SheetMetalOptions\ThicknessPropertyNumberName=", "SheetMetalOptions\BendRadiusPropertyName=",
+             "SheetMetalOptions\FlatXPropertyNumberName=", "SheetMetalOptions\BendsVariableName=", "SheetMetalOptions\BendsPropertyNumberName=",
+             "SheetMetalOptions\MaxBendLengthVariableName=", "SheetMetalOptions\MaxBendLengthPropertyNumberName=",
+             "SheetMetalOptions\CutLengthVariableName=", "SheetMetalOptions\CutLengthPropertyNumberName=", "SheetMetalOptions\CutVelocityVariableName=")
+        Open("sheet.psm", Jobs.SheetMetalXml().Replace("Thickness=", "BendRadius=""0.001"" Thickness=")).Save()
+        Assert.AreEqual({"1", "mm", "0"}, {FileProp("sheet.psm", "BiegeradiusNumber"), FileProp("sheet.psm", "BiegeradiusUnit"), FileProp("sheet.psm", "__PAP_Phys_Version")})
+    End Sub
+
     <Test> Public Sub AnActiveDraftLocksThePartsUntilItIsSaved()
         Init()
         Dim Part = Open("p.par", PartXml("0.001"))
@@ -156,6 +166,31 @@ Imports AdvPropPublish
         App.GetMaterialTable().ApplyMaterial(Part, "Steel")
         Part.Save()
         Assert.AreEqual("-- Recently used --,Steel,-- Favorites --", Shown)
+    End Sub
+
+    <Test> Public Sub SwitchingFromAnEmptyRecentListToATableEnablesTheMaterials()
+        WriteMaterialTable()
+        Init("ToolOptions\EnablePropertyDialog=True", "PropDialog\ShowFavoriteMaterials=True", "PropDialog\PropertyName1=MechanicalModeling|Material",
+             "PropDialog\PropertyOption1=MATERIAL")
+        Dim Enabled As String = Nothing
+        OnDialog = Sub(d)
+                       Dim Cbo As Control = d.InnerTableLayout.GetControlFromPosition(1, 0)
+                       Enabled = Cbo.Enabled.ToString
+                       ' The menu raises ItemClicked as a click on its second table would.
+                       GetType(ToolStrip).GetMethod("OnItemClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance) _
+                           .Invoke(d.ContextMenuMaterialTables, {New ToolStripItemClickedEventArgs(d.ContextMenuMaterialTables.Items(1))})
+                       Enabled &= "," & Cbo.Enabled.ToString
+                       d.BtnCancel.PerformClick()
+                   End Sub
+        Open("shaft.par", PartXml("0.001")).Save()
+        Assert.AreEqual("False,True", Enabled)
+    End Sub
+
+    <Test> Public Sub AnAssemblyDialogWithEveryFieldDisabledOpens()
+        Init("ToolOptions\EnablePropertyDialog=True", "PropDialog\PropertyName1=Custom|Benennung", "PropDialog\PropertyOption1=NOASM")
+        Open("top.asm", "<AssemblyDocument />").Save()
+        Assert.AreEqual(1, Dialogs)
+        Assert.IsEmpty(Messages)
     End Sub
 
     <Test> Public Sub TheDialogWithDefaultWidthsFitsTheScreen()
