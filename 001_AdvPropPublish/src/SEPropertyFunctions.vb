@@ -88,13 +88,13 @@ Module SEPropertyFunctions
     ''' These strings are compared with GetType().Name of the value passed to SetDocCustomProperty.
     ''' </summary>
     Public Const TYPE_NAME_Long As String = "Long"
-    Public Const TYPE_NAME_Short As String = "Short"
-    Public Const TYPE_NAME_Integer As String = "Integer"
+    Public Const TYPE_NAME_Short As String = "Int16"
+    Public Const TYPE_NAME_Integer As String = "Int32"
     Public Const TYPE_NAME_Double As String = "Double"
     Public Const TYPE_NAME_Single As String = "Single"
     Public Const TYPE_NAME_Boolean As String = "Boolean"
     Public Const TYPE_NAME_String As String = "String"
-    Public Const TYPE_NAME_Date As String = "Date"
+    Public Const TYPE_NAME_Date As String = "DateTime"
 
 #End Region
 
@@ -135,9 +135,10 @@ Module SEPropertyFunctions
                 CustomPropName = GetForeinPropertyname(PropName)
 
                 If CustomPropName <> "" Then
-                    ' This lookup is outside the inner Try. A miss throws into the outer Catch, so
-                    ' the result is "" here, while a miss with no translation returns Nothing.
-                    Prop = Props.Item(CustomPropName)
+                    Try
+                        Prop = Props.Item(CustomPropName)
+                    Catch ex As Exception
+                    End Try
                 End If
             End If
 
@@ -502,9 +503,7 @@ Module SEPropertyFunctions
                 End Try
 
 
-                ' With no existing property and an empty value, nothing is created. The Else
-                ' branch then reads Prop.Type on Nothing, which throws, so the function returns
-                ' False.
+                ' With no existing property and an empty value, nothing is created.
                 If Prop Is Nothing And PropValue.ToString <> "" Then
                     'create property
                     g_Logging.WriteLog("PROP", 4, "Property create: " & PropName & "(" & PropValue.ToString & ")")
@@ -514,7 +513,7 @@ Module SEPropertyFunctions
                     Props.Save()
 
                     PropUpdated = True
-                Else
+                ElseIf Prop IsNot Nothing Then
                     Dim MyPropType As Type
                     Dim PropTypeMatch As Boolean
                     PropTypeMatch = False
@@ -523,9 +522,8 @@ Module SEPropertyFunctions
                     'check type
                     MyPropType = PropValue.GetType
                     ' PropTypeMatch becomes True when the stored type code differs from the one
-                    ' expected for the value's type name. A Date value is compared with the string
-                    ' code. A value whose type name matches no branch leaves it False and goes on
-                    ' to the value comparison.
+                    ' expected for the value's type name. A value whose type name matches no
+                    ' branch leaves it False and goes on to the value comparison.
                     If MyPropType.Name = TYPE_NAME_String Then
                         If CInt(Prop.Type) = SE_Proptype_String Then
                         Else
@@ -545,7 +543,7 @@ Module SEPropertyFunctions
                         End If
 
                     ElseIf MyPropType.Name = TYPE_NAME_Date Then
-                        If CInt(Prop.Type) = SE_Proptype_String Then
+                        If CInt(Prop.Type) = SE_Proptype_Date Then
                         Else
                             PropTypeMatch = True
                         End If
@@ -562,14 +560,17 @@ Module SEPropertyFunctions
                         '   original property must be deleted befor create a new one and add its the same name
                         '   ex. PropertyType is not defined at Solid Edge-Execution an definition on property Library of assembly manager. Value becomes the  PropertyType 3(long)  to 30(string)
                         Prop.Delete()
+                        ReleaseCOM(Prop)
                         ' Deleting and adding under the same name recreates the property with the
-                        ' new value's type. This path neither calls Props.Save nor sets
-                        ' PropUpdated.
+                        ' new value's type.
                         Prop = Props.Add(PropName, PropValue)
+                        PropUpdated = True
+                        Props.Save()
 
                     ElseIf Prop.Value.ToString() <> PropValue.ToString Then
                         ' Add with an existing name is used to update it. Values are compared as
                         ' text, so stored "A-01" against new "A-01" causes no Add and no Save.
+                        ReleaseCOM(Prop)
                         Prop = Props.Add(PropName, PropValue)
                         PropUpdated = True
                         Props.Save()

@@ -405,7 +405,7 @@ Module SE_AskProperties
         Dim Index As Integer
         Dim RetIndex As Integer = -1
         For Index = 0 To SE_AskProperties.aPropFields.Length - 1
-            If SE_AskProperties.aPropFields(Index).PropCol = sPropColl.ToLower And SE_AskProperties.aPropFields(Index).PropName.ToLower = sPropName.ToLower Then
+            If SE_AskProperties.aPropFields(Index).PropCol = sPropColl.ToLower AndAlso SE_AskProperties.aPropFields(Index).PropName.ToLower = sPropName.ToLower Then
                 SE_AskProperties.aPropFields(Index).nMapIndex = MappingIndex
                 RetIndex = Index
                 Exit For
@@ -548,7 +548,7 @@ Module SE_AskProperties
             Return MList
         Catch ex
             g_Logging.WriteLog("AskP", 4, "Error reading favorite materials: " & ex.Message)
-            Return Nothing
+            Return MList
         End Try
     End Function
     ''' <summary>

@@ -583,8 +583,8 @@ Module SE_PropMapping
                         subindex += 1
                     Else
                         subindex = 0
-                        sGetMappedString = "ERROR"
-                        Exit Do
+                        sGetMappedString = Nothing
+                        Exit Function
                     End If
                 End If
                 sText = sGetNamedSubString(pos, sMapping, "<", ">")

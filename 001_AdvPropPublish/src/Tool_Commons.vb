@@ -63,8 +63,8 @@ Module Tool_Commons
         ' Without a log file name, logging is switched off whatever the option says.
         If g_Logging.LoggingFilename = "" Then g_Logging.LoggingLevelMax = 0
 
-        ' The old log is removed before a new one is started. If starting it throws, the sub exits
-        ' and none of the settings below are read.
+        ' The old log is removed before a new one is started. If starting it throws, the settings
+        ' below are still read.
         g_Logging.KillLog()
         Try
             oAsm = System.Reflection.Assembly.GetExecutingAssembly()
@@ -75,7 +75,6 @@ Module Tool_Commons
                         MyConfig.PublicOptionsLocation)
             oAsm = Nothing
         Catch ex
-            Exit Sub
         End Try
 
 
@@ -312,8 +311,8 @@ Module Tool_Commons
         Try
             g_Value = SEPropertyFunctions.GetDocCustomProperty(thisDocument, "__PAP_Phys_Version")
 
-            ' Any exception is swallowed, and the function then returns the Boolean default False,
-            ' meaning "not changed". UnindentLog still runs.
+            ' Any exception is swallowed, and the function then returns True, so the values are
+            ' recalculated. UnindentLog still runs.
             IsDocumentGeoChanged = Not (g_Value = CStr(CType(thisDocument, Object).GeometricVersion))
             If IsDocumentGeoChanged Then
                 g_Logging.WriteLog(LogModule:="APP ", LogLineType:=2, strClassEL:=CType(thisDocument, Object).name & " Geometry changed, " & g_Value & "-->" & CType(thisDocument, Object).GeometricVersion.ToString)
@@ -322,7 +321,7 @@ Module Tool_Commons
                 g_Logging.WriteLog(LogModule:="APP ", LogLineType:=2, strClassEL:=CType(thisDocument, Object).name & " Geometry not changed")
             End If
         Catch ex
-
+            IsDocumentGeoChanged = True
         End Try
         g_Logging.UnindentLog()
     End Function

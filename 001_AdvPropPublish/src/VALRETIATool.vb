@@ -79,7 +79,7 @@ Public Class VALRETIATool
         ToolBase.ReleaseCOM(Me.m_EdgeAppEvents)
         Me.m_EdgeAppEvents = Nothing
         m_SEApplication = Nothing
-
+        Return True
     End Function
 
     ''' <summary>

@@ -293,7 +293,8 @@ Namespace SolidEdgeFramework_VALRETIA
 
     ''' <summary>
     ''' Material tables: every "*.mtl" file in the folder of CADHOST_MATERIALS is a library of
-    ''' lines "Name=density in kg/m^3". Applied materials make the most recently used list.
+    ''' lines "Name=density in kg/m^3". Applied materials make the most recently used list;
+    ''' Favorites.txt there names the favorites.
     ''' </summary>
     Public Class MatTable
         Private ReadOnly _Mru As New List(Of String)
@@ -331,9 +332,19 @@ Namespace SolidEdgeFramework_VALRETIA
             NumMaterials = _Mru.Count
         End Sub
 
+        ''' <summary>Lines "library|material" of Favorites.txt; a favorite missing from its library is an error.</summary>
         Public Sub GetFavoriteMaterialList(ByRef LibraryList As Object, ByRef MaterialList As Object, ByRef NumMaterials As Integer)
-            MaterialList = New String() {}
-            NumMaterials = 0
+            Dim FavFile As String = IO.Path.Combine(Folder, "Favorites.txt")
+            Dim Favs() As String = If(IO.File.Exists(FavFile), IO.File.ReadAllLines(FavFile).Where(Function(l) l.Contains("|")).ToArray, New String() {})
+            Dim Libs(Favs.Length - 1), Mats(Favs.Length - 1) As String
+            For i As Integer = 0 To Favs.Length - 1
+                Libs(i) = Favs(i).Split("|"c)(0).Trim
+                Mats(i) = Favs(i).Split("|"c)(1).Trim
+                If Not Library(Libs(i)).ContainsKey(Mats(i)) Then Throw New ArgumentException("Material not found: " & Mats(i))
+            Next
+            LibraryList = Libs
+            MaterialList = Mats
+            NumMaterials = Mats.Length
         End Sub
 
         ''' <summary>Gives a part the material and density of the first library that has it.</summary>

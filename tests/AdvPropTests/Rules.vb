@@ -119,6 +119,34 @@ Imports AdvPropPublish
         Assert.AreEqual(Shown, Dialogs)
     End Sub
 
+    <Test> Public Sub AMappedBuiltInPropertyMissingUnderBothNamesIsReportedAndNotWritten()
+        Init("ToolOptions\EnablePropertyMapping=True", "Mappings\KeyProperty1=Custom|Norm", "Mappings\Mapping1=Custom|Benennung:<SummaryInformation|Titel>")
+        Open("s.par", PartXml("0.001", Inner:="<Properties><Properties Name=""Custom""><Property Name=""Norm"">DIN</Property></Properties></Properties>")).Save()
+        Assert.AreEqual("Fehler: Eigenschaft <Titel> ist unbekannt in <SummaryInformation>", Messages.Single)
+        Assert.IsNull(FileProp("s.par", "Benennung"))
+    End Sub
+
+    <Test> Public Sub ADialogFieldWithoutCollectionDoesNotStopTheMapping()
+        Init("ToolOptions\EnablePropertyMapping=True", "ToolOptions\EnablePropertyDialog=True", "PropDialog\PropertyName1=Benennung",
+             "Mappings\KeyProperty1=Custom|Norm", "Mappings\Mapping1=Custom|Benennung:<Custom|Norm> Schraube")
+        Dim Part As Object = Open("s.par", PartXml("0.001", Inner:="<Properties><Properties Name=""Custom""><Property Name=""Norm"">DIN</Property></Properties></Properties>"))
+        App.StartCommand(40001)
+        Assert.AreEqual("DIN Schraube", Part.Properties.Item("Custom").Item("Benennung").Value)
+    End Sub
+
+    <Test> Public Sub AnIntegerValueGivesAnExistingTextPropertyTheIntegerType()
+        Init()
+        Dim Part As Object = Open("p.par", PartXml("0.001", Inner:="<Properties><Properties Name=""Custom""><Property Name=""Stück"">5</Property></Properties></Properties>"))
+        Assert.IsTrue(SEPropertyFunctions.SetDocCustomProperty(Part, "Stück", 5))
+        Assert.AreEqual(SEPropertyFunctions.SE_Proptype_Long, Part.Properties.Item("Custom").Item("Stück").Type)
+    End Sub
+
+    <Test> Public Sub AnEmptyValueForAMissingCustomPropertyIsNoFailure()
+        Init()
+        Dim Part As Object = Open("p.par", PartXml("0.001"))
+        Assert.IsTrue(SEPropertyFunctions.SetDocCustomProperty(Part, "Benennung", ""))
+    End Sub
+
     <Test> Public Sub TheDialogTakesTheFileNameOnFirstSaveAndInsistsOnMandatoryFields()
         Init("ToolOptions\EnablePropertyDialog=True", "PropDialog\PropertyName1=Custom|Zeichnungsnummer", "PropDialog\PropertyFilenameConnect1=True",
              "PropDialog\PropertyName2=Custom|Benennung", "PropDialog\PropertyAlias2=Name", "PropDialog\PropertyMadatory2=1")
@@ -156,6 +184,23 @@ Imports AdvPropPublish
         App.GetMaterialTable().ApplyMaterial(Part, "Steel")
         Part.Save()
         Assert.AreEqual("-- Recently used --,Steel,-- Favorites --", Shown)
+    End Sub
+
+    <Test> Public Sub AFavoriteThatCannotBeReadKeepsTheRecentlyUsedMaterials()
+        WriteMaterialTable()
+        File.WriteAllLines(Path.Combine(Dir, "mat", "Favorites.txt"), {"Plastics|PE"})
+        Init("ToolOptions\EnablePropertyDialog=True", "PropDialog\ShowFavoriteMaterials=True", "PropDialog\PropertyName1=MechanicalModeling|Material",
+             "PropDialog\PropertyOption1=MATERIAL")
+        Dim Shown As String = Nothing
+        OnDialog = Sub(d)
+                       Shown = String.Join(",", CType(d.InnerTableLayout.GetControlFromPosition(1, 0), ComboBox).Items.Cast(Of Object))
+                       d.BtnCancel.PerformClick()
+                   End Sub
+        Dim Part = Open("shaft.par", PartXml("0.001"))
+        App.GetMaterialTable().ApplyMaterial(Part, "Steel")
+        App.GetMaterialTable().ApplyMaterial(Part, "Aluminium")
+        Part.Save()
+        Assert.AreEqual("-- Recently used --,Aluminium,Steel", Shown)
     End Sub
 
     <Test> Public Sub TheDialogWithDefaultWidthsFitsTheScreen()
