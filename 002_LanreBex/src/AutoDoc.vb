@@ -45,8 +45,9 @@ Friend Module AutoDoc
             Lines2D = Background.Lines2d
             seSheetSetup = Background.SheetSetup
 
-            ' Lines placed directly on the background are taken as the frame. Otherwise the frame
-            ' is searched in groups, then in large blocks.
+            ' Lines placed directly on the background are taken as the frame; if they give none,
+            ' the whole sheet is the frame as without a background. Otherwise the frame is
+            ' searched in groups, then in large blocks.
             If Lines2D.Count = 0 Then
 
                 ToolBase.ReleaseCOM(Lines2D)
@@ -114,7 +115,7 @@ Friend Module AutoDoc
                 End If
             Else
                 DrawingRC = GetDrawingRect(Lines2D, seSheetSetup.SheetWidth, seSheetSetup.SheetHeight)
-                HasBack = True
+                HasBack = Not DrawingRC Is Nothing
             End If
         Else
             HasBack = False
@@ -125,6 +126,7 @@ Friend Module AutoDoc
             '   is a background, get additional items for autoplace
             'First get all ClassTables of background - than textboxes - than separate lines
             '
+            ToolBase.ReleaseCOM(BlockOccurrences)
             BlockOccurrences = Background.BlockOccurrences
             ' The frame block is skipped. Its own rectangle would otherwise cover the whole frame
             ' and every position would hit it.
@@ -155,6 +157,7 @@ Friend Module AutoDoc
             End If
         Else
             ' The worksheet's own setup is used. The frame is then the full sheet from the origin.
+            ToolBase.ReleaseCOM(seSheetSetup)
             seSheetSetup = workSheet.SheetSetup
             DrawingRC = New MyRectangle(0, 0, seSheetSetup.SheetWidth, seSheetSetup.SheetHeight)
         End If

@@ -251,8 +251,10 @@ Partial Friend Class ClsToolCommand
 		End If
 	End Sub
 	Private Sub Cmd_KeyPress(ByRef KeyAscii As Short)
-		System.Windows.Forms.MessageBox.Show("objCmd_KeyPress")
-		_TCommandInfo.ToolSteps.DoStepKeyPress(KeyAscii)
+		' An AbortCommand result from a key press ends the command, as from a click.
+		If _TCommandInfo.ToolSteps.DoStepKeyPress(KeyAscii) = CommandSteps.CommandStepsResult.AbortCommand Then
+			TerminateCommand()
+		End If
 	End Sub
 	Private Sub Mouse_MouseClick(ByVal sButton As Short, ByVal sShift As Short, ByVal dX As Double, ByVal dY As Double, ByVal dZ As Double, ByVal pWindowDispatch As Object, ByVal lKeyPointType As Integer, ByVal pGraphicDispatch As Object)
 		' An AbortCommand result from a click ends the command.

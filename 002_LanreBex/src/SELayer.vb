@@ -63,7 +63,8 @@ Public Class SELayer
             End Try
 
         End If
-        NewLayerObj.Locatable = MakeLocateble
+        ' A layer that could not be added is Nothing and is left alone.
+        If Not NewLayerObj Is Nothing Then NewLayerObj.Locatable = MakeLocateble
         LayersCollection.Application.DoIdle()
 
         ToolBase.ReleaseCOM(NewLayerObj)
@@ -100,6 +101,8 @@ Public Class SELayer
                 Finally
                     ToolBase.ReleaseCOM(LayerObj)
                 End Try
+            Else
+                ToolBase.ReleaseCOM(LayerObj)
             End If
 
             ' Skipped when the original layer is already active.

@@ -73,7 +73,7 @@ Class SE_Attributes
             ReleaseCOM(teileAttributeSets)
         End Try
     End Function
-    Function IsAttributePresent(SEObjekt As Object, AttrName As String, AttrType As Integer) As Boolean
+    Function IsAttributePresent(SEObjekt As Object, AttrName As String, ByRef AttrType As Integer) As Boolean
         Dim teileAttributeSets As SolidEdgeFramework_VALRETIA.AttributeSets = Nothing
         Dim teileAttributeSet As SolidEdgeFramework_VALRETIA.AttributeSet = Nothing
         Dim teileAttribute As SolidEdgeFramework_VALRETIA.Attribute = Nothing

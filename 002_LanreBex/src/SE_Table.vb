@@ -538,7 +538,9 @@ Friend Class SE_Table
         Dim oTextBoxes As SolidEdgeFrameworkSupport_VALRETIA.TextBoxes = ThisSheet.TextBoxes
 
         'löschen aller Einträge der Tabelle
-        ClearTable(oTextBoxes, mSELayer.GetActiveLayer(ThisSheet))
+        Dim mLayerTable As SolidEdgeFramework_VALRETIA.Layer = mSELayer.GetActiveLayer(ThisSheet)
+        ClearTable(oTextBoxes, mLayerTable)
+        ReleaseCOM(mLayerTable)
 
 
         Dim mTableXpos As Double = StartX

@@ -62,6 +62,8 @@ Module TolTabelle
         IsTableOnSheet = False
         ToolBase.ReleaseCOM(CurrentSheet)
         CurrentSheet = Nothing
+        ToolBase.ReleaseCOM(CurrentDraft)
+        CurrentDraft = Nothing
     End Sub
 
     Public Sub Delete_PasTab(ByVal TCmd As ClsToolCommand)

@@ -248,8 +248,8 @@ Public Class TolTableProperties : Inherits BaseModel
         End If
         If AlignmentList.Count <= 0 Then
             ' Left, Right, Center is the display order, not the enum order. Indent and Justify are
-            ' not offered. Without an NLS object the list stays empty, so a later Init fills it
-            ' again.
+            ' not offered. Without an NLS object this list and the next stay empty, so a later
+            ' Init fills them again.
             If nls IsNot Nothing Then
                 Dim desc = nls.GetNLString("FormMainTab3.ColAlignLeft")
                 AlignmentList.Add(New KeyValuePair(Of SETextHzAlignment, String)(SETextHzAlignment.TextHzAlignLeft, desc))
@@ -259,7 +259,7 @@ Public Class TolTableProperties : Inherits BaseModel
                 AlignmentList.Add(New KeyValuePair(Of SETextHzAlignment, String)(SETextHzAlignment.TextHzAlignCenter, desc))
             End If
         End If
-        If TableColumnsList.Count <= 0 Then
+        If TableColumnsList.Count <= 0 AndAlso nls IsNot Nothing Then
             TableColumnsList.Add(New KeyValuePair(Of TableForm, String)(TableForm.Tolerances, nls.GetNLString("FormMain.ToolBarDD1")))
             TableColumnsList.Add(New KeyValuePair(Of TableForm, String)(TableForm.Limits, nls.GetNLString("FormMain.ToolBarDD2")))
             TableColumnsList.Add(New KeyValuePair(Of TableForm, String)(TableForm.TolerancesLimits, nls.GetNLString("FormMain.ToolBarDD3")))
@@ -1262,9 +1262,14 @@ DisplayName("Schriftfarbe")> _
         End If
         sr = New StringReader(serialString)
         ' Deserialize builds the object through New(), so Init runs first (language folder scan,
-        ' font enumeration) before the stored values are applied.
+        ' font enumeration) before the stored values are applied. The stored list items are
+        ' appended to the lists Init made, so those lists are emptied and filled by Init again.
         Dim cc As TolTableProperties = xmlSer.Deserialize(sr)
         sr.Close()
+        For Each StoredList As IList In New IList() {cc.LangList, cc.Decimals, cc.LineWidthList, cc.FontList, cc.AlignmentList, cc.TableColumnsList, cc.SampleDataArray}
+            StoredList.Clear()
+        Next
+        cc.Init()
 
         Return cc
 

@@ -152,7 +152,9 @@ Public Class VALRETIATool : Implements VALRETIAToolInterfaces1.IPBUTool
         End If
 
         ' Key prefix Cmd1 is command index 0 and Cmd2 is index 1. Each failed lookup shows its own
-        ' message and marks LocalError, but the remaining keys are still read.
+        ' message and marks LocalError, but the remaining keys are still read. The slots are made
+        ' again here, since TerminateTool drops them.
+        ReDim _CommandTexts(1), _CommandToolTips(1), _CommandStatusTexts(1), _CommandGroups(1), _CommandIcons(1), _CommandStyles(1)
         _CommandTexts(0) = _Nls.GetNLString("Cmd1.CmdText", WarningRC)
         ShowLangFileError(WarningRC, "Cmd1.CmdText", LocalError)
         _CommandToolTips(0) = _Nls.GetNLString("Cmd1.CmdToolTip", WarningRC)
@@ -207,7 +209,8 @@ Public Class VALRETIATool : Implements VALRETIAToolInterfaces1.IPBUTool
     Public Function TerminateTool() As Boolean Implements VALRETIAToolInterfaces1.IPBUTool.TerminateTool
         'System entladen / zu reinitialisieren
 
-        _ToolOptions.SaveMyUserChanges()
+        ' Options are made only with a global path, so there may be none to save.
+        If Not _ToolOptions Is Nothing Then _ToolOptions.SaveMyUserChanges()
 
         _CommandTexts = Nothing
         _CommandToolTips = Nothing

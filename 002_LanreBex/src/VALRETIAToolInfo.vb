@@ -26,11 +26,13 @@ Public Class VALRETIAToolInfo
         'Alle im Folgenden angeforderten language spezifischen Strings sol
         'ten in GetToolruleInfo mit Language zurückgegeben werden, letzteres kommt in Zukunft wohl aus der Registry
 
-        If _Nls Is Nothing Then
-            ' Only the first call loads the default language. Later calls return the stored
-            ' culture, including one set by SetLanguage.
-            _Nls = New NLS
-            _culture = SetMyLanguage(MY_TOOL_DEFAULT_LANGUAGE)
+        If _culture Is Nothing Then
+            ' Only the first call of an instance loads: the default language, or the language of
+            ' the shared NLS object another instance made. Later calls return the stored culture,
+            ' including one set by SetLanguage.
+            Dim Culture As String = If(_Nls Is Nothing, MY_TOOL_DEFAULT_LANGUAGE, _Nls.Language)
+            If _Nls Is Nothing Then _Nls = New NLS
+            _culture = SetMyLanguage(Culture)
         End If
 
         Return _culture

@@ -82,6 +82,17 @@ Public Class RuleTests
         Assert.That({Box(0), Box(1)}, [Is].EqualTo({0.1, 0.01}).Within(0.000001))
     End Sub
 
+    ''' <summary>Background lines without a bottom side give no frame: the table takes the sheet's own corner.</summary>
+    <Test> Public Sub Position_AutoDockBackgroundLinesWithoutFrameTakeSheetCorner()
+        Dim Doc As DraftDocument = Nothing
+        Draw(Sub(p)
+                 p.AutoAlign = True
+                 p.SelectPos = TolTableProperties.TablePosition.BottomRight
+             End Sub, Doc, Background.Replace("<Line2d x1='0.01' y1='0.01' x2='0.41' y2='0.01'/>", ""))
+        Dim Box() As Double = Bounds(Sheet(Doc))
+        Assert.That({Box(1), Box(2)}, [Is].EqualTo({0.0, 0.42}).Within(0.000001))
+    End Sub
+
     <Test> Public Sub Settings_SheetBeforeBackground()
         Dim Doc As DraftDocument = OpenDraft()
         InitTool()
@@ -101,6 +112,25 @@ Public Class RuleTests
         SaveSettings(Sheet(Second, "A3"), Sub(p) p.Filter = TolTableProperties.DimFilterConstants.OnlyTolerances)
         RunCommand(Second, 0)
         Assert.That(Texts(Sheet(Second)), Has.Member(TolRow).And.No.Member(FitRow))
+    End Sub
+
+    <Test> Public Sub Settings_ReadBackKeepsStoredValuesAndListsOnce()
+        Dim Doc As DraftDocument = OpenDraft()
+        InitTool()
+        SaveSettings(Sheet(Doc), Sub(p) p.Filter = TolTableProperties.DimFilterConstants.OnlyClasses)
+        Dim Read As TolTableProperties = TolTableProperties.ReadPasTabAttributes(Sheet(Doc))
+        Dim Fresh As New TolTableProperties
+        Assert.That(Read.Filter, [Is].EqualTo(TolTableProperties.DimFilterConstants.OnlyClasses))
+        Assert.That({Read.Decimals, Read.LangList, Read.TableColumnsList}, [Is].EqualTo({Fresh.Decimals, Fresh.LangList, Fresh.TableColumnsList}))
+    End Sub
+
+    <Test> Public Sub Settings_AttributePresentGivesItsType()
+        Dim Doc As DraftDocument = OpenDraft()
+        InitTool()
+        SaveSettings(Sheet(Doc), Sub(p) p.Filter = TolTableProperties.DimFilterConstants.OnlyClasses)
+        Dim AttrType As Integer
+        Assert.That(New SE_Attributes With {.AttributeListName = "PBUSETools"}.IsAttributePresent(Sheet(Doc), "TolTableAttr", AttrType))
+        Assert.That(AttrType, [Is].EqualTo(CInt(AttributeTypeConstants.igAttributeText)))
     End Sub
 
     <Test> Public Sub Headers_SecondLanguageUnderFirst()
@@ -147,6 +177,40 @@ Public Class RuleTests
         Assert.That(Tool.GetUpdatedUICommand(0), [Is].EqualTo(0))
     End Sub
 
+    <Test> Public Sub Lock_InitAgainAfterTerminate()
+        Assert.That(InitTool(), [Is].True)
+        Assert.That(Tool.TerminateTool(), [Is].True)
+        Assert.That(Tool.InitializeToolEx("en-US", App, Path.Combine(TestContext.CurrentContext.TestDirectory, "Preferences")), [Is].True)
+        Assert.That(Tool.GetCommandText(1), [Is].EqualTo("Table properties"))
+    End Sub
+
+    ''' <summary>Without host and global path no options are made; terminating must still work.</summary>
+    <Test> Public Sub Lock_TerminateAfterInitWithoutHostOrPath()
+        Assert.DoesNotThrow(Sub() InFreshDomain(AddressOf InitWithoutHostThenTerminate))
+    End Sub
+
+    Private Shared Sub InitWithoutHostThenTerminate()
+        Dim Fresh As New LanreBex.VALRETIATool
+        Fresh.InitializeTool("en-US", Nothing)
+        Fresh.TerminateTool()
+    End Sub
+
+    ''' <summary>Table properties made before any tool info set a language.</summary>
+    <Test> Public Sub Properties_NewBeforeAnyLanguage()
+        Assert.DoesNotThrow(Sub() InFreshDomain(AddressOf NewProperties))
+    End Sub
+
+    Private Shared Sub NewProperties()
+        Dim Props As New TolTableProperties
+    End Sub
+
+    <Test> Public Sub Info_SecondInstanceTakesTheSharedLanguage()
+        Dim First As New VALRETIAToolInfo
+        First.SetLanguage("en-US")
+        Dim Second As New VALRETIAToolInfo
+        Assert.That({Second.GetLanguage, Second.GetToolName}, [Is].EqualTo({"en-US", "Tolerance table"}))
+    End Sub
+
     <Test> Public Sub Command_IndexOutOfRange()
         Dim Doc As DraftDocument = OpenDraft()
         InitTool()
@@ -187,6 +251,16 @@ Public Class RuleTests
         Dim Dialog As frmMain = CType(LanreBex.VALRETIATool.MyCommands.CurrentCommand.Dialog, frmMain)
         If PressOK Then Dialog.BtnOK.PerformClick() Else Dialog.BtnCancel.PerformClick()
         Assert.That(Distance.Units, [Is].EqualTo(59))
+    End Sub
+
+    ''' <summary>Runs Run in a new application domain, whose shared state is that of a host that has not used the tool yet.</summary>
+    Private Shared Sub InFreshDomain(ByVal Run As CrossAppDomainDelegate)
+        Dim Domain As AppDomain = AppDomain.CreateDomain("fresh", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        Try
+            Domain.DoCallBack(Run)
+        Finally
+            AppDomain.Unload(Domain)
+        End Try
     End Sub
 
     ''' <summary>Left, bottom, right and top edge of the drawn table.</summary>
