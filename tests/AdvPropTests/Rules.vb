@@ -194,6 +194,12 @@ Imports AdvPropPublish
         App.GetMaterialTable().ApplyMaterial(Part, "Steel")
         Part.Save()
         Assert.AreEqual("-- Recently used --,Steel,-- Favorites --", Shown)
+
+        ' A favourite that cannot be read keeps the recently used materials.
+        File.WriteAllLines(Path.Combine(Dir, "mat", "Favorites.txt"), {"Plastics|PE"})
+        App.GetMaterialTable().ApplyMaterial(Part, "Aluminium")
+        Part.Save()
+        Assert.AreEqual("-- Recently used --,Aluminium,Steel", Shown)
     End Sub
 
     <Test> Public Sub SwitchingFromAnEmptyRecentListToATableEnablesTheMaterials()
@@ -219,23 +225,6 @@ Imports AdvPropPublish
         Open("top.asm", "<AssemblyDocument />").Save()
         Assert.AreEqual(1, Dialogs)
         Assert.IsEmpty(Messages)
-    End Sub
-
-    <Test> Public Sub AFavoriteThatCannotBeReadKeepsTheRecentlyUsedMaterials()
-        WriteMaterialTable()
-        File.WriteAllLines(Path.Combine(Dir, "mat", "Favorites.txt"), {"Plastics|PE"})
-        Init("ToolOptions\EnablePropertyDialog=True", "PropDialog\ShowFavoriteMaterials=True", "PropDialog\PropertyName1=MechanicalModeling|Material",
-             "PropDialog\PropertyOption1=MATERIAL")
-        Dim Shown As String = Nothing
-        OnDialog = Sub(d)
-                       Shown = String.Join(",", CType(d.InnerTableLayout.GetControlFromPosition(1, 0), ComboBox).Items.Cast(Of Object))
-                       d.BtnCancel.PerformClick()
-                   End Sub
-        Dim Part = Open("shaft.par", PartXml("0.001"))
-        App.GetMaterialTable().ApplyMaterial(Part, "Steel")
-        App.GetMaterialTable().ApplyMaterial(Part, "Aluminium")
-        Part.Save()
-        Assert.AreEqual("-- Recently used --,Aluminium,Steel", Shown)
     End Sub
 
     <Test> Public Sub TheDialogWithDefaultWidthsFitsTheScreen()
