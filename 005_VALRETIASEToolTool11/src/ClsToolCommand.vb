@@ -206,7 +206,6 @@ Partial Friend Class ClsToolCommand
     End Sub
 
     Private Sub Cmd_KeyPress(ByRef KeyAscii As Short)
-        MessageBox.Show("objCmd_KeyPress")
         _TCommandInfo.ToolSteps.DoStepKeyPress(KeyAscii)
     End Sub
     '
