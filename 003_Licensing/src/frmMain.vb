@@ -122,7 +122,7 @@ Public Class frmMain
         m_WaitForUserChanges = True
     End Sub
 
-    Private Sub Preferences_FormClosing(sender As Object, e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub FrmMain_FormClosing(sender As Object, e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         Dim MyConfig As ToolPrivateProperties = ProgOptions.PrivateConfig
         MyConfig.MainFormTop = Me.Top
         MyConfig.MainFormLeft = Me.Left
@@ -422,15 +422,15 @@ Public Class frmMain
             Do
                 Dim LangEntry As String = MyNLS.GetNLString("MainForm.Language" & MyLangIndex.ToString, NLSErr)
                 If NLSErr = 0 Then
-                    Dim nEntry() As String = LangEntry.Split(":"c)
-                    If nEntry.Length = 2 Then
-                        Dim tM As New ToolStripMenuItem
-                        With tM
-                            .Text = nEntry(0)
-                            .Tag = nEntry(1)
-                            .Checked = (nEntry(1) = MyNLS.Language)
-                            ToolStripMenuItem1.DropDownItems.Add(tM)
-                            AddHandler tM.Click, AddressOf ToolStripLang_Click
+                    Dim EntryParts() As String = LangEntry.Split(":"c)
+                    If EntryParts.Length = 2 Then
+                        Dim LangItem As New ToolStripMenuItem
+                        With LangItem
+                            .Text = EntryParts(0)
+                            .Tag = EntryParts(1)
+                            .Checked = (EntryParts(1) = MyNLS.Language)
+                            ToolStripMenuItem1.DropDownItems.Add(LangItem)
+                            AddHandler LangItem.Click, AddressOf ToolStripLang_Click
                         End With
                     End If
                 End If
