@@ -141,7 +141,6 @@ Public Class frmMain
     ''' saved height of 1200 becomes 990, and a saved Left of 3820 becomes 3790.
     ''' </summary>
     Private Function CorrectWindowPositions() As Boolean
-        Dim MyScreen As System.Windows.Forms.Screen = My.Computer.Screen
         Dim RectLeft As Integer = 0
         Dim RectRight As Integer = 1
         Dim RectTop As Integer = 0
@@ -199,7 +198,7 @@ Public Class frmMain
         Select Case OpenFileDialog.ShowDialog
             Case Windows.Forms.DialogResult.Cancel
             Case Windows.Forms.DialogResult.OK
-                txtInputFile.Text = OpenFileDialog.FileName.ToString
+                txtInputFile.Text = OpenFileDialog.FileName
                 OpenLicenseFile(OpenFileDialog.FileName.ToString)
                 btnSave.Focus()
                 ' The folder of the chosen file becomes the start folder for the next open and is
