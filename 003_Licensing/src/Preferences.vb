@@ -259,7 +259,6 @@ Friend NotInheritable Class Preferences
     Private Function CorrectWindowPositions() As Boolean
         'True: if something was changed
         Dim retval As Boolean
-        Dim AllScreens As System.Windows.Forms.Screen = My.Computer.Screen
         'Bestimmung der Bildschirme, die im kombinierten Fenster liegen
         Dim Links As Integer = 0
         Dim Rechts As Integer = 1
