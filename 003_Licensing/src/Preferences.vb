@@ -32,7 +32,7 @@ Friend NotInheritable Class Preferences
     ''' is shown.
     ''' </summary>
     Friend Sub InitForm()
-        InitForm1()
+        InitFormAndOptions()
     End Sub
 
     Private Sub Form_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
@@ -63,8 +63,8 @@ Friend NotInheritable Class Preferences
 
     Private Sub BtnSave_Click(sender As System.Object, e As System.EventArgs) Handles BtnSave.Click
         Dim SaveIt As MsgBoxResult
-        Dim MsgID As Integer
-        SaveIt = MsgBox(MsgNLS.GetNLString("Preferences.PrefSaveWarning", MsgID), MsgBoxStyle.YesNo Or MsgBoxStyle.Question)
+        Dim NLSErr As Integer
+        SaveIt = MsgBox(MsgNLS.GetNLString("Preferences.PrefSaveWarning", NLSErr), MsgBoxStyle.YesNo Or MsgBoxStyle.Question)
         If SaveIt = MsgBoxResult.Yes Then
             ' A failed save shows the message and leaves the dialog open.
             Try
@@ -92,15 +92,15 @@ Friend NotInheritable Class Preferences
     End Sub
 
 
-    Private Sub InitForm1()
+    Private Sub InitFormAndOptions()
 
-        Dim MsgID As Integer
+        Dim NLSErr As Integer
         Dim GlobSettingsFound As Boolean
         Dim DefaultSettingsFound As Boolean
 
         'Controlnames aus NLS
-        BtnSave.Text = MsgNLS.GetNLString("Preferences.ButtonSave", MsgID)
-        BntAbort.Text = MsgNLS.GetNLString("Preferences.ButtonAbort", MsgID)
+        BtnSave.Text = MsgNLS.GetNLString("Preferences.ButtonSave", NLSErr)
+        BntAbort.Text = MsgNLS.GetNLString("Preferences.ButtonAbort", NLSErr)
         ' The Save button stays off until edit mode is confirmed below.
         BtnSave.Enabled = False
 
@@ -108,7 +108,7 @@ Friend NotInheritable Class Preferences
         Dim SetErrString As String
 
         Dim tool As SEAddinToolInfo = Tools.Item(ToolIndex)
-        Me.Text = MsgNLS.GetNLString("Preferences.PrefTitle", MsgID, ToolName)
+        Me.Text = MsgNLS.GetNLString("Preferences.PrefTitle", NLSErr, ToolName)
         'The path set by AddinsManager
         LblPrefPath.Text = tool.Item(Tools.GlobalPreferencesPath)
         'Can we find a setting in the Usersettings (=EditMode)?
@@ -124,7 +124,7 @@ Friend NotInheritable Class Preferences
         If GlobSettingsFound And Tools.GlobalPreferencesPath <> Tools.DefaultGlobalPreferencesPath Then
             EditMode = True
             BtnSave.Enabled = True
-            LblStatus.Text = MsgNLS.GetNLString("Preferences.PrefFound", MsgID, tool.ToolGlobalPrefsFile)
+            LblStatus.Text = MsgNLS.GetNLString("Preferences.PrefFound", NLSErr, tool.ToolGlobalPrefsFile)
             _ToolOptions.PrivatePath = Tools.GlobalPreferencesPath
         Else
             'Policy Modus. Keine Eingaben möglich bzw. nicht vorgesehen
@@ -132,13 +132,13 @@ Friend NotInheritable Class Preferences
             BtnSave.Enabled = False
             If DefaultSettingsFound Then
                 'Globale Usersettings nicht gefunden: Default wird angezeigt!
-                LblStatus.Text = MsgNLS.GetNLString("Preferences.PrefNotFound", MsgID, tool.ToolGlobalPrefsFile)
+                LblStatus.Text = MsgNLS.GetNLString("Preferences.PrefNotFound", NLSErr, tool.ToolGlobalPrefsFile)
                 LblPrefPath.Text = Tools.DefaultGlobalPreferencesPath
                 ' The defaults file is the tool's preferences file found in the default folder.
                 _ToolOptions.GlobalFileName = tool.Item(Tools.DefaultGlobalPreferencesPath)
             Else
                 'Kein Default-Pref-File -> Fehler
-                MsgBox(MsgNLS.GetNLString("Preferences.PrefDefaultNotFound", MsgID, Tools.DefaultGlobalPreferencesPath & "\" & tool.ToolGlobalPrefsFile), MsgBoxStyle.Exclamation)
+                MsgBox(MsgNLS.GetNLString("Preferences.PrefDefaultNotFound", NLSErr, Tools.DefaultGlobalPreferencesPath & "\" & tool.ToolGlobalPrefsFile), MsgBoxStyle.Exclamation)
             End If
         End If
 
@@ -184,16 +184,16 @@ Friend NotInheritable Class Preferences
 
         If _IsInitialized Then
             'Check the version
-            Dim tmpstr As String = ""
+            Dim VersionErrors As String = ""
             For i As Integer = 0 To tool.ToolGlobalPrefTypes.Count - 1
-                Dim obj As Object
+                Dim LoadedOptions As Object
                 Dim CodeVersion As Integer
                 Dim FileVersion As Integer
 
                 If EditMode Then
-                    obj = _ToolOptions.GetPrivateOptionByType(tool.ToolGlobalPrefTypes(i))
+                    LoadedOptions = _ToolOptions.GetPrivateOptionByType(tool.ToolGlobalPrefTypes(i))
                 Else
-                    obj = _ToolOptions.GetGlobalOptionByType(tool.ToolGlobalPrefTypes(i))
+                    LoadedOptions = _ToolOptions.GetGlobalOptionByType(tool.ToolGlobalPrefTypes(i))
                 End If
 
                 'Check if the Prefversion changed(reale code-version)
@@ -202,45 +202,45 @@ Friend NotInheritable Class Preferences
                     ' passes. If a conversion fails, the value is 0 on the first pass and the
                     ' previous type's value after that. A type without these members is caught
                     ' here without any message.
-                    CodeVersion = CInt(obj.ToolPrefsVersion)
+                    CodeVersion = CInt(LoadedOptions.ToolPrefsVersion)
                 Catch ex As Exception
                 End Try
                 'Check if the Prefversion changed(version in Userconfig files)
                 Try
-                    FileVersion = CInt(obj.FilePrefsVersion)
+                    FileVersion = CInt(LoadedOptions.FilePrefsVersion)
                 Catch ex As Exception
                 End Try
 
                 ' All mismatches are gathered into one message. Any mismatch leaves IsInitialized
                 ' False even though the file was read.
                 If FileVersion <> CodeVersion Then
-                    tmpstr &= MsgNLS.GetNLString("Preferences.PrefWrongVersionInfo", MsgID, CodeVersion, FileVersion)
+                    VersionErrors &= MsgNLS.GetNLString("Preferences.PrefWrongVersionInfo", NLSErr, CodeVersion, FileVersion)
                 End If
             Next
-            If String.IsNullOrEmpty(tmpstr) Then
+            If String.IsNullOrEmpty(VersionErrors) Then
                 _IsInitialized = True
             Else
                 _IsInitialized = False
-                tmpstr = MsgNLS.GetNLString("Preferences.PrefWrongVersion", MsgID, If(EditMode, _ToolOptions.PrivateFileName, _ToolOptions.GlobalFileName)) & vbCrLf & tmpstr
-                MsgBox(tmpstr, MsgBoxStyle.Exclamation)
+                VersionErrors = MsgNLS.GetNLString("Preferences.PrefWrongVersion", NLSErr, If(EditMode, _ToolOptions.PrivateFileName, _ToolOptions.GlobalFileName)) & vbCrLf & VersionErrors
+                MsgBox(VersionErrors, MsgBoxStyle.Exclamation)
             End If
         Else
             ' Nothing is reported here when neither file was found, because that case was already
             ' reported above.
             If GlobSettingsFound Or DefaultSettingsFound Then
                 'Fehler beim Lesen des Prefs-Files
-                MsgBox(MsgNLS.GetNLString("Preferences.PrefReadError", MsgID, LblPrefPath.Text, SetErrString), MsgBoxStyle.Exclamation)
+                MsgBox(MsgNLS.GetNLString("Preferences.PrefReadError", NLSErr, LblPrefPath.Text, SetErrString), MsgBoxStyle.Exclamation)
             End If
         End If
     End Sub
 
     Private Sub PropValueChanged(ByVal s As System.Object, ByVal e As System.Windows.Forms.PropertyValueChangedEventArgs)
-        Dim selt As System.Windows.Forms.PropertyGrid = DirectCast(s, System.Windows.Forms.PropertyGrid)
+        Dim PrefGrid As System.Windows.Forms.PropertyGrid = DirectCast(s, System.Windows.Forms.PropertyGrid)
         'Do not allow the user to modify the Filepref value in the property-grid
         'Instead - write the value which we stored in the prefsclass
         If e.ChangedItem.Label = "FilePrefsVersion" Then
             Try
-                selt.ActiveControl.Text = CType(selt.SelectedObject.ToolPrefsVersion, String)
+                PrefGrid.ActiveControl.Text = CType(PrefGrid.SelectedObject.ToolPrefsVersion, String)
             Catch ex As Exception
 
             End Try
