@@ -439,18 +439,18 @@ Friend Sub LoadPBUSETools(ByVal SEAppl As SolidEdgeFramework_VALRETIA.Applicatio
     ' Groups, Icons, CommandStyles, StatusBarTexts and ToolTipTexts are read by command
     ' position, so each must have at least as many entries as Commands. Disabled tools add only
     ' their key.
-    For Index1 As Integer = 0 To _SEAddinTools.Count - 1
+    For ToolPos As Integer = 0 To _SEAddinTools.Count - 1
 
-      With _SEAddinTools.Values(Index1)
+      With _SEAddinTools.Values(ToolPos)
         tsb.Append(.ToolKey)
         If .Enabled Then
-          For Index2 As Integer = 0 To .Commands.Count - 1
-            tsb.Append(.Commands(Index2))
-            tsb.Append(.Groups(Index2))
-            tsb.Append(.Icons(Index2))
-            tsb.Append(.CommandStyles(Index2).ToString)
-            tsb.Append(.StatusBarTexts(Index2).ToString)
-            tsb.Append(.ToolTipTexts(Index2).ToString)
+          For CmdPos As Integer = 0 To .Commands.Count - 1
+            tsb.Append(.Commands(CmdPos))
+            tsb.Append(.Groups(CmdPos))
+            tsb.Append(.Icons(CmdPos))
+            tsb.Append(.CommandStyles(CmdPos).ToString)
+            tsb.Append(.StatusBarTexts(CmdPos).ToString)
+            tsb.Append(.ToolTipTexts(CmdPos).ToString)
           Next
         End If
       End With
@@ -807,7 +807,7 @@ Friend Sub LoadPBUSETools(ByVal SEAppl As SolidEdgeFramework_VALRETIA.Applicatio
     Dim MyVALRETIATool As SEAddinToolInfo
     ' Auto-numbered tools (ToolIndex 0) get keys from 100 upwards. The first becomes 100 and the
     ' hundredth 199. Any further one is skipped by the check below 200, with no error text.
-    Dim ToolIndex As Integer = 99
+    Dim FreeToolKey As Integer = 99
     Dim ToolNameExists As Boolean
     Dim myErrors As String = ""
 
@@ -846,10 +846,10 @@ Friend Sub LoadPBUSETools(ByVal SEAppl As SolidEdgeFramework_VALRETIA.Applicatio
                                             "file: " & CurrentPath &
                                             "(" & _SEAddinToolNames(MyVALRETIATool.ToolShortName).AsmName & ")"
               Else
-                ToolIndex = ToolIndex + 1
-                If ToolIndex < 200 Then
-                  MyVALRETIATool.ToolKeyIndex = ToolIndex
-                  _SEAddinTools.Add(ToolIndex, MyVALRETIATool)
+                FreeToolKey = FreeToolKey + 1
+                If FreeToolKey < 200 Then
+                  MyVALRETIATool.ToolKeyIndex = FreeToolKey
+                  _SEAddinTools.Add(FreeToolKey, MyVALRETIATool)
                 End If
 
               End If
