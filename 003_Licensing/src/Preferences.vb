@@ -110,11 +110,11 @@ Friend NotInheritable Class Preferences
         Dim tool As SEAddinToolInfo = Tools.Item(ToolIndex)
         Me.Text = MsgNLS.GetNLString("Preferences.PrefTitle", NLSErr, ToolName)
         'The path set by AddinsManager
-        LblPrefPath.Text = tool.Item(Tools.GlobalPreferencesPath)
+        LblPrefPath.Text = tool.GlobalPrefsFileIn(Tools.GlobalPreferencesPath)
         'Can we find a setting in the Usersettings (=EditMode)?
         GlobSettingsFound = LblPrefPath.Text <> ""
         'Do we have a found a default setting?
-        DefaultSettingsFound = tool.Item(Tools.DefaultGlobalPreferencesPath) <> ""
+        DefaultSettingsFound = tool.GlobalPrefsFileIn(Tools.DefaultGlobalPreferencesPath) <> ""
         'Initialise the Programoptions class for our tool (user.config)
         _ToolOptions = New VALRETIA.Framework.Config.ProgramOptions(tool.ToolShortName)
         _ToolOptions.GlobalOptType = Global.VALRETIA.Framework.Config.ProgramOptions.OptTypeGlobal.NoOpt
@@ -135,7 +135,7 @@ Friend NotInheritable Class Preferences
                 LblStatus.Text = MsgNLS.GetNLString("Preferences.PrefNotFound", NLSErr, tool.ToolGlobalPrefsFile)
                 LblPrefPath.Text = Tools.DefaultGlobalPreferencesPath
                 ' The defaults file is the tool's preferences file found in the default folder.
-                _ToolOptions.GlobalFileName = tool.Item(Tools.DefaultGlobalPreferencesPath)
+                _ToolOptions.GlobalFileName = tool.GlobalPrefsFileIn(Tools.DefaultGlobalPreferencesPath)
             Else
                 'Kein Default-Pref-File -> Fehler
                 MsgBox(MsgNLS.GetNLString("Preferences.PrefDefaultNotFound", NLSErr, Tools.DefaultGlobalPreferencesPath & "\" & tool.ToolGlobalPrefsFile), MsgBoxStyle.Exclamation)

@@ -128,7 +128,7 @@ Friend Class SEAddinToolInfo
             ToolSEVersion = _ToolInfo.GetToolSEVersion
         Catch ex As Exception
         End Try
-        AddPrefTypesOfFile(Types, Item(DefaultPrefsPath))
+        AddPrefTypesOfFile(Types, GlobalPrefsFileIn(DefaultPrefsPath))
         ToolKeyIndex = ToolIndex
         ' Tools with an index need a licence, auto-numbered tools (index 0) are free.
         NeedsLicense = ToolIndex <> 0
@@ -235,7 +235,7 @@ Friend Class SEAddinToolInfo
     End Sub
 
     ''' <summary>Full name of the tool's global preferences file in Folder, or "" if it is not there.</summary>
-    Public Function Item(ByVal Folder As String) As String
+    Public Function GlobalPrefsFileIn(ByVal Folder As String) As String
         If String.IsNullOrEmpty(Folder) Then Return ""
         Dim FileName As String = IO.Path.Combine(Folder, ToolGlobalPrefsFile)
         Return If(IO.File.Exists(FileName), FileName, "")
