@@ -33,7 +33,7 @@ Friend Class SEAddinTools
   ''' <summary>Path the General support files eg. Global preferences, License file etc.)</summary>
   ''' <remarks>Default is the parent path off the ToolPath, 
   ''' in witch the General files are</remarks>
-  Private _GlobalPrefsPathDefault As Object = ""
+  Private _GlobalPrefsPathDefault As String = ""
   ''' <summary>Path the General support files eg. Global preferences, License file etc.)</summary>
   ''' <remarks>Is the saved/user path or if not set = "" returns the DefaultPath
   ''' if this is not read/writable then the Tools local application env is used--
@@ -570,7 +570,7 @@ Friend Sub LoadPBUSETools(ByVal SEAppl As SolidEdgeFramework_VALRETIA.Applicatio
 
 
   End Sub
-  Private Function GetGlobalPath(ByVal SEVersion As Integer, ByVal DefaultPath As String) As Object
+  Private Function GetGlobalPath(ByVal SEVersion As Integer, ByVal DefaultPath As String) As String
     Dim ReturnPath As String = ""
     Dim registryKeySEv As String
     registryKeySEv = SEAddinToolInfo.ToolsRegistryPath(False, _SEVersion)
