@@ -122,7 +122,7 @@ Public Class frmMain
         m_WaitForUserChanges = True
     End Sub
 
-    Private Sub Preferences_FormClosing(sender As Object, e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub FrmMain_FormClosing(sender As Object, e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         Dim MyConfig As ToolPrivateProperties = ProgOptions.PrivateConfig
         MyConfig.MainFormTop = Me.Top
         MyConfig.MainFormLeft = Me.Left
@@ -141,7 +141,6 @@ Public Class frmMain
     ''' saved height of 1200 becomes 990, and a saved Left of 3820 becomes 3790.
     ''' </summary>
     Private Function CorrectWindowPositions() As Boolean
-        Dim MyScreen As System.Windows.Forms.Screen = My.Computer.Screen
         Dim RectLeft As Integer = 0
         Dim RectRight As Integer = 1
         Dim RectTop As Integer = 0
@@ -199,7 +198,7 @@ Public Class frmMain
         Select Case OpenFileDialog.ShowDialog
             Case Windows.Forms.DialogResult.Cancel
             Case Windows.Forms.DialogResult.OK
-                txtInputFile.Text = OpenFileDialog.FileName.ToString
+                txtInputFile.Text = OpenFileDialog.FileName
                 OpenLicenseFile(OpenFileDialog.FileName.ToString)
                 btnSave.Focus()
                 ' The folder of the chosen file becomes the start folder for the next open and is
@@ -422,15 +421,15 @@ Public Class frmMain
             Do
                 Dim LangEntry As String = MyNLS.GetNLString("MainForm.Language" & MyLangIndex.ToString, NLSErr)
                 If NLSErr = 0 Then
-                    Dim nEntry() As String = LangEntry.Split(":"c)
-                    If nEntry.Length = 2 Then
-                        Dim tM As New ToolStripMenuItem
-                        With tM
-                            .Text = nEntry(0)
-                            .Tag = nEntry(1)
-                            .Checked = (nEntry(1) = MyNLS.Language)
-                            ToolStripMenuItem1.DropDownItems.Add(tM)
-                            AddHandler tM.Click, AddressOf ToolStripLang_Click
+                    Dim EntryParts() As String = LangEntry.Split(":"c)
+                    If EntryParts.Length = 2 Then
+                        Dim LangItem As New ToolStripMenuItem
+                        With LangItem
+                            .Text = EntryParts(0)
+                            .Tag = EntryParts(1)
+                            .Checked = (EntryParts(1) = MyNLS.Language)
+                            ToolStripMenuItem1.DropDownItems.Add(LangItem)
+                            AddHandler LangItem.Click, AddressOf ToolStripLang_Click
                         End With
                     End If
                 End If
