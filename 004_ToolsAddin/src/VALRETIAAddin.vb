@@ -168,9 +168,9 @@ Imports log4net
     Private Sub LoadEmbeddedConfig(ByVal assemblyNamespace As String, ByVal configFileName As String, ByVal asm As System.Reflection.Assembly)
         ' The resource name is the namespace, a dot, then the file name. Renaming either breaks
         ' the lookup.
-        Dim s As System.IO.Stream = asm.GetManifestResourceStream(Convert.ToString(assemblyNamespace + System.Convert.ToString(".")) & configFileName)
-        log4net.Config.XmlConfigurator.Configure(s)
-        s.Close()
+        Dim configStream As System.IO.Stream = asm.GetManifestResourceStream(assemblyNamespace & "." & configFileName)
+        log4net.Config.XmlConfigurator.Configure(configStream)
+        configStream.Close()
     End Sub
 #End Region
 #Region "Register and Unregister"
@@ -190,7 +190,7 @@ Imports log4net
         Try
             Dim helpFilePath As String
             Dim i As Integer
-            Dim HKLMInfoKey As Microsoft.Win32.RegistryKey = Nothing
+            Dim regHelp As Microsoft.Win32.RegistryKey = Nothing
             regKey = Microsoft.Win32.Registry.ClassesRoot.CreateSubKey("CLSID\{" & t.GUID.ToString() & "}")
             regKey.SetValue("AutoConnect", 1)
             If t.Assembly.IsDefined(GetType(System.Reflection.AssemblyTitleAttribute), True) Then
@@ -223,11 +223,11 @@ Imports log4net
             helpFilePath = GetReleaseNotesHelp(IO.Path.Combine(IO.Path.GetDirectoryName(t.Assembly.Location), "Docs"))
             Console.WriteLine(helpFilePath)
             If helpFilePath <> "" Then
-                HKLMInfoKey = Nothing
-                HKLMInfoKey = regKey.CreateSubKey("Help")
-                HKLMInfoKey.SetValue("409", helpFilePath)
-                HKLMInfoKey.SetValue("407", helpFilePath)
-                HKLMInfoKey.Close()
+                regHelp = Nothing
+                regHelp = regKey.CreateSubKey("Help")
+                regHelp.SetValue("409", helpFilePath)
+                regHelp.SetValue("407", helpFilePath)
+                regHelp.Close()
             End If
 
         Catch ex As Exception
