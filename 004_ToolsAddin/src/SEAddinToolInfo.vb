@@ -386,17 +386,17 @@ Partial Friend Class SEAddinToolInfo
     '
     Public Shared Function GetLanguage(ByRef LangFound As String) As String
         '
-        Dim UserName As String
-        Dim StrGlobal As String
-        Dim StrSEdefault As String
+        Dim OsCulture As String
+        Dim UserCulture As String
+        Dim InstallCulture As String
         Dim RegistryKey As String
-        Dim SEDefaultLanguage As SEInstallData
+        Dim InstallData As SEInstallData
         '
         ' Get language from registry/SE install data
         '
-        UserName = ""
-        StrGlobal = ""
-        StrSEdefault = ""
+        OsCulture = ""
+        UserCulture = ""
+        InstallCulture = ""
         GetLanguage = ""
         LangFound = ""
 
@@ -404,39 +404,39 @@ Partial Friend Class SEAddinToolInfo
         ' Order of preference is this user value, then the Solid Edge install language, then the
         ' OS UI culture.
         Try
-            StrGlobal = Registry.GetValue(RegistryKey, REG_VAL_STD_CULTURE, "").ToString
+            UserCulture = Registry.GetValue(RegistryKey, REG_VAL_STD_CULTURE, "").ToString
         Catch ex As Exception
         End Try
 
-        UserName = Globalization.CultureInfo.CurrentUICulture.Name
+        OsCulture = Globalization.CultureInfo.CurrentUICulture.Name
         ' Diagnostic text only, for example "OS: de-DE, HKEY_CURRENT_USER: , SE: en-US".
-        LangFound = "OS: " & UserName & ", HKEY_CURRENT_USER: " & StrGlobal
+        LangFound = "OS: " & OsCulture & ", HKEY_CURRENT_USER: " & UserCulture
 
-        If StrGlobal = "" Then
-            SEDefaultLanguage = New SEInstallDataClass
+        If UserCulture = "" Then
+            InstallData = New SEInstallDataClass
             ' The install-data language ID is used as a culture identifier to get the culture
             ' name.
-            StrSEdefault = Globalization.CultureInfo.GetCultureInfo(SEDefaultLanguage.GetLanguageID).Name
-            LangFound = LangFound & ", SE: " & StrSEdefault
+            InstallCulture = Globalization.CultureInfo.GetCultureInfo(InstallData.GetLanguageID).Name
+            LangFound = LangFound & ", SE: " & InstallCulture
 
             ' Releases the COM object now rather than waiting for garbage collection.
-            If Not SEDefaultLanguage Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(SEDefaultLanguage) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(SEDefaultLanguage)
+            If Not InstallData Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(InstallData) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(InstallData)
         End If
 
         ' Reached only when the install-data culture name is empty. The OS UI culture is stored so
         ' the next call finds it.
-        If StrGlobal = "" And StrSEdefault = "" Then
-            GetLanguage = UserName
-            Registry.SetValue(RegistryKey, REG_VAL_STD_CULTURE, UserName)
-            StrGlobal = UserName
+        If UserCulture = "" And InstallCulture = "" Then
+            GetLanguage = OsCulture
+            Registry.SetValue(RegistryKey, REG_VAL_STD_CULTURE, OsCulture)
+            UserCulture = OsCulture
         End If
 
         ' These registry writes are outside a Try, so a failed write reaches the caller.
-        If StrGlobal = "" And StrSEdefault <> "" Then
-            Registry.SetValue(RegistryKey, REG_VAL_STD_CULTURE, StrSEdefault)
-            GetLanguage = StrSEdefault
+        If UserCulture = "" And InstallCulture <> "" Then
+            Registry.SetValue(RegistryKey, REG_VAL_STD_CULTURE, InstallCulture)
+            GetLanguage = InstallCulture
         Else
-            GetLanguage = StrGlobal
+            GetLanguage = UserCulture
         End If
 
     End Function
@@ -445,7 +445,6 @@ Partial Friend Class SEAddinToolInfo
     '
     Public Shared Sub SetLanguage(ByVal NewLang As String)
         '
-        Dim SEDefaultLanguage As SEInstallData
         Dim RegistryKey As String
         '
         ' Set language for SE Tools in the registry
