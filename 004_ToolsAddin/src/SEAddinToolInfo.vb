@@ -487,28 +487,28 @@ Partial Friend Class SEAddinToolInfo
 
 
     'Version 10
-    Private Sub GetToolCommandV10(ByVal _Tool As Object, ByVal c As Object)
+    Private Sub GetToolCommandV10(ByVal ToolObject As Object, ByVal CommandIndex As Object)
 
         Dim CommandTip As String = ""
 
         Try
             ' If the tool does not implement this interface, the cast throws. The outer Catch then
             ' appends placeholders to keep the lists aligned.
-            Dim Tool As VALRETIATool.VALRETIAToolInterfaces.IPBUTool = _Tool
+            Dim Tool As VALRETIATool.VALRETIAToolInterfaces.IPBUTool = ToolObject
             Dim CommandStyle As Integer
 
-            Dim CurrentCommand As String
+            Dim CommandValue As String
 
             Try
-                CurrentCommand = Tool.GetCommandGroup(c)
+                CommandValue = Tool.GetCommandGroup(CommandIndex)
             Catch exception As System.Exception
-                CurrentCommand = "?"
+                CommandValue = "?"
             End Try
 
-            _Groups.Add(IIf(CurrentCommand Is Nothing, "?", CurrentCommand))
+            _Groups.Add(IIf(CommandValue Is Nothing, "?", CommandValue))
 
             Try
-                CommandTip = Tool.GetCommandText(c)
+                CommandTip = Tool.GetCommandText(CommandIndex)
             Catch exception As System.Exception
                 CommandTip = "?"
             End Try
@@ -520,15 +520,15 @@ Partial Friend Class SEAddinToolInfo
             _Commands.Add(CommandTip)
 
             Try
-                CurrentCommand = Tool.GetCommandIconFile(c)
+                CommandValue = Tool.GetCommandIconFile(CommandIndex)
             Catch exception As System.Exception
-                CurrentCommand = ""
+                CommandValue = ""
             End Try
 
-            _Icons.Add(IIf(CurrentCommand Is Nothing, "", CurrentCommand))
+            _Icons.Add(IIf(CommandValue Is Nothing, "", CommandValue))
 
             Try
-                CommandStyle = Tool.GetCommandStyle(c)
+                CommandStyle = Tool.GetCommandStyle(CommandIndex)
             Catch exception As System.Exception
                 CommandStyle = 5
             End Try
@@ -536,17 +536,17 @@ Partial Friend Class SEAddinToolInfo
             _CommandStyles.Add(CommandStyle)
 
             Try
-                CurrentCommand = Tool.GetCommandDescription(c)
+                CommandValue = Tool.GetCommandDescription(CommandIndex)
             Catch exception As System.Exception
-                CurrentCommand = "Error"
+                CommandValue = "Error"
             End Try
 
-            _StatusBarTexts.Add(IIf(CurrentCommand Is Nothing, "?", CurrentCommand))
+            _StatusBarTexts.Add(IIf(CommandValue Is Nothing, "?", CommandValue))
 
             _ToolTipTexts.Add(CommandTip)
 
             ' Help contexts are the command index plus one, so command 0 gets context 1.
-            _HelpContexts.Add(c + 1)
+            _HelpContexts.Add(CommandIndex + 1)
 
         Catch exception As System.Exception
             ' Same placeholder values as the per-call fallbacks. The tooltip names the failing
@@ -555,7 +555,7 @@ Partial Friend Class SEAddinToolInfo
             _Commands.Add("?")
             _Icons.Add("")
             _CommandStyles.Add(5)
-            _ToolTipTexts.Add("Error cannot read Command " & c.ToString)
+            _ToolTipTexts.Add("Error cannot read Command " & CommandIndex.ToString)
             _StatusBarTexts.Add("?")
             _HelpContexts.Add(1)
 
@@ -567,7 +567,7 @@ Partial Friend Class SEAddinToolInfo
     ' Version 11
 
 
-    Private Sub GetToolCommandV11(ByVal Tool As Object, ByVal c As Short)
+    Private Sub GetToolCommandV11(ByVal Tool As Object, ByVal CommandIndex As Short)
 
         Try
             ' Casts the field _Tool. The caller passes that same object as Tool.
@@ -575,34 +575,34 @@ Partial Friend Class SEAddinToolInfo
 
             Dim CommandStyle As Integer
 
-            Dim CurrentCommand As String
+            Dim CommandValue As String
 
             Try
-                CurrentCommand = CurrentTool.GetCommandGroup(c)
+                CommandValue = CurrentTool.GetCommandGroup(CommandIndex)
             Catch exception As System.Exception
-                CurrentCommand = "?"
+                CommandValue = "?"
             End Try
 
-            _Groups.Add(IIf(CurrentCommand Is Nothing, "?", CurrentCommand))
+            _Groups.Add(IIf(CommandValue Is Nothing, "?", CommandValue))
 
             Try
-                CurrentCommand = CurrentTool.GetCommandText(c)
+                CommandValue = CurrentTool.GetCommandText(CommandIndex)
             Catch exception As System.Exception
-                CurrentCommand = "?"
+                CommandValue = "?"
             End Try
 
-            _Commands.Add(IIf(CurrentCommand Is Nothing, "?", CurrentCommand))
+            _Commands.Add(IIf(CommandValue Is Nothing, "?", CommandValue))
 
             Try
-                CurrentCommand = CurrentTool.GetCommandIconFile(c)
+                CommandValue = CurrentTool.GetCommandIconFile(CommandIndex)
             Catch exception As System.Exception
-                CurrentCommand = ""
+                CommandValue = ""
             End Try
 
-            _Icons.Add(IIf(CurrentCommand Is Nothing, "", CurrentCommand))
+            _Icons.Add(IIf(CommandValue Is Nothing, "", CommandValue))
 
             Try
-                CommandStyle = CurrentTool.GetCommandStyle(c)
+                CommandStyle = CurrentTool.GetCommandStyle(CommandIndex)
             Catch exception As System.Exception
                 CommandStyle = 5
             End Try
@@ -610,26 +610,26 @@ Partial Friend Class SEAddinToolInfo
             _CommandStyles.Add(CommandStyle)
 
             Try
-                CurrentCommand = CurrentTool.GetCommandDescription(c)
+                CommandValue = CurrentTool.GetCommandDescription(CommandIndex)
             Catch exception As System.Exception
-                CurrentCommand = "Error"
+                CommandValue = "Error"
             End Try
 
             ' In version 11 the tooltip comes from the description, and the status bar text has
             ' its own call.
-            _ToolTipTexts.Add(IIf(CurrentCommand Is Nothing, "?", CurrentCommand))
+            _ToolTipTexts.Add(IIf(CommandValue Is Nothing, "?", CommandValue))
 
             Try
-                CurrentCommand = CurrentTool.GetCommandStatusBar(c)
+                CommandValue = CurrentTool.GetCommandStatusBar(CommandIndex)
             Catch exception As System.Exception
-                CurrentCommand = "Error"
+                CommandValue = "Error"
             End Try
 
-            _StatusBarTexts.Add(IIf(CurrentCommand Is Nothing, "?", CurrentCommand))
+            _StatusBarTexts.Add(IIf(CommandValue Is Nothing, "?", CommandValue))
 
             Try
                 ' The help context comes from the tool here, with 1 as the fallback.
-                CommandStyle = CurrentTool.GetHelpContext(c)
+                CommandStyle = CurrentTool.GetHelpContext(CommandIndex)
             Catch exception As System.Exception
                 CommandStyle = 1
             End Try
@@ -642,7 +642,7 @@ Partial Friend Class SEAddinToolInfo
             _Commands.Add("?")
             _Icons.Add("")
             _CommandStyles.Add(5)
-            _ToolTipTexts.Add("Error cannot read Command " & c.ToString)
+            _ToolTipTexts.Add("Error cannot read Command " & CommandIndex.ToString)
             _StatusBarTexts.Add("?")
             _HelpContexts.Add(1)
 
