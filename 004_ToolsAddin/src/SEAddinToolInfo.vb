@@ -465,7 +465,6 @@ Partial Friend Class SEAddinToolInfo
         '
         Dim RegistryKey As String
         Dim ReadTestRegistryValue As String = "0"
-        Dim TestMode As Boolean = False
 
         RegistryKey = "HKEY_CURRENT_USER\Software\VALRETIA\SE Tools"
         Try
@@ -476,9 +475,7 @@ Partial Friend Class SEAddinToolInfo
         End Try
 
         ' A missing key makes ToString throw. The Catch then leaves "0", so test mode is off.
-        TestMode = (ReadTestRegistryValue = "1")
-
-        Return TestMode
+        Return (ReadTestRegistryValue = "1")
     End Function
 
 #End Region
@@ -530,7 +527,7 @@ Partial Friend Class SEAddinToolInfo
             Try
                 CommandStyle = Tool.GetCommandStyle(CommandIndex)
             Catch exception As System.Exception
-                CommandStyle = 5
+                CommandStyle = SeButtonStyle.seButtonIconAndCaptionBelow
             End Try
 
             _CommandStyles.Add(CommandStyle)
@@ -554,7 +551,7 @@ Partial Friend Class SEAddinToolInfo
             _Groups.Add("?")
             _Commands.Add("?")
             _Icons.Add("")
-            _CommandStyles.Add(5)
+            _CommandStyles.Add(SeButtonStyle.seButtonIconAndCaptionBelow)
             _ToolTipTexts.Add("Error cannot read Command " & CommandIndex.ToString)
             _StatusBarTexts.Add("?")
             _HelpContexts.Add(1)
@@ -604,7 +601,7 @@ Partial Friend Class SEAddinToolInfo
             Try
                 CommandStyle = CurrentTool.GetCommandStyle(CommandIndex)
             Catch exception As System.Exception
-                CommandStyle = 5
+                CommandStyle = SeButtonStyle.seButtonIconAndCaptionBelow
             End Try
 
             _CommandStyles.Add(CommandStyle)
@@ -641,7 +638,7 @@ Partial Friend Class SEAddinToolInfo
             _Groups.Add("?")
             _Commands.Add("?")
             _Icons.Add("")
-            _CommandStyles.Add(5)
+            _CommandStyles.Add(SeButtonStyle.seButtonIconAndCaptionBelow)
             _ToolTipTexts.Add("Error cannot read Command " & CommandIndex.ToString)
             _StatusBarTexts.Add("?")
             _HelpContexts.Add(1)
