@@ -101,8 +101,7 @@ Friend Class SEAddinTools
         If TestMode Then
             ' The cast assumes the default log4net hierarchy repository. The Debug level stays set
             ' for the rest of the process.
-            Dim h As log4net.Repository.Hierarchy.Logger = CType(logger.Logger, log4net.Repository.Hierarchy.Logger)
-            h.Level = log4net.Core.Level.Debug
+            CType(logger.Logger, log4net.Repository.Hierarchy.Logger).Level = log4net.Core.Level.Debug
         End If
         ' Licences are read for _SEVersion, so SEVersion must be set before this call or they are
         ' read for version 0.
@@ -199,11 +198,11 @@ Friend Class SEAddinTools
     Private Function GetNlsWithDefault(NlsIn As NLS, NlsKey As String, DefaultText As String, PString As String) As String
         Dim ErrCode As Integer
         If NlsIn IsNot Nothing Then
-            Dim Res As String = NlsIn.GetNLString(NlsKey, ErrCode, PString)
+            Dim NlsText As String = NlsIn.GetNLString(NlsKey, ErrCode, PString)
             If ErrCode > 0 Then
                 Return NlsKey
             Else
-                Return Res
+                Return NlsText
             End If
         Else
             Return DefaultText
@@ -244,26 +243,26 @@ Friend Class SEAddinTools
     ''' at least Commands.Count items.
     ''' </summary>
     Friend Function GetToolsHashCode() As Integer
-        Dim HC As New System.Text.StringBuilder
-        HC.Append(_RibbonTabName)
+        Dim HashSource As New System.Text.StringBuilder
+        HashSource.Append(_RibbonTabName)
         For i As Integer = 0 To _SEAddinTools.Count - 1
             With _SEAddinTools.Values(i)
-                HC.Append(.ToolKey)
+                HashSource.Append(.ToolKey)
                 If .Enabled Then
                     For Pos As Integer = 0 To .Commands.Count - 1
-                        HC.Append(.Commands.Item(Pos))
-                        HC.Append(.Groups.Item(Pos))
-                        HC.Append(.Icons.Item(Pos))
-                        HC.Append(.CommandStyles.Item(Pos).ToString)
-                        HC.Append(.StatusBarTexts.Item(Pos).ToString)
-                        HC.Append(.ToolTipTexts.Item(Pos).ToString)
+                        HashSource.Append(.Commands.Item(Pos))
+                        HashSource.Append(.Groups.Item(Pos))
+                        HashSource.Append(.Icons.Item(Pos))
+                        HashSource.Append(.CommandStyles.Item(Pos).ToString)
+                        HashSource.Append(.StatusBarTexts.Item(Pos).ToString)
+                        HashSource.Append(.ToolTipTexts.Item(Pos).ToString)
                     Next Pos
                 End If
             End With
         Next i
         ' String.GetHashCode is not guaranteed to be the same across runtimes or platforms, so
         ' compare values only within one run.
-        Return HC.ToString.GetHashCode
+        Return HashSource.ToString.GetHashCode
     End Function
     ''' <summary>
     ''' Set all Tool license = Determine the status
