@@ -716,9 +716,9 @@ Friend Class SEAddinTools
                                    , ByRef AssName As String _
                                    , ByRef AssVersion As String)
         logger.Debug(System.Reflection.MethodBase.GetCurrentMethod().Name)
-        Dim Ass As System.Reflection.Assembly
+        Dim ToolAssembly As System.Reflection.Assembly
         Dim Types() As System.Type
-        Dim AssNm As AssemblyName
+        Dim ToolAssemblyName As AssemblyName
         ToolInfoObject = Nothing
         ToolObject = Nothing
 
@@ -726,35 +726,35 @@ Friend Class SEAddinTools
             ' LoadFrom keeps the assembly loaded in the application domain for the life of the
             ' process, even when it holds no tool. Every DLL that is not a managed assembly shows
             ' its own message box.
-            Ass = System.Reflection.Assembly.LoadFrom(thisFile)
+            ToolAssembly = System.Reflection.Assembly.LoadFrom(thisFile)
         Catch ex As Exception
             logger.Fatal("not a managed assembly: " & ex.Message)
             MsgBox(ex.Message)
             Exit Sub
         End Try
 
-        AssNm = Ass.GetName
+        ToolAssemblyName = ToolAssembly.GetName
         Try
             ' If the exported types cannot be read, the file is only logged and skipped, with no
             ' message box.
-            Types = Ass.GetExportedTypes
+            Types = ToolAssembly.GetExportedTypes
         Catch ex As Exception
             logger.Fatal(ex.Message)
             Exit Sub
         End Try
 
         For i As Integer = 0 To Types.Length - 1
-            Dim Tp As Type = Ass.GetType(Types(i).FullName)
+            Dim ExportedType As Type = ToolAssembly.GetType(Types(i).FullName)
             ' Types are matched by simple name in any namespace. If several match, the last
             ' created instance wins.
             If Types(i).Name = "VALRETIAToolInfo" Then
                 Try
 
-                    ToolInfoObject = Activator.CreateInstance(Tp)
+                    ToolInfoObject = Activator.CreateInstance(ExportedType)
                     ' AssName and AssVersion are set only when a ToolInfo instance is created.
                     ' Otherwise the caller's previous values stay.
-                    AssName = Ass.ManifestModule.Name
-                    AssVersion = Ass.FullName
+                    AssName = ToolAssembly.ManifestModule.Name
+                    AssVersion = ToolAssembly.FullName
 
                 Catch ex As Exception
                     logger.Error("Error loading ToolInfo:" & vbCrLf & thisFile _
@@ -764,7 +764,7 @@ Friend Class SEAddinTools
                 End Try
             ElseIf Types(i).Name = "VALRETIATool" Then
                 Try
-                    ToolObject = Activator.CreateInstance(Tp)
+                    ToolObject = Activator.CreateInstance(ExportedType)
 
                 Catch ex As Exception
                     logger.Error("Error loading Tool:" & vbCrLf & thisFile _
@@ -778,16 +778,16 @@ Friend Class SEAddinTools
         If ToolInfoObject Is Nothing Then
             logger.Debug(System.Reflection.MethodBase.GetCurrentMethod().Name _
                          & " (No VALRETIATool): " & Types.Length.ToString _
-                         & " types in " & Ass.FullName)
+                         & " types in " & ToolAssembly.FullName)
 
             ToolObject = Nothing
             Types = Nothing
-            AssNm = Nothing
-            Ass = Nothing
+            ToolAssemblyName = Nothing
+            ToolAssembly = Nothing
         Else
             logger.Debug(System.Reflection.MethodBase.GetCurrentMethod().Name _
                          & " (VALRETIATool): " & Types.Length.ToString _
-                         & " types in " & Ass.FullName)
+                         & " types in " & ToolAssembly.FullName)
         End If
     End Sub
 
