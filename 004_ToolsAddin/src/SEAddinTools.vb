@@ -419,13 +419,14 @@ Friend Class SEAddinTools
                 ToolShortName = ""
                 ToolKey = ""
                 ToolSEVersion = 0
-                Dim TToolInfo As Object = Nothing
+                Dim TypedTool As Object = Nothing
                 '---------------------------------------------------------------------------
                 '
                 ' Identify the correct interfaces based on the exacttype (else we do not know
                 ' the Tool object interface either...) 
-                ' Therefore, always start with ToolInfo, then assign that to the TToolInfo which
-                ' is later used to read the standard properties and methods (GetToolIndex, ToolKey etc). 
+                ' Therefore, always start with ToolInfo, which is later used to read the standard
+                ' properties and methods (GetToolIndex, ToolKey etc), then cast the Tool object to
+                ' the same interface version as TypedTool.
                 '---------------------------------------------------------------------------
                 If UseExactType Then
 
@@ -435,7 +436,7 @@ Friend Class SEAddinTools
                     If Not IPBUToolInfoCast Is Nothing Then
                         ExactType = 0
                         Try
-                            TToolInfo = CType(ToolObject, VALRETIAToolInterfaces.IPBUTool)
+                            TypedTool = CType(ToolObject, VALRETIAToolInterfaces.IPBUTool)
                             With CType(IPBUToolInfoCast, VALRETIAToolInterfaces.IPBUToolInfo)
                                 .SetLanguage(Culture)
                                 ToolShortName = .GetToolShortName
@@ -452,7 +453,7 @@ Friend Class SEAddinTools
                             ExactType = 1
 
                             Try
-                                TToolInfo = CType(ToolObject, VALRETIAToolInterfaces1.IPBUTool)
+                                TypedTool = CType(ToolObject, VALRETIAToolInterfaces1.IPBUTool)
                                 With CType(IPBUToolInfoCast, VALRETIAToolInterfaces1.IPBUToolInfo)
                                     .SetLanguage(Culture)
                                     ToolShortName = .GetToolShortName
@@ -472,7 +473,7 @@ Friend Class SEAddinTools
                     '
                     ' Use late binding, but in a try catch
                     ' This means that the correct methods will exist here. 
-                    ' The TToolInfo (which will become the Tool later) is the ToolInfoObject
+                    ' The ToolInfoObject is read itself; TypedTool (which will become the Tool later) stays Nothing;
                     ' the Idea is to dimension as object and late bind to those functions of 
                     ' the various versions functions
                     '---------------------------------------------------------------------------
@@ -541,7 +542,7 @@ Friend Class SEAddinTools
                                                  ToolIndex,
                                                  ExactType,
                                                  IPBUToolInfoCast,
-                                                 TToolInfo,
+                                                 TypedTool,
                                                  AssemblyName,
                                                  ToolVersionString,
                                                  ToolKey,
@@ -586,7 +587,7 @@ Friend Class SEAddinTools
                                                      ToolIndex,
                                                      ExactType,
                                                      IPBUToolInfoCast,
-                                                     TToolInfo,
+                                                     TypedTool,
                                                      AssemblyName,
                                                      ToolVersionString,
                                                      ToolKey,
@@ -615,7 +616,7 @@ Friend Class SEAddinTools
                                                              ToolIndex,
                                                              ExactType,
                                                              IPBUToolInfoCast,
-                                                             TToolInfo,
+                                                             TypedTool,
                                                              AssemblyName,
                                                              ToolVersionString,
                                                              ToolKey,
@@ -670,24 +671,24 @@ Friend Class SEAddinTools
             .ToolKey = ToolKey
             .ToolShortName = ToolShortName
             If IToolVersion = 0 Then
-                Dim TTool As VALRETIAToolInterfaces.IPBUToolInfo = _
+                Dim TypedInfo As VALRETIAToolInterfaces.IPBUToolInfo = _
                         CType(ToolInfo, VALRETIAToolInterfaces.IPBUToolInfo)
-                .ToolName = TTool.GetToolName
-                .ToolDescription = TTool.GetToolDescription
-                .DefaultLanguage = TTool.GetLanguage
+                .ToolName = TypedInfo.GetToolName
+                .ToolDescription = TypedInfo.GetToolDescription
+                .DefaultLanguage = TypedInfo.GetLanguage
 
-                TTool = Nothing
+                TypedInfo = Nothing
                 ' Version 0 tools always get the default help file for the host version, not for
                 ' the tool's own version.
                 .ToolHelpFile = GetHelpFile(_HelpPath, ToolShortName, _SEVersion)
             ElseIf IToolVersion = 1 Then
-                Dim TTool As VALRETIAToolInterfaces1.IPBUToolInfo = _
+                Dim TypedInfo As VALRETIAToolInterfaces1.IPBUToolInfo = _
                         CType(ToolInfo, VALRETIAToolInterfaces1.IPBUToolInfo)
-                .ToolName = TTool.GetToolName
-                .ToolDescription = TTool.GetToolDescription
-                .DefaultLanguage = TTool.GetLanguage
+                .ToolName = TypedInfo.GetToolName
+                .ToolDescription = TypedInfo.GetToolDescription
+                .DefaultLanguage = TypedInfo.GetLanguage
 
-                TTool = Nothing
+                TypedInfo = Nothing
                 Dim Tool1 As VALRETIAToolInterfaces1.IPBUTool = CType(Tool, VALRETIAToolInterfaces1.IPBUTool)
                 ' A version 1 tool's own help file wins. Only when it is empty is the default file
                 ' looked up and given back to the tool; this may be "" if no such file exists.
