@@ -50,14 +50,14 @@ Module mod_Commands
     ''' SetupEnvironments runs last.
     ''' </summary>
     Public Sub InitCommands(ByVal CurrentSeVersion As Integer, ByVal SEAppl As SolidEdgeFramework_VALRETIA.Application)
-        Dim msgError As String = String.Empty
-        Dim msgGlobalPrefrenceError As String = String.Empty
+        Dim LanguageFound As String = String.Empty
+        Dim SavedGlobalPath As String = String.Empty
         Dim HasGlobalPrefrencesPath As Boolean
         Dim ErrorCode As Integer
         '-----------------------
         'check test mode
         '-----------------------
-        m_Culture = SEAddinToolInfo.GetLanguage(msgError)
+        m_Culture = SEAddinToolInfo.GetLanguage(LanguageFound)
         Dim inTestMode As Boolean = SEAddinToolInfo.GetTestMode()
         '----------------------------------------------------------
         'Find Tools for the current Solid Edge Version and language
@@ -68,23 +68,23 @@ Module mod_Commands
         m_AddinTools.ToolPath = My.Application.Info.DirectoryPath
         m_NLS = New VALRETIA.Framework.Text.NLS("VALRETIAToolsAddin", m_Culture, My.Application.Info.DirectoryPath & "\Languages")
         AddinName = My.Application.Info.Title
-        m_GlobalPath = SEAddinToolInfo.GetGlobalPath(CurrentSeVersion, My.Application.Info.DirectoryPath & "\Preferences", msgGlobalPrefrenceError, HasGlobalPrefrencesPath)
+        m_GlobalPath = SEAddinToolInfo.GetGlobalPath(CurrentSeVersion, My.Application.Info.DirectoryPath & "\Preferences", SavedGlobalPath, HasGlobalPrefrencesPath)
         ' TerminateCommands, CallToolCommand and UpdateToolCommand use this logger, so
         ' InitCommands must run before any of them.
         logger = log4net.LogManager.GetLogger(System.Reflection.MethodBase.GetCurrentMethod().DeclaringType)
         If inTestMode Then
-            ' Test mode lowers this logger to Debug, so msgError and the tool Debug lines get
+            ' Test mode lowers this logger to Debug, so LanguageFound and the tool Debug lines get
             ' written.
             CType(logger.Logger, log4net.Repository.Hierarchy.Logger).Level = log4net.Core.Level.Debug
         End If
         logger.Info("Addin for Solid Edge V" & m_AddinTools.SEVersion & " (" & My.Application.Info.Version.ToString & " )")
-        logger.Debug(msgError)
+        logger.Debug(LanguageFound)
         logger.Info("Using language: " & m_Culture)
         logger.Info("Use global Preferences from " & m_GlobalPath)
         If Not HasGlobalPrefrencesPath Then
             ' A missing global preferences path is only reported. Startup goes on with whatever
             ' path GetGlobalPath returned.
-            MsgBox(m_NLS.GetNLString("VALRETIAToolsAddin.GlobalPrefencesPathNotFound", ErrorCode, msgGlobalPrefrenceError), MsgBoxStyle.OkOnly, My.Application.Info.ProductName)
+            MsgBox(m_NLS.GetNLString("VALRETIAToolsAddin.GlobalPrefencesPathNotFound", ErrorCode, SavedGlobalPath), MsgBoxStyle.OkOnly, My.Application.Info.ProductName)
         End If
         GetMyEnvironments(m_Environments)
         Call m_AddinTools.GetPBUSETools(SEAppl, m_Culture, m_NLS, inTestMode, m_GlobalPath)
@@ -98,56 +98,56 @@ Module mod_Commands
     ''' order.
     ''' </summary>
     Public Function GenerateEnvironmentCommands(ByVal CurrentEnvironment As String) As Boolean
-        Dim iCNT As Integer
-        Dim tmpToolTip As String
+        Dim CmdPos As Integer
+        Dim StatusBarText As String
         Dim result As Boolean
         result = m_Environments.ContainsKey(CurrentEnvironment)
-        iCNT = 0
+        CmdPos = 0
         If result Then
             With m_Environments.Item(CurrentEnvironment)
-                Dim I, t As Integer
-                Dim p As Integer
+                Dim GroupPos, GroupCmdPos As Integer
+                Dim ToolID As Integer
                 ' count number of commands
 
-                iCNT = .CommandCount - 1
-                ReDim m_CommandText(iCNT)
-                ReDim m_CommandHelpFile(iCNT)
-                ReDim m_CommandHelpIndex(iCNT)
-                ReDim .CommandIcons(iCNT)
-                ReDim .CommandStyles(iCNT)
-                ReDim .CommandIds(iCNT)
-                ReDim .SECommandIds(iCNT)
-                ReDim .Buttons(iCNT)
-                ReDim .GroupNames(iCNT)
+                CmdPos = .CommandCount - 1
+                ReDim m_CommandText(CmdPos)
+                ReDim m_CommandHelpFile(CmdPos)
+                ReDim m_CommandHelpIndex(CmdPos)
+                ReDim .CommandIcons(CmdPos)
+                ReDim .CommandStyles(CmdPos)
+                ReDim .CommandIds(CmdPos)
+                ReDim .SECommandIds(CmdPos)
+                ReDim .Buttons(CmdPos)
+                ReDim .GroupNames(CmdPos)
                 ' Reused as the running index across all groups. CommandCount must equal the total
                 ' of all CmdList counts, or the writes below go out of range.
-                iCNT = 0
-                For I = 0 To .Groups.Count - 1
-                    For t = 0 To .Groups.Values(I).CmdList.Count - 1
-                        .GroupNames(iCNT) = .Groups.Values(I).GroupName
-                        .CommandIds(iCNT) = .Groups.Values(I).CmdList.Values(t).CombinedID
-                        .SECommandIds(iCNT) = .CommandIds(iCNT)
-                        p = .Groups.Values(I).CmdList.Item(t).ToolID
-                        Dim c As Short = .Groups.Values(I).CmdList.Item(t).CommandID
+                CmdPos = 0
+                For GroupPos = 0 To .Groups.Count - 1
+                    For GroupCmdPos = 0 To .Groups.Values(GroupPos).CmdList.Count - 1
+                        .GroupNames(CmdPos) = .Groups.Values(GroupPos).GroupName
+                        .CommandIds(CmdPos) = .Groups.Values(GroupPos).CmdList.Values(GroupCmdPos).CombinedID
+                        .SECommandIds(CmdPos) = .CommandIds(CmdPos)
+                        ToolID = .Groups.Values(GroupPos).CmdList.Item(GroupCmdPos).ToolID
+                        Dim CommandID As Short = .Groups.Values(GroupPos).CmdList.Item(GroupCmdPos).CommandID
                         ' Builds the command name plus lines separated by vbLf. For example, short
                         ' name "AB" and command 7 give "VALRETIA_TOOLSAB07", then a line feed and
                         ' the command text.
-                        m_CommandText(iCNT) = ADDIN_CMD_NAME & m_AddinTools.Item(p).ToolShortName & Format(c, "00") & vbLf & m_AddinTools.Item(p).Commands.Item(c)
-                        tmpToolTip = m_AddinTools.Item(p).StatusBarTexts.Item(c)
+                        m_CommandText(CmdPos) = ADDIN_CMD_NAME & m_AddinTools.Item(ToolID).ToolShortName & Format(CommandID, "00") & vbLf & m_AddinTools.Item(ToolID).Commands.Item(CommandID)
+                        StatusBarText = m_AddinTools.Item(ToolID).StatusBarTexts.Item(CommandID)
                         ' A status bar text that already contains a line feed supplies the extra
                         ' lines itself, so the tooltip is appended only when it has none.
-                        If tmpToolTip.Contains(vbLf) Then
-                            m_CommandText(iCNT) += vbLf + tmpToolTip
+                        If StatusBarText.Contains(vbLf) Then
+                            m_CommandText(CmdPos) += vbLf + StatusBarText
                         Else
-                            m_CommandText(iCNT) += vbLf + tmpToolTip
-                            m_CommandText(iCNT) += vbLf + m_AddinTools.Item(p).ToolTipTexts.Item(c)
+                            m_CommandText(CmdPos) += vbLf + StatusBarText
+                            m_CommandText(CmdPos) += vbLf + m_AddinTools.Item(ToolID).ToolTipTexts.Item(CommandID)
                         End If
-                        .CommandIcons(iCNT) = GetIconPath(m_AddinTools.Item(p).Icons.Item(c))
-                        .CommandStyles(iCNT) = m_AddinTools.Item(p).CommandStyles.Item(c)
-                        m_CommandHelpFile(iCNT) = m_AddinTools.Item(p).ToolHelpFile
-                        m_CommandHelpIndex(iCNT) = m_AddinTools.Item(p).HelpContexts.Item(c)
+                        .CommandIcons(CmdPos) = GetIconPath(m_AddinTools.Item(ToolID).Icons.Item(CommandID))
+                        .CommandStyles(CmdPos) = m_AddinTools.Item(ToolID).CommandStyles.Item(CommandID)
+                        m_CommandHelpFile(CmdPos) = m_AddinTools.Item(ToolID).ToolHelpFile
+                        m_CommandHelpIndex(CmdPos) = m_AddinTools.Item(ToolID).HelpContexts.Item(CommandID)
 
-                        iCNT = iCNT + 1
+                        CmdPos = CmdPos + 1
                     Next
                 Next
             End With
@@ -212,14 +212,14 @@ Module mod_Commands
     Friend Function GetReleaseNotesHelp(ByVal HelpPath As String) As String
         Dim i As Integer
         Dim HelpFile As String
-        Dim HelpFiles As String
+        Dim CandidateFile As String
         HelpFile = ""
-        HelpFiles = ""
+        CandidateFile = ""
         If System.IO.Directory.Exists(HelpPath) Then
             For i = 0 To 20
-                HelpFiles = HELP_FILE_NAME & i.ToString & ".chm"
-                If System.IO.File.Exists(IO.Path.Combine(HelpPath, HelpFiles)) Then
-                    HelpFile = HelpFiles
+                CandidateFile = HELP_FILE_NAME & i.ToString & ".chm"
+                If System.IO.File.Exists(IO.Path.Combine(HelpPath, CandidateFile)) Then
+                    HelpFile = CandidateFile
                 End If
             Next
             If HelpFile <> "" Then
