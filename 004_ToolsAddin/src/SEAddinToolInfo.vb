@@ -386,17 +386,17 @@ Partial Friend Class SEAddinToolInfo
     '
     Public Shared Function GetLanguage(ByRef LangFound As String) As String
         '
-        Dim UserName As String
-        Dim StrGlobal As String
-        Dim StrSEdefault As String
+        Dim OsCulture As String
+        Dim UserCulture As String
+        Dim InstallCulture As String
         Dim RegistryKey As String
-        Dim SEDefaultLanguage As SEInstallData
+        Dim InstallData As SEInstallData
         '
         ' Get language from registry/SE install data
         '
-        UserName = ""
-        StrGlobal = ""
-        StrSEdefault = ""
+        OsCulture = ""
+        UserCulture = ""
+        InstallCulture = ""
         GetLanguage = ""
         LangFound = ""
 
@@ -404,39 +404,39 @@ Partial Friend Class SEAddinToolInfo
         ' Order of preference is this user value, then the Solid Edge install language, then the
         ' OS UI culture.
         Try
-            StrGlobal = Registry.GetValue(RegistryKey, REG_VAL_STD_CULTURE, "").ToString
+            UserCulture = Registry.GetValue(RegistryKey, REG_VAL_STD_CULTURE, "").ToString
         Catch ex As Exception
         End Try
 
-        UserName = Globalization.CultureInfo.CurrentUICulture.Name
+        OsCulture = Globalization.CultureInfo.CurrentUICulture.Name
         ' Diagnostic text only, for example "OS: de-DE, HKEY_CURRENT_USER: , SE: en-US".
-        LangFound = "OS: " & UserName & ", HKEY_CURRENT_USER: " & StrGlobal
+        LangFound = "OS: " & OsCulture & ", HKEY_CURRENT_USER: " & UserCulture
 
-        If StrGlobal = "" Then
-            SEDefaultLanguage = New SEInstallDataClass
+        If UserCulture = "" Then
+            InstallData = New SEInstallDataClass
             ' The install-data language ID is used as a culture identifier to get the culture
             ' name.
-            StrSEdefault = Globalization.CultureInfo.GetCultureInfo(SEDefaultLanguage.GetLanguageID).Name
-            LangFound = LangFound & ", SE: " & StrSEdefault
+            InstallCulture = Globalization.CultureInfo.GetCultureInfo(InstallData.GetLanguageID).Name
+            LangFound = LangFound & ", SE: " & InstallCulture
 
             ' Releases the COM object now rather than waiting for garbage collection.
-            If Not SEDefaultLanguage Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(SEDefaultLanguage) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(SEDefaultLanguage)
+            If Not InstallData Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(InstallData) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(InstallData)
         End If
 
         ' Reached only when the install-data culture name is empty. The OS UI culture is stored so
         ' the next call finds it.
-        If StrGlobal = "" And StrSEdefault = "" Then
-            GetLanguage = UserName
-            Registry.SetValue(RegistryKey, REG_VAL_STD_CULTURE, UserName)
-            StrGlobal = UserName
+        If UserCulture = "" And InstallCulture = "" Then
+            GetLanguage = OsCulture
+            Registry.SetValue(RegistryKey, REG_VAL_STD_CULTURE, OsCulture)
+            UserCulture = OsCulture
         End If
 
         ' These registry writes are outside a Try, so a failed write reaches the caller.
-        If StrGlobal = "" And StrSEdefault <> "" Then
-            Registry.SetValue(RegistryKey, REG_VAL_STD_CULTURE, StrSEdefault)
-            GetLanguage = StrSEdefault
+        If UserCulture = "" And InstallCulture <> "" Then
+            Registry.SetValue(RegistryKey, REG_VAL_STD_CULTURE, InstallCulture)
+            GetLanguage = InstallCulture
         Else
-            GetLanguage = StrGlobal
+            GetLanguage = UserCulture
         End If
 
     End Function
@@ -445,7 +445,6 @@ Partial Friend Class SEAddinToolInfo
     '
     Public Shared Sub SetLanguage(ByVal NewLang As String)
         '
-        Dim SEDefaultLanguage As SEInstallData
         Dim RegistryKey As String
         '
         ' Set language for SE Tools in the registry
@@ -466,7 +465,6 @@ Partial Friend Class SEAddinToolInfo
         '
         Dim RegistryKey As String
         Dim ReadTestRegistryValue As String = "0"
-        Dim TestMode As Boolean = False
 
         RegistryKey = "HKEY_CURRENT_USER\Software\VALRETIA\SE Tools"
         Try
@@ -477,9 +475,7 @@ Partial Friend Class SEAddinToolInfo
         End Try
 
         ' A missing key makes ToString throw. The Catch then leaves "0", so test mode is off.
-        TestMode = (ReadTestRegistryValue = "1")
-
-        Return TestMode
+        Return (ReadTestRegistryValue = "1")
     End Function
 
 #End Region
@@ -488,28 +484,28 @@ Partial Friend Class SEAddinToolInfo
 
 
     'Version 10
-    Private Sub GetToolCommandV10(ByVal _Tool As Object, ByVal c As Object)
+    Private Sub GetToolCommandV10(ByVal ToolObject As Object, ByVal CommandIndex As Object)
 
         Dim CommandTip As String = ""
 
         Try
             ' If the tool does not implement this interface, the cast throws. The outer Catch then
             ' appends placeholders to keep the lists aligned.
-            Dim Tool As VALRETIATool.VALRETIAToolInterfaces.IPBUTool = _Tool
+            Dim Tool As VALRETIATool.VALRETIAToolInterfaces.IPBUTool = ToolObject
             Dim CommandStyle As Integer
 
-            Dim CurrentCommand As String
+            Dim CommandValue As String
 
             Try
-                CurrentCommand = Tool.GetCommandGroup(c)
+                CommandValue = Tool.GetCommandGroup(CommandIndex)
             Catch exception As System.Exception
-                CurrentCommand = "?"
+                CommandValue = "?"
             End Try
 
-            _Groups.Add(IIf(CurrentCommand Is Nothing, "?", CurrentCommand))
+            _Groups.Add(IIf(CommandValue Is Nothing, "?", CommandValue))
 
             Try
-                CommandTip = Tool.GetCommandText(c)
+                CommandTip = Tool.GetCommandText(CommandIndex)
             Catch exception As System.Exception
                 CommandTip = "?"
             End Try
@@ -521,33 +517,33 @@ Partial Friend Class SEAddinToolInfo
             _Commands.Add(CommandTip)
 
             Try
-                CurrentCommand = Tool.GetCommandIconFile(c)
+                CommandValue = Tool.GetCommandIconFile(CommandIndex)
             Catch exception As System.Exception
-                CurrentCommand = ""
+                CommandValue = ""
             End Try
 
-            _Icons.Add(IIf(CurrentCommand Is Nothing, "", CurrentCommand))
+            _Icons.Add(IIf(CommandValue Is Nothing, "", CommandValue))
 
             Try
-                CommandStyle = Tool.GetCommandStyle(c)
+                CommandStyle = Tool.GetCommandStyle(CommandIndex)
             Catch exception As System.Exception
-                CommandStyle = 5
+                CommandStyle = SeButtonStyle.seButtonIconAndCaptionBelow
             End Try
 
             _CommandStyles.Add(CommandStyle)
 
             Try
-                CurrentCommand = Tool.GetCommandDescription(c)
+                CommandValue = Tool.GetCommandDescription(CommandIndex)
             Catch exception As System.Exception
-                CurrentCommand = "Error"
+                CommandValue = "Error"
             End Try
 
-            _StatusBarTexts.Add(IIf(CurrentCommand Is Nothing, "?", CurrentCommand))
+            _StatusBarTexts.Add(IIf(CommandValue Is Nothing, "?", CommandValue))
 
             _ToolTipTexts.Add(CommandTip)
 
             ' Help contexts are the command index plus one, so command 0 gets context 1.
-            _HelpContexts.Add(c + 1)
+            _HelpContexts.Add(CommandIndex + 1)
 
         Catch exception As System.Exception
             ' Same placeholder values as the per-call fallbacks. The tooltip names the failing
@@ -555,8 +551,8 @@ Partial Friend Class SEAddinToolInfo
             _Groups.Add("?")
             _Commands.Add("?")
             _Icons.Add("")
-            _CommandStyles.Add(5)
-            _ToolTipTexts.Add("Error cannot read Command " & c.ToString)
+            _CommandStyles.Add(SeButtonStyle.seButtonIconAndCaptionBelow)
+            _ToolTipTexts.Add("Error cannot read Command " & CommandIndex.ToString)
             _StatusBarTexts.Add("?")
             _HelpContexts.Add(1)
 
@@ -568,7 +564,7 @@ Partial Friend Class SEAddinToolInfo
     ' Version 11
 
 
-    Private Sub GetToolCommandV11(ByVal Tool As Object, ByVal c As Short)
+    Private Sub GetToolCommandV11(ByVal Tool As Object, ByVal CommandIndex As Short)
 
         Try
             ' Casts the field _Tool. The caller passes that same object as Tool.
@@ -576,61 +572,61 @@ Partial Friend Class SEAddinToolInfo
 
             Dim CommandStyle As Integer
 
-            Dim CurrentCommand As String
+            Dim CommandValue As String
 
             Try
-                CurrentCommand = CurrentTool.GetCommandGroup(c)
+                CommandValue = CurrentTool.GetCommandGroup(CommandIndex)
             Catch exception As System.Exception
-                CurrentCommand = "?"
+                CommandValue = "?"
             End Try
 
-            _Groups.Add(IIf(CurrentCommand Is Nothing, "?", CurrentCommand))
+            _Groups.Add(IIf(CommandValue Is Nothing, "?", CommandValue))
 
             Try
-                CurrentCommand = CurrentTool.GetCommandText(c)
+                CommandValue = CurrentTool.GetCommandText(CommandIndex)
             Catch exception As System.Exception
-                CurrentCommand = "?"
+                CommandValue = "?"
             End Try
 
-            _Commands.Add(IIf(CurrentCommand Is Nothing, "?", CurrentCommand))
+            _Commands.Add(IIf(CommandValue Is Nothing, "?", CommandValue))
 
             Try
-                CurrentCommand = CurrentTool.GetCommandIconFile(c)
+                CommandValue = CurrentTool.GetCommandIconFile(CommandIndex)
             Catch exception As System.Exception
-                CurrentCommand = ""
+                CommandValue = ""
             End Try
 
-            _Icons.Add(IIf(CurrentCommand Is Nothing, "", CurrentCommand))
+            _Icons.Add(IIf(CommandValue Is Nothing, "", CommandValue))
 
             Try
-                CommandStyle = CurrentTool.GetCommandStyle(c)
+                CommandStyle = CurrentTool.GetCommandStyle(CommandIndex)
             Catch exception As System.Exception
-                CommandStyle = 5
+                CommandStyle = SeButtonStyle.seButtonIconAndCaptionBelow
             End Try
 
             _CommandStyles.Add(CommandStyle)
 
             Try
-                CurrentCommand = CurrentTool.GetCommandDescription(c)
+                CommandValue = CurrentTool.GetCommandDescription(CommandIndex)
             Catch exception As System.Exception
-                CurrentCommand = "Error"
+                CommandValue = "Error"
             End Try
 
             ' In version 11 the tooltip comes from the description, and the status bar text has
             ' its own call.
-            _ToolTipTexts.Add(IIf(CurrentCommand Is Nothing, "?", CurrentCommand))
+            _ToolTipTexts.Add(IIf(CommandValue Is Nothing, "?", CommandValue))
 
             Try
-                CurrentCommand = CurrentTool.GetCommandStatusBar(c)
+                CommandValue = CurrentTool.GetCommandStatusBar(CommandIndex)
             Catch exception As System.Exception
-                CurrentCommand = "Error"
+                CommandValue = "Error"
             End Try
 
-            _StatusBarTexts.Add(IIf(CurrentCommand Is Nothing, "?", CurrentCommand))
+            _StatusBarTexts.Add(IIf(CommandValue Is Nothing, "?", CommandValue))
 
             Try
                 ' The help context comes from the tool here, with 1 as the fallback.
-                CommandStyle = CurrentTool.GetHelpContext(c)
+                CommandStyle = CurrentTool.GetHelpContext(CommandIndex)
             Catch exception As System.Exception
                 CommandStyle = 1
             End Try
@@ -642,8 +638,8 @@ Partial Friend Class SEAddinToolInfo
             _Groups.Add("?")
             _Commands.Add("?")
             _Icons.Add("")
-            _CommandStyles.Add(5)
-            _ToolTipTexts.Add("Error cannot read Command " & c.ToString)
+            _CommandStyles.Add(SeButtonStyle.seButtonIconAndCaptionBelow)
+            _ToolTipTexts.Add("Error cannot read Command " & CommandIndex.ToString)
             _StatusBarTexts.Add("?")
             _HelpContexts.Add(1)
 

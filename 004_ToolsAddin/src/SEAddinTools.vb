@@ -101,8 +101,7 @@ Friend Class SEAddinTools
         If TestMode Then
             ' The cast assumes the default log4net hierarchy repository. The Debug level stays set
             ' for the rest of the process.
-            Dim h As log4net.Repository.Hierarchy.Logger = CType(logger.Logger, log4net.Repository.Hierarchy.Logger)
-            h.Level = log4net.Core.Level.Debug
+            CType(logger.Logger, log4net.Repository.Hierarchy.Logger).Level = log4net.Core.Level.Debug
         End If
         ' Licences are read for _SEVersion, so SEVersion must be set before this call or they are
         ' read for version 0.
@@ -199,11 +198,11 @@ Friend Class SEAddinTools
     Private Function GetNlsWithDefault(NlsIn As NLS, NlsKey As String, DefaultText As String, PString As String) As String
         Dim ErrCode As Integer
         If NlsIn IsNot Nothing Then
-            Dim Res As String = NlsIn.GetNLString(NlsKey, ErrCode, PString)
+            Dim NlsText As String = NlsIn.GetNLString(NlsKey, ErrCode, PString)
             If ErrCode > 0 Then
                 Return NlsKey
             Else
-                Return Res
+                Return NlsText
             End If
         Else
             Return DefaultText
@@ -244,26 +243,26 @@ Friend Class SEAddinTools
     ''' at least Commands.Count items.
     ''' </summary>
     Friend Function GetToolsHashCode() As Integer
-        Dim HC As New System.Text.StringBuilder
-        HC.Append(_RibbonTabName)
+        Dim HashSource As New System.Text.StringBuilder
+        HashSource.Append(_RibbonTabName)
         For i As Integer = 0 To _SEAddinTools.Count - 1
             With _SEAddinTools.Values(i)
-                HC.Append(.ToolKey)
+                HashSource.Append(.ToolKey)
                 If .Enabled Then
                     For Pos As Integer = 0 To .Commands.Count - 1
-                        HC.Append(.Commands.Item(Pos))
-                        HC.Append(.Groups.Item(Pos))
-                        HC.Append(.Icons.Item(Pos))
-                        HC.Append(.CommandStyles.Item(Pos).ToString)
-                        HC.Append(.StatusBarTexts.Item(Pos).ToString)
-                        HC.Append(.ToolTipTexts.Item(Pos).ToString)
+                        HashSource.Append(.Commands.Item(Pos))
+                        HashSource.Append(.Groups.Item(Pos))
+                        HashSource.Append(.Icons.Item(Pos))
+                        HashSource.Append(.CommandStyles.Item(Pos).ToString)
+                        HashSource.Append(.StatusBarTexts.Item(Pos).ToString)
+                        HashSource.Append(.ToolTipTexts.Item(Pos).ToString)
                     Next Pos
                 End If
             End With
         Next i
         ' String.GetHashCode is not guaranteed to be the same across runtimes or platforms, so
         ' compare values only within one run.
-        Return HC.ToString.GetHashCode
+        Return HashSource.ToString.GetHashCode
     End Function
     ''' <summary>
     ''' Set all Tool license = Determine the status
@@ -420,13 +419,14 @@ Friend Class SEAddinTools
                 ToolShortName = ""
                 ToolKey = ""
                 ToolSEVersion = 0
-                Dim TToolInfo As Object = Nothing
+                Dim TypedTool As Object = Nothing
                 '---------------------------------------------------------------------------
                 '
                 ' Identify the correct interfaces based on the exacttype (else we do not know
                 ' the Tool object interface either...) 
-                ' Therefore, always start with ToolInfo, then assign that to the TToolInfo which
-                ' is later used to read the standard properties and methods (GetToolIndex, ToolKey etc). 
+                ' Therefore, always start with ToolInfo, which is later used to read the standard
+                ' properties and methods (GetToolIndex, ToolKey etc), then cast the Tool object to
+                ' the same interface version as TypedTool.
                 '---------------------------------------------------------------------------
                 If UseExactType Then
 
@@ -436,7 +436,7 @@ Friend Class SEAddinTools
                     If Not IPBUToolInfoCast Is Nothing Then
                         ExactType = 0
                         Try
-                            TToolInfo = CType(ToolObject, VALRETIAToolInterfaces.IPBUTool)
+                            TypedTool = CType(ToolObject, VALRETIAToolInterfaces.IPBUTool)
                             With CType(IPBUToolInfoCast, VALRETIAToolInterfaces.IPBUToolInfo)
                                 .SetLanguage(Culture)
                                 ToolShortName = .GetToolShortName
@@ -453,7 +453,7 @@ Friend Class SEAddinTools
                             ExactType = 1
 
                             Try
-                                TToolInfo = CType(ToolObject, VALRETIAToolInterfaces1.IPBUTool)
+                                TypedTool = CType(ToolObject, VALRETIAToolInterfaces1.IPBUTool)
                                 With CType(IPBUToolInfoCast, VALRETIAToolInterfaces1.IPBUToolInfo)
                                     .SetLanguage(Culture)
                                     ToolShortName = .GetToolShortName
@@ -473,7 +473,7 @@ Friend Class SEAddinTools
                     '
                     ' Use late binding, but in a try catch
                     ' This means that the correct methods will exist here. 
-                    ' The TToolInfo (which will become the Tool later) is the ToolInfoObject
+                    ' The ToolInfoObject is read itself; TypedTool (which will become the Tool later) stays Nothing;
                     ' the Idea is to dimension as object and late bind to those functions of 
                     ' the various versions functions
                     '---------------------------------------------------------------------------
@@ -542,7 +542,7 @@ Friend Class SEAddinTools
                                                  ToolIndex,
                                                  ExactType,
                                                  IPBUToolInfoCast,
-                                                 TToolInfo,
+                                                 TypedTool,
                                                  AssemblyName,
                                                  ToolVersionString,
                                                  ToolKey,
@@ -587,7 +587,7 @@ Friend Class SEAddinTools
                                                      ToolIndex,
                                                      ExactType,
                                                      IPBUToolInfoCast,
-                                                     TToolInfo,
+                                                     TypedTool,
                                                      AssemblyName,
                                                      ToolVersionString,
                                                      ToolKey,
@@ -616,7 +616,7 @@ Friend Class SEAddinTools
                                                              ToolIndex,
                                                              ExactType,
                                                              IPBUToolInfoCast,
-                                                             TToolInfo,
+                                                             TypedTool,
                                                              AssemblyName,
                                                              ToolVersionString,
                                                              ToolKey,
@@ -671,24 +671,24 @@ Friend Class SEAddinTools
             .ToolKey = ToolKey
             .ToolShortName = ToolShortName
             If IToolVersion = 0 Then
-                Dim TTool As VALRETIAToolInterfaces.IPBUToolInfo = _
+                Dim TypedInfo As VALRETIAToolInterfaces.IPBUToolInfo = _
                         CType(ToolInfo, VALRETIAToolInterfaces.IPBUToolInfo)
-                .ToolName = TTool.GetToolName
-                .ToolDescription = TTool.GetToolDescription
-                .DefaultLanguage = TTool.GetLanguage
+                .ToolName = TypedInfo.GetToolName
+                .ToolDescription = TypedInfo.GetToolDescription
+                .DefaultLanguage = TypedInfo.GetLanguage
 
-                TTool = Nothing
+                TypedInfo = Nothing
                 ' Version 0 tools always get the default help file for the host version, not for
                 ' the tool's own version.
                 .ToolHelpFile = GetHelpFile(_HelpPath, ToolShortName, _SEVersion)
             ElseIf IToolVersion = 1 Then
-                Dim TTool As VALRETIAToolInterfaces1.IPBUToolInfo = _
+                Dim TypedInfo As VALRETIAToolInterfaces1.IPBUToolInfo = _
                         CType(ToolInfo, VALRETIAToolInterfaces1.IPBUToolInfo)
-                .ToolName = TTool.GetToolName
-                .ToolDescription = TTool.GetToolDescription
-                .DefaultLanguage = TTool.GetLanguage
+                .ToolName = TypedInfo.GetToolName
+                .ToolDescription = TypedInfo.GetToolDescription
+                .DefaultLanguage = TypedInfo.GetLanguage
 
-                TTool = Nothing
+                TypedInfo = Nothing
                 Dim Tool1 As VALRETIAToolInterfaces1.IPBUTool = CType(Tool, VALRETIAToolInterfaces1.IPBUTool)
                 ' A version 1 tool's own help file wins. Only when it is empty is the default file
                 ' looked up and given back to the tool; this may be "" if no such file exists.
@@ -717,9 +717,9 @@ Friend Class SEAddinTools
                                    , ByRef AssName As String _
                                    , ByRef AssVersion As String)
         logger.Debug(System.Reflection.MethodBase.GetCurrentMethod().Name)
-        Dim Ass As System.Reflection.Assembly
+        Dim ToolAssembly As System.Reflection.Assembly
         Dim Types() As System.Type
-        Dim AssNm As AssemblyName
+        Dim ToolAssemblyName As AssemblyName
         ToolInfoObject = Nothing
         ToolObject = Nothing
 
@@ -727,35 +727,35 @@ Friend Class SEAddinTools
             ' LoadFrom keeps the assembly loaded in the application domain for the life of the
             ' process, even when it holds no tool. Every DLL that is not a managed assembly shows
             ' its own message box.
-            Ass = System.Reflection.Assembly.LoadFrom(thisFile)
+            ToolAssembly = System.Reflection.Assembly.LoadFrom(thisFile)
         Catch ex As Exception
             logger.Fatal("not a managed assembly: " & ex.Message)
             MsgBox(ex.Message)
             Exit Sub
         End Try
 
-        AssNm = Ass.GetName
+        ToolAssemblyName = ToolAssembly.GetName
         Try
             ' If the exported types cannot be read, the file is only logged and skipped, with no
             ' message box.
-            Types = Ass.GetExportedTypes
+            Types = ToolAssembly.GetExportedTypes
         Catch ex As Exception
             logger.Fatal(ex.Message)
             Exit Sub
         End Try
 
         For i As Integer = 0 To Types.Length - 1
-            Dim Tp As Type = Ass.GetType(Types(i).FullName)
+            Dim ExportedType As Type = ToolAssembly.GetType(Types(i).FullName)
             ' Types are matched by simple name in any namespace. If several match, the last
             ' created instance wins.
             If Types(i).Name = "VALRETIAToolInfo" Then
                 Try
 
-                    ToolInfoObject = Activator.CreateInstance(Tp)
+                    ToolInfoObject = Activator.CreateInstance(ExportedType)
                     ' AssName and AssVersion are set only when a ToolInfo instance is created.
                     ' Otherwise the caller's previous values stay.
-                    AssName = Ass.ManifestModule.Name
-                    AssVersion = Ass.FullName
+                    AssName = ToolAssembly.ManifestModule.Name
+                    AssVersion = ToolAssembly.FullName
 
                 Catch ex As Exception
                     logger.Error("Error loading ToolInfo:" & vbCrLf & thisFile _
@@ -765,7 +765,7 @@ Friend Class SEAddinTools
                 End Try
             ElseIf Types(i).Name = "VALRETIATool" Then
                 Try
-                    ToolObject = Activator.CreateInstance(Tp)
+                    ToolObject = Activator.CreateInstance(ExportedType)
 
                 Catch ex As Exception
                     logger.Error("Error loading Tool:" & vbCrLf & thisFile _
@@ -779,16 +779,16 @@ Friend Class SEAddinTools
         If ToolInfoObject Is Nothing Then
             logger.Debug(System.Reflection.MethodBase.GetCurrentMethod().Name _
                          & " (No VALRETIATool): " & Types.Length.ToString _
-                         & " types in " & Ass.FullName)
+                         & " types in " & ToolAssembly.FullName)
 
             ToolObject = Nothing
             Types = Nothing
-            AssNm = Nothing
-            Ass = Nothing
+            ToolAssemblyName = Nothing
+            ToolAssembly = Nothing
         Else
             logger.Debug(System.Reflection.MethodBase.GetCurrentMethod().Name _
                          & " (VALRETIATool): " & Types.Length.ToString _
-                         & " types in " & Ass.FullName)
+                         & " types in " & ToolAssembly.FullName)
         End If
     End Sub
 
