@@ -259,11 +259,11 @@ Public Class SurfFinishSymb
                                 Me._MaximumRoughnessValue = String.Empty And
                                 Me._MinimumRoughnessValue = String.Empty And
                                 .Requirements.Trim.Length = 1 Then
-                            Dim k As Char = .Requirements.Trim.Substring(0, 1)
+                            Dim KeyLetter As Char = .Requirements.Trim.Substring(0, 1)
                             ' "b" becomes key "b" and a placeholder. "B" or "3" sets the key to
                             ' "?", but IsPlaceholder stays False.
-                            If Char.IsLower(k) And Char.IsLetter(k) Then
-                                Me._PlaceholderKey = k.ToString
+                            If Char.IsLower(KeyLetter) And Char.IsLetter(KeyLetter) Then
+                                Me._PlaceholderKey = KeyLetter.ToString
                                 Me._isPlaceholder = True
                             Else
                                 Me._PlaceholderKey = "?"
@@ -317,7 +317,6 @@ Public Class SurfFinishSymb
         ' SamplingLength.
         Me._MaximumRoughnessValue = ""
         Me._MinimumRoughnessValue = ""
-        Me._MachiningAllowance = ""
         Me._MachiningAllowance = ""
         Me._RoughnessWidthCutOff = ""
         Me._ProductionMethod = ""
@@ -412,12 +411,12 @@ Public Class SurfFinishSymb
 
             If Not String.IsNullOrEmpty(Placeholderstr) Then
                 Dim KeyText As String
-                Dim tmpSymbol As New SurfFinishSymb
-                Dim SymbolSt As String = ""
-                KeyText = tmpSymbol.GetSymbolPlaceholderFromString(Placeholderstr, SymbolSt)
-                tmpSymbol.GetSymbolFromString(SymbolSt)
-                tmpSymbol.PlaceholderKey = KeyText
-                FoundPlaceholders.Add(tmpSymbol)
+                Dim PlaceholderSymbol As New SurfFinishSymb
+                Dim SymbolText As String = ""
+                KeyText = PlaceholderSymbol.GetSymbolPlaceholderFromString(Placeholderstr, SymbolText)
+                PlaceholderSymbol.GetSymbolFromString(SymbolText)
+                PlaceholderSymbol.PlaceholderKey = KeyText
+                FoundPlaceholders.Add(PlaceholderSymbol)
             End If
         Next
         Return FoundPlaceholders
@@ -433,32 +432,32 @@ Public Class SurfFinishSymb
     Public Function CompareTo(ByVal obj As Object) As Integer Implements System.IComparable.CompareTo
         If TypeOf (obj) Is SurfFinishSymb Then
             If Me._ISOVersion = 4 Then
-                Dim tmpobj As SurfFinishSymb = CType(obj, SurfFinishSymb)
+                Dim OtherSymbol As SurfFinishSymb = CType(obj, SurfFinishSymb)
                 If Me.RoughnessMeasureType.Equals("Ra") Then
-                    If tmpobj.RoughnessMeasureType.Equals("Ra") Then
-                        If Me.RoughnessValue > tmpobj.RoughnessValue Then Return 1
-                        If Me.RoughnessValue < tmpobj.RoughnessValue Then Return -1
+                    If OtherSymbol.RoughnessMeasureType.Equals("Ra") Then
+                        If Me.RoughnessValue > OtherSymbol.RoughnessValue Then Return 1
+                        If Me.RoughnessValue < OtherSymbol.RoughnessValue Then Return -1
                         Return 0
                     Else
                         Return -1
                     End If
                 ElseIf Me.RoughnessMeasureType.Equals("Rz") Then
-                    If tmpobj.RoughnessMeasureType.Equals("Ra") Then
+                    If OtherSymbol.RoughnessMeasureType.Equals("Ra") Then
                         Return 1
-                    ElseIf tmpobj.RoughnessMeasureType.Equals("Rz") Then
-                        If Me.RoughnessValue > tmpobj.RoughnessValue Then Return 1
-                        If Me.RoughnessValue < tmpobj.RoughnessValue Then Return -1
+                    ElseIf OtherSymbol.RoughnessMeasureType.Equals("Rz") Then
+                        If Me.RoughnessValue > OtherSymbol.RoughnessValue Then Return 1
+                        If Me.RoughnessValue < OtherSymbol.RoughnessValue Then Return -1
                         Return 0
                     Else
                         Return -1
                     End If
                 Else
-                    If tmpobj.RoughnessMeasureType.Equals("Ra") Or tmpobj.RoughnessMeasureType.Equals("Rz") Then
+                    If OtherSymbol.RoughnessMeasureType.Equals("Ra") Or OtherSymbol.RoughnessMeasureType.Equals("Rz") Then
                         Return 1
                     Else
                         ' String.Compare uses the current culture, so the order within this group
                         ' can differ between systems.
-                        Return String.Compare(Me.SamplingLength, tmpobj.SamplingLength)
+                        Return String.Compare(Me.SamplingLength, OtherSymbol.SamplingLength)
                     End If
                 End If
 
@@ -521,14 +520,13 @@ Public Class SurfFinishSymb
         If m.Success Then
             RName = m.Groups(1).Value + m.Groups(2).Value
             RValueString = m.Groups(3).Value.Trim
-            Dim cinfoUs As CultureInfo = CultureInfo.InvariantCulture
             ' The comma becomes a dot before an invariant parse, so "3,2" and "3.2" both give 3.2
             ' under any system culture. RValueString keeps the separator as typed.
             Dim AmericanFormatValue = m.Groups(3).Value.Replace(",", ".")
-            Dim Rvl As Double
+            Dim ParsedValue As Double
 
-            If Double.TryParse(AmericanFormatValue, NumberStyles.Number, cinfoUs, Rvl) Then
-                RValue = Rvl
+            If Double.TryParse(AmericanFormatValue, NumberStyles.Number, CultureInfo.InvariantCulture, ParsedValue) Then
+                RValue = ParsedValue
                 Return True
             Else
                 RValue = 0.0
