@@ -95,11 +95,10 @@ Module ModuleDrawSymbols
 
     Private Sub CreateSymbolGroup(ByVal thisSheet As Sheet, ByVal GroupUtil As SEGroup, ByVal DefaultSymbol As SurfFinishSymb, ByVal colSymbols As Dictionary(Of String, SurfFinishSymb), ByVal StartPoint As Point2D, ByVal PlaceholderSymbols As List(Of SurfFinishSymb), ByVal ShowCommas As Boolean, ByVal Gap1 As Double, ByVal Gap2 As Double)
 
-        Dim oNewEntity As Group = Nothing
-        Dim wRoughnessSymbols As SurfaceFinishSymbols = Nothing
+        Dim oNewGroup As Group = Nothing
         Dim Position As Point2D
-        Dim WidthDiff As Double
-        Dim HeightDiff As Double
+        Dim SymbolWidth As Double
+        Dim LeftReach As Double
         Dim Width As Double
         Dim Symbols As List(Of SurfFinishSymb)
         Dim i As Integer
@@ -110,40 +109,40 @@ Module ModuleDrawSymbols
 
         Position = New Point2D(StartPoint)
 
-        oNewEntity = GroupUtil.AddGroup(thisSheet)
+        oNewGroup = GroupUtil.AddGroup(thisSheet)
 
-        If oNewEntity IsNot Nothing Then
+        If oNewGroup IsNot Nothing Then
 
-            createSymbolAddtoGroup(thisSheet, oNewEntity, DefaultSymbol, Position, WidthDiff, HeightDiff)
+            createSymbolAddtoGroup(thisSheet, oNewGroup, DefaultSymbol, Position, SymbolWidth, LeftReach)
 
-            ' WidthDiff is the symbol width and HeightDiff its reach left of the insertion point,
+            ' SymbolWidth is the symbol width and LeftReach its reach left of the insertion point,
             ' so this moves to the symbol's right edge plus Gap1. Example: width 0.010, reach
             ' 0.002, start 0.100 puts the right edge at 0.108.
-            Position.x += WidthDiff - HeightDiff + Gap1
+            Position.x += SymbolWidth - LeftReach + Gap1
 
             Symbols = colSymbols.Values.ToList()
             ' The order comes from SurfFinishSymb's own comparison.
             Symbols.Sort()
 
-            createTextBoxAddtoGroup(thisSheet, oNewEntity, "(", 0.0065, Position, OffsetY, Width)
-            ' Adding HeightDiff (the last symbol's left reach) keeps the next symbol's left edge,
+            createTextBoxAddtoGroup(thisSheet, oNewGroup, "(", 0.0065, Position, OffsetY, Width)
+            ' Adding LeftReach (the last symbol's left reach) keeps the next symbol's left edge,
             ' not its insertion point, one Gap2 after the bracket.
-            Position.x += Width + HeightDiff + Gap2
+            Position.x += Width + LeftReach + Gap2
 
             If Symbols.Count > 0 Then
                 For i = 0 To Symbols.Count - 1
-                    createSymbolAddtoGroup(thisSheet, oNewEntity, Symbols(i), Position, WidthDiff, HeightDiff)
+                    createSymbolAddtoGroup(thisSheet, oNewGroup, Symbols(i), Position, SymbolWidth, LeftReach)
 
-                    Position.x += WidthDiff + Gap2
+                    Position.x += SymbolWidth + Gap2
 
                     thisSheet.Application.DoIdle()
 
                     If Symbols(i).IsPlaceholder Then
                         ' Text has no left reach, so step back the reach added with the last
                         ' symbol; the "=" then starts at its right edge plus Gap2.
-                        Position.x += -HeightDiff
-                        createTextBoxAddtoGroup(thisSheet, oNewEntity, "=", 0.005, Position, OffsetY - 0.003, Width)
-                        Position.x += Width + HeightDiff + Gap2
+                        Position.x += -LeftReach
+                        createTextBoxAddtoGroup(thisSheet, oNewGroup, "=", 0.005, Position, OffsetY - 0.003, Width)
+                        Position.x += Width + LeftReach + Gap2
 
                         ' With no resolved placeholders, one default Vee symbol with "Rz10" is put
                         ' into the caller's list. It stays there for all later placeholders of
@@ -158,8 +157,8 @@ Module ModuleDrawSymbols
 
                             If Symbols.Item(i).PlaceholderKey = PlaceholderSymbols.Item(k).PlaceholderKey Then
 
-                                createSymbolAddtoGroup(thisSheet, oNewEntity, PlaceholderSymbols.Item(k), Position, WidthDiff, HeightDiff)
-                                Position.x += WidthDiff + Gap2
+                                createSymbolAddtoGroup(thisSheet, oNewGroup, PlaceholderSymbols.Item(k), Position, SymbolWidth, LeftReach)
+                                Position.x += SymbolWidth + Gap2
                                 Exit For
 
                             End If
@@ -169,8 +168,8 @@ Module ModuleDrawSymbols
                         ' Was machen, wenn Key nicht gefunden?
                         ' Zeichene Fragezeichen
                         If k = PlaceholderSymbols.Count Then
-                            createTextBoxAddtoGroup(thisSheet, oNewEntity, "??", 0.005, Position, OffsetY - 0.003, Width)
-                            Position.x += Width + HeightDiff + Gap2
+                            createTextBoxAddtoGroup(thisSheet, oNewGroup, "??", 0.005, Position, OffsetY - 0.003, Width)
+                            Position.x += Width + LeftReach + Gap2
                         End If
 
                     End If
@@ -178,19 +177,19 @@ Module ModuleDrawSymbols
                     ' Commas go between entries only, never after the last one.
                     If i < Symbols.Count - 1 Then
                         If ShowCommas Then
-                            Position.x += -HeightDiff
-                            createTextBoxAddtoGroup(thisSheet, oNewEntity, ",", 0.0065, Position, OffsetY, Width)
-                            Position.x += HeightDiff + Width + Gap2
+                            Position.x += -LeftReach
+                            createTextBoxAddtoGroup(thisSheet, oNewGroup, ",", 0.0065, Position, OffsetY, Width)
+                            Position.x += LeftReach + Width + Gap2
                         End If
                     End If
 
                 Next
             End If
 
-            Position.x += -HeightDiff + Gap2
-            createTextBoxAddtoGroup(thisSheet, oNewEntity, ")", 0.0065, Position, OffsetY, Width)
+            Position.x += -LeftReach + Gap2
+            createTextBoxAddtoGroup(thisSheet, oNewGroup, ")", 0.0065, Position, OffsetY, Width)
 
-            ReleaseCOM(oNewEntity)
+            ReleaseCOM(oNewGroup)
 
         End If
 
@@ -199,14 +198,13 @@ Module ModuleDrawSymbols
     Private Sub createTextBoxAddtoGroup(ByVal ThisSheet As Sheet, ByVal oThisGroup As Group, ByVal strTextContent As String, ByVal dTextSize As Double, ByVal Start As Point2D, ByVal OffsetY As Double, ByRef Width As Double)
 
         Dim MyTextBox(1) As TextBox
-        Dim oTmpArea As Area2D
 
-        Dim TmpTextBoxes As TextBoxes
+        Dim SheetTextBoxes As TextBoxes
 
-        TmpTextBoxes = ThisSheet.TextBoxes
-        MyTextBox(0) = TmpTextBoxes.Add(Start.x, Start.y + OffsetY, 0.0)
+        SheetTextBoxes = ThisSheet.TextBoxes
+        MyTextBox(0) = SheetTextBoxes.Add(Start.x, Start.y + OffsetY, 0.0)
         MyTextBox(0).Edit.UnderLine = False
-        MyTextBox(0).TextScale = 1 / 1
+        MyTextBox(0).TextScale = 1
         MyTextBox(0).Text = strTextContent
         MyTextBox(0).PlacementType = SolidEdgeFrameworkSupport_VALRETIA.TextPlacementTypeConstants.igAbovePoint
         MyTextBox(0).Edit.Font = "Arial"
@@ -221,7 +219,6 @@ Module ModuleDrawSymbols
         ' The width is measured after text, font and size are set, because all three change the
         ' box extent.
         MyTextBox(0).Range(x1, y1, x2, y2)
-        oTmpArea = New Area2D(x1, y1, x2, y2)
 
         Width = x2 - x1
 
@@ -233,23 +230,22 @@ Module ModuleDrawSymbols
         Dim x1 As Double, x2 As Double, y1 As Double, y2 As Double
         Dim MyPoint(1) As SolidEdgeFrameworkSupport_VALRETIA.Point2d
         Dim MySurfaceSymbol(1) As SurfaceFinishSymbol
-        Dim ProjPoints As Points2d
-        Dim ProjSurfFin As SurfaceFinishSymbols
-        Dim oTmpArea As Area2D
+        Dim SheetPoints As Points2d
+        Dim SheetSymbols As SurfaceFinishSymbols
 
-        ProjPoints = ThisSheet.Points2d
+        SheetPoints = ThisSheet.Points2d
 
-        ProjSurfFin = ThisSheet.SurfaceFinishSymbols
+        SheetSymbols = ThisSheet.SurfaceFinishSymbols
 
         ' The point is the terminator the symbol is attached to. It goes into the group too, so it
         ' is deleted along with the group.
-        MyPoint(0) = ProjPoints.Add(Start.x, Start.y)
+        MyPoint(0) = SheetPoints.Add(Start.x, Start.y)
 
         oThisGroup.AddToGroup(1, MyPoint)
 
         With ThisSymbol
 
-            MySurfaceSymbol(0) = ProjSurfFin.AddByTerminator(MyPoint(0), Start.x, Start.y, 0.0#, True)
+            MySurfaceSymbol(0) = SheetSymbols.AddByTerminator(MyPoint(0), Start.x, Start.y, 0.0#, True)
             MySurfaceSymbol(0).Leader = False
             MySurfaceSymbol(0).SurfaceFinishSymbol = .SurfaceFinishSymbol
 
@@ -285,14 +281,13 @@ Module ModuleDrawSymbols
         oThisGroup.AddToGroup(1, MySurfaceSymbol)
 
         MySurfaceSymbol(0).Range(x1, y1, x2, y2)
-        oTmpArea = New Area2D(x1, y1, x2, y2)
 
         Width = x2 - x1
         ' This is how far the symbol reaches left of Start; callers use it to align the next item.
         DeltaX = Start.x - x1
 
-        ReleaseCOM(ProjPoints)
-        ReleaseCOM(ProjSurfFin)
+        ReleaseCOM(SheetPoints)
+        ReleaseCOM(SheetSymbols)
 
     End Sub
 
