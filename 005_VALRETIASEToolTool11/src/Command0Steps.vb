@@ -29,7 +29,7 @@ Friend Class Command0Steps
                     DrawSymbolsOnActiveSheet(oDraft, DefaultSymbol, PlaceholderSymbols)
                 ElseIf GConfig.DataSourceStopAtModelError Then
                     ' The model gives nothing: stop with the reason and draw nothing.
-                    If ErrorMessage <> "" Then MsgBox(ErrorMessage, 48, MY_NAME)
+                    If ErrorMessage <> "" Then MsgBox(ErrorMessage, MsgBoxStyle.Exclamation, MY_NAME)
                     FuncStepsResult = CommandStepsResult.AbortCommand
                 Else
                     DrawSymbolsOnActiveSheet(oDraft, DefaultSymbol, PlaceholderSymbols)

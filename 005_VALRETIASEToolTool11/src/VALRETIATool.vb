@@ -113,7 +113,7 @@ Public Class VALRETIATool : Implements VALRETIAToolInterfaces1.IPBUTool
             _ToolOptions = New MyProgramOptions(GlobalPath)
             If Not _ToolOptions.HasGlobalPrefs Then
                 _CommandsUnlocked = False
-                MsgBox(_Nls.GetNLString("MessageText.ErrorPreferenceFile", WarningRC, {GlobalPath & "\" & MyProgramOptions.GLOBAL_CONFIG_FILE_Name}), 48, MY_NAME)
+                MsgBox(_Nls.GetNLString("MessageText.ErrorPreferenceFile", WarningRC, {GlobalPath & "\" & MyProgramOptions.GLOBAL_CONFIG_FILE_Name}), MsgBoxStyle.Exclamation, MY_NAME)
             End If
         ElseIf Not SEApplication Is Nothing Then
             ' With a host but no global path, initialisation fails before any command text is
@@ -266,7 +266,7 @@ Public Class VALRETIATool : Implements VALRETIAToolInterfaces1.IPBUTool
     Private Function CheckSEVersion(ByVal Application As SolidEdgeFramework_VALRETIA.Application, ByVal TestVersion As Integer) As Boolean
         If TestVersion = 0 Then Return True
         If Application Is Nothing Then Return False
-        Return CInt(Application.Version.Split(CChar("."))(0)) = TestVersion
+        Return CInt(Application.Version.Split("."c)(0)) = TestVersion
     End Function
 
     ''' <summary>
@@ -284,18 +284,18 @@ Public Class VALRETIATool : Implements VALRETIAToolInterfaces1.IPBUTool
         Return _Nls.Language
     End Function
 
-    Private Sub ShowLangFileError(ByVal RC As Integer, ByVal Tip As String, ByRef FoundError As Boolean)
-        Dim M As String = ""
+    Private Sub ShowLangFileError(ByVal RC As Integer, ByVal Key As String, ByRef FoundError As Boolean)
+        Dim Message As String = ""
         If RC <> 0 Then
             Select Case RC
                 Case 1
-                    M = "Key: " & Tip & " not found"
+                    Message = "Key: " & Key & " not found"
                 Case 2
-                    M = "Substitute error: " & Tip
+                    Message = "Substitute error: " & Key
                 Case 3
-                    M = "Value error: " & Tip
+                    Message = "Value error: " & Key
             End Select
-            MsgBox(M, 48, MY_SHORT_NAME)
+            MsgBox(Message, MsgBoxStyle.Exclamation, MY_SHORT_NAME)
             FoundError = True
         End If
     End Sub
