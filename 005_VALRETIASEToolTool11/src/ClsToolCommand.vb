@@ -76,7 +76,7 @@ Partial Friend Class ClsToolCommand
         _IsStarted = True
         If _TCommandInfo.HasDialog Then
             'if you use CUSTOM_COMMAND_RESOURCE_BUTTON then the command is in Solid Edge this is only necessary if you want a command "in commandbar cmdchain" of SE
-            _SECommand = _TCommandInfo.Parent.SEApplication.CreateCommand(2)
+            _SECommand = _TCommandInfo.Parent.SEApplication.CreateCommand(SeCmdTypeConstants.seCmdTypeDialog)
             ' Handlers are attached before Start so events raised by the started command reach
             ' this object.
             AddAllHandlers(TCommandInfo.HasDialog, _TCommandInfo.DoMouseEvents, _TCommandInfo.DoKeyboardEvents)
@@ -86,9 +86,9 @@ Partial Friend Class ClsToolCommand
             If _TCommandInfo.RunAndTerminate Then
                 ' Only run-and-terminate commands without a dialog use a different CreateCommand
                 ' argument.
-                _SECommand = _TCommandInfo.Parent.SEApplication.CreateCommand(1)
+                _SECommand = _TCommandInfo.Parent.SEApplication.CreateCommand(SeCmdTypeConstants.seCmdTypeSEType)
             Else
-                _SECommand = _TCommandInfo.Parent.SEApplication.CreateCommand(2)
+                _SECommand = _TCommandInfo.Parent.SEApplication.CreateCommand(SeCmdTypeConstants.seCmdTypeDialog)
             End If ' If command has a dialog then execute InitFunctionSteps and if returns 1 show DialogForm
             AddAllHandlers(TCommandInfo.HasDialog, _TCommandInfo.DoMouseEvents, _TCommandInfo.DoKeyboardEvents)
             _SECommand.Start()
@@ -197,8 +197,8 @@ Partial Friend Class ClsToolCommand
             Exit Sub
         End If
         ' This runs on each idle call to keep a floating dialog in step with the host window
-        ' state. State 1 hides it, any other state shows it.
-        If _TCommandInfo.Parent.SEApplication.WindowState = 1 Then
+        ' state. A minimised host hides it, any other state shows it.
+        If _TCommandInfo.Parent.SEApplication.WindowState = SolidEdgeConstants.WindowState.seWindowStateMinimized Then
             FormToTop(True)
         Else
             FormToTop(False)

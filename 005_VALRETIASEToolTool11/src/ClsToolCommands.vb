@@ -120,7 +120,7 @@ Friend Class ClsToolCommands
                 ' Any requested command is replaced by command 1 when the model link check fails.
                 ' The redirect happens after the range check, so the command list must hold at
                 ' least two entries.
-                CmdID = 1
+                CmdID = CommandId.CmdGenListFallback
             End If
         End If
         If _RunningCommand IsNot Nothing Then

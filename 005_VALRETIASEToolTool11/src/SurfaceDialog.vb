@@ -106,14 +106,14 @@ Partial Class SurfaceDialog
         Me.Hide()
         ' OK passes step 2 and Abort passes step 0; otherwise the two handlers differ only in
         ' DialogResult.
-        Me.MyTCommandInfo.ToolSteps.SetStep(2, "")
+        Me.MyTCommandInfo.ToolSteps.SetStep(Command1Steps.STEP_DRAW, "")
         Me.MyTCommandInfo.Parent.TerminateCommand()
     End Sub
 
     Private Sub BtnAbort_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnAbort.Click
         Me.DialogResult = Windows.Forms.DialogResult.Abort
         Me.Hide()
-        Me.MyTCommandInfo.ToolSteps.SetStep(0, "")
+        Me.MyTCommandInfo.ToolSteps.SetStep(CommandSteps.CommandStepStates.STEP_Idle, "")
         Me.MyTCommandInfo.Parent.TerminateCommand()
     End Sub
 
