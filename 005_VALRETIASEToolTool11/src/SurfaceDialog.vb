@@ -62,22 +62,21 @@ Partial Class SurfaceDialog
             Call SetFormMode(Me, .SEApplication, False, Me.MyTCommandInfo.DialogFloating, .Options.PrivateConfig.Form1Left, .Options.PrivateConfig.Form1Top)
         End With
 
-        Dim DraftView As SolidEdgeDraft_VALRETIA.DraftDocument = Nothing
+        Dim objDraftDoc As SolidEdgeDraft_VALRETIA.DraftDocument = Nothing
         Dim objSheet As SolidEdgeDraft_VALRETIA.Sheet = Nothing
 
         ' Options are bound only for a draft document; otherwise DataContext stays Nothing, which
         ' VisibleChanged checks before using it.
         If Me.MyTCommandInfo.Parent.SEApplication.ActiveDocumentType = SolidEdgeFramework_VALRETIA.DocumentTypeConstants.igDraftDocument Then
 
-            DraftView = Me.MyTCommandInfo.Parent.SEApplication.ActiveDocument
-            objSheet = DraftView.ActiveSheet
-            Dim opts As New LocalWPFOptions(VALRETIATool.ToolOptions.GlobalConfig, Me.MyTCommandInfo.Parent.NLS, objSheet)
-            Me.UcSurface1.DataContext = opts
+            objDraftDoc = Me.MyTCommandInfo.Parent.SEApplication.ActiveDocument
+            objSheet = objDraftDoc.ActiveSheet
+            Me.UcSurface1.DataContext = New LocalWPFOptions(VALRETIATool.ToolOptions.GlobalConfig, Me.MyTCommandInfo.Parent.NLS, objSheet)
         End If
 
         ' Both COM references are released on every path, including when they were never assigned.
         ReleaseCOM(objSheet)
-        ReleaseCOM(DraftView)
+        ReleaseCOM(objDraftDoc)
     End Sub
 
     Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOK.Click
@@ -133,18 +132,18 @@ Partial Class SurfaceDialog
             If Me.MyTCommandInfo.DoMouseEvents Then
             End If
 
-            Dim DraftView As SolidEdgeDraft_VALRETIA.DraftDocument = Nothing
+            Dim objDraftDoc As SolidEdgeDraft_VALRETIA.DraftDocument = Nothing
             Dim objSheet As SolidEdgeDraft_VALRETIA.Sheet = Nothing
             If Me.MyTCommandInfo.Parent.SEApplication.ActiveDocumentType = SolidEdgeFramework_VALRETIA.DocumentTypeConstants.igDraftDocument Then
-                DraftView = Me.MyTCommandInfo.Parent.SEApplication.ActiveDocument
-                objSheet = DraftView.ActiveSheet
+                objDraftDoc = Me.MyTCommandInfo.Parent.SEApplication.ActiveDocument
+                objSheet = objDraftDoc.ActiveSheet
                 If Not Me.UcSurface1.DataContext Is Nothing Then
                     Dim opts As LocalWPFOptions = CType(Me.UcSurface1.DataContext, LocalWPFOptions)
 
                     opts.Update(VALRETIATool.ToolOptions.GlobalConfig, objSheet)
                 End If
                 ReleaseCOM(objSheet)
-                ReleaseCOM(DraftView)
+                ReleaseCOM(objDraftDoc)
             End If
         Else
             With Me.MyTCommandInfo
@@ -154,9 +153,6 @@ Partial Class SurfaceDialog
     End Sub
 
     Private Function GetStartSymbol()
-        Dim opts As LocalWPFOptions = CType(Me.UcSurface1.DataContext, LocalWPFOptions)
-
-        Dim strExplicit As String = ""
         ' A fresh instance, so no text or type carries over from a previous OK.
         _symbol = New SurfFinishSymb
 
@@ -180,25 +176,25 @@ Partial Class SurfaceDialog
         End If
 
         ' True if either text is present; this chooses the WithoutBar variant of each symbol type.
-        Dim STBool As Boolean = Not String.IsNullOrEmpty(_symbol.SamplingLength) Or Not String.IsNullOrEmpty(_symbol.ProductionMethod)
+        Dim HasText As Boolean = Not String.IsNullOrEmpty(_symbol.SamplingLength) Or Not String.IsNullOrEmpty(_symbol.ProductionMethod)
 
         ' Any index other than 0 to 2, such as -1 with nothing selected, leaves
         ' SurfaceFinishSymbol as New SurfFinishSymb set it.
         Select Case Me.UcSurface1.comboSymbol.SelectedIndex
             Case 0
-                If STBool Then
+                If HasText Then
                     _symbol.SurfaceFinishSymbol = DimSurfTextureSymTypeConstants.igDimSurfTextureSubWithoutBarSchematic
                 Else
                     _symbol.SurfaceFinishSymbol = DimSurfTextureSymTypeConstants.igDimSurfTextureSubSchematic
                 End If
             Case 1
-                If STBool Then
+                If HasText Then
                     _symbol.SurfaceFinishSymbol = DimSurfTextureSymTypeConstants.igDimSurfTextureNoMachiningWithoutBarSchematic
                 Else
                     _symbol.SurfaceFinishSymbol = DimSurfTextureSymTypeConstants.igDimSurfTextureNoMachiningSchematic
                 End If
             Case 2
-                If STBool Then
+                If HasText Then
                     _symbol.SurfaceFinishSymbol = DimSurfTextureSymTypeConstants.igDimSurfTextureEachWithoutBarSchematic
                 Else
                     _symbol.SurfaceFinishSymbol = DimSurfTextureSymTypeConstants.igDimSurfTextureEachSchematic
