@@ -18,7 +18,7 @@ Public Class LocalWPFOptions
 	''' This holds the same object passed to Update, not a copy. The Add and Delete handlers check
 	''' it so that global entries are never added twice or deleted.
 	''' </summary>
-	Private _tempGlobalProp As ToolGlobalProperties
+	Private _globalProperties As ToolGlobalProperties
 	Private _NLS As VALRETIA.Framework.Text.NLS
 
 	Public Property SymbolSelValue As Integer
@@ -113,7 +113,7 @@ Public Class LocalWPFOptions
 		'Purpose: Adding new surfaceroughness to the list
 		'
 		'######################################################################################################
-		If ListSurfaceRoughness.Contains(CStr(arg)) Or _tempGlobalProp.ListSurfaceRoughness.Contains(CStr(arg)) Then Exit Sub
+		If ListSurfaceRoughness.Contains(CStr(arg)) Or _globalProperties.ListSurfaceRoughness.Contains(CStr(arg)) Then Exit Sub
 		ListSurfaceRoughness.Add(CStr(arg))
 		SurfaceRoughnessSelValue = CStr(arg)
 	End Sub
@@ -125,7 +125,7 @@ Public Class LocalWPFOptions
 		'Purpose: Checks if the surfaceroughness can be added to the list
 		'
 		'######################################################################################################
-		If ListSurfaceRoughness.Contains(CStr(arg)) Or _tempGlobalProp.ListSurfaceRoughness.Contains(CStr(arg)) Then
+		If ListSurfaceRoughness.Contains(CStr(arg)) Or _globalProperties.ListSurfaceRoughness.Contains(CStr(arg)) Then
 			Return False
 		Else
 			Return True
@@ -156,7 +156,7 @@ Public Class LocalWPFOptions
 		'Purpose: Deleting command for surfaceroughness
 		'
 		'######################################################################################################
-		If ListSurfaceRoughness.Contains(CStr(arg)) And Not _tempGlobalProp.ListSurfaceRoughness.Contains(CStr(arg)) And Not String.IsNullOrEmpty(CStr(arg)) Then
+		If ListSurfaceRoughness.Contains(CStr(arg)) And Not _globalProperties.ListSurfaceRoughness.Contains(CStr(arg)) And Not String.IsNullOrEmpty(CStr(arg)) Then
 			ListSurfaceRoughness.Remove(CStr(arg))
 		End If
 	End Sub
@@ -183,7 +183,7 @@ Public Class LocalWPFOptions
 		'Purpose: Adding new production method to ListProductionMethod
 		'
 		'######################################################################################################
-		If ListProductionMethod.Contains(CStr(arg)) Or _tempGlobalProp.ListProductionMethod.Contains(CStr(arg)) Then Exit Sub
+		If ListProductionMethod.Contains(CStr(arg)) Or _globalProperties.ListProductionMethod.Contains(CStr(arg)) Then Exit Sub
 		ListProductionMethod.Add(CStr(arg))
 		ProductionMethodSelValue = CStr(arg)
 	End Sub
@@ -209,7 +209,7 @@ Public Class LocalWPFOptions
 		'Purpose: Deleting command for ListProductionMethod
 		'
 		'######################################################################################################
-		If ListProductionMethod.Contains(CStr(arg)) And Not _tempGlobalProp.ListProductionMethod.Contains(CStr(arg)) And Not String.IsNullOrEmpty(CStr(arg)) Then
+		If ListProductionMethod.Contains(CStr(arg)) And Not _globalProperties.ListProductionMethod.Contains(CStr(arg)) And Not String.IsNullOrEmpty(CStr(arg)) Then
 			ListProductionMethod.Remove(CStr(arg))
 		End If
 	End Sub
@@ -278,7 +278,7 @@ Public Class LocalWPFOptions
 		'Purpose: Initializes all properties from the global properties and the document attributes from the sheet.
 		'
 		'######################################################################################################
-		_tempGlobalProp = globalProperties
+		_globalProperties = globalProperties
 		'this order is relevant as it is tied to the symbols
 		ListProductionMethod.Clear()
 		ListSurfaceRoughness.Clear()
@@ -287,16 +287,16 @@ Public Class LocalWPFOptions
 		ListProductionMethod.Add(String.Empty)
 		ListSurfaceRoughness.Add(String.Empty)
 
-		Dim temp As ObservableCollection(Of String) = VALRETIATool.ToolOptions.ReadAttributesFromSheet(Of ObservableCollection(Of String))(sheet, "UISurfaceDlg", "ListProductionMethod")
+		Dim StoredEntries As ObservableCollection(Of String) = VALRETIATool.ToolOptions.ReadAttributesFromSheet(Of ObservableCollection(Of String))(sheet, "UISurfaceDlg", "ListProductionMethod")
 		' A Nothing result from the sheet read leaves just the blank entry before the defaults.
-		If Not temp Is Nothing Then
-			For Each Item As String In temp
+		If Not StoredEntries Is Nothing Then
+			For Each Item As String In StoredEntries
 				ListProductionMethod.Add(Item)
 			Next
 		End If
-		temp = VALRETIATool.ToolOptions.ReadAttributesFromSheet(Of ObservableCollection(Of String))(sheet, "UISurfaceDlg", "ListSurfaceRoughness")
-		If Not temp Is Nothing Then
-			For Each Item As String In temp
+		StoredEntries = VALRETIATool.ToolOptions.ReadAttributesFromSheet(Of ObservableCollection(Of String))(sheet, "UISurfaceDlg", "ListSurfaceRoughness")
+		If Not StoredEntries Is Nothing Then
+			For Each Item As String In StoredEntries
 				ListSurfaceRoughness.Add(Item)
 			Next
 		End If
@@ -311,10 +311,10 @@ Public Class LocalWPFOptions
 
 		' Global defaults go last. No duplicate check is done against the sheet entries added
 		' above.
-		For Each value As String In _tempGlobalProp.ListProductionMethod
+		For Each value As String In _globalProperties.ListProductionMethod
 			ListProductionMethod.Add(value)
 		Next
-		For Each value As String In _tempGlobalProp.ListSurfaceRoughness
+		For Each value As String In _globalProperties.ListSurfaceRoughness
 			ListSurfaceRoughness.Add(value)
 		Next
 
@@ -365,11 +365,10 @@ Public Class ConverterNlsToString
 		' The bound value must be an NLS and the parameter a String. Any other combination returns
 		' UnsetValue, so the binding falls back to its default.
 		If TypeOf value Is Framework.Text.NLS And TypeOf parameter Is String Then
-			Dim helpstring As String = DirectCast(parameter, String)
-			Dim temp As Framework.Text.NLS = (DirectCast(value, Framework.Text.NLS))
-			Dim linenr As Integer
-			Dim ret As String = temp.GetNLString(helpstring, linenr)
-			Return ret
+			Dim Key As String = DirectCast(parameter, String)
+			Dim Texts As Framework.Text.NLS = DirectCast(value, Framework.Text.NLS)
+			Dim ResultCode As Integer
+			Return Texts.GetNLString(Key, ResultCode)
 		Else
 			Return DependencyProperty.UnsetValue
 		End If
