@@ -189,9 +189,6 @@ Module SE_Tool_Functions
     ''' Nothing; other types leave SelectedPart unchanged.
     ''' </summary>
     Public Function GetSelectedPartOcc(ByRef GraphicDispatch As Object, ByRef SelectedPart As Object) As Boolean
-        Dim oRef As SolidEdgeFramework_VALRETIA.Reference = Nothing
-        Dim oTmp As Object = Nothing
-
         Dim SelCOMObjType As SolidEdgeConstants_VALRETIA.ObjectType
         SelCOMObjType = GetSEObjectCOMType(GraphicDispatch)
         GetSelectedPartOcc = False
@@ -250,8 +247,7 @@ Module SE_Tool_Functions
 
 
     Public Function GetCoodSysSelected(ByRef GraphicDispatch As Object, ByRef SelectedCS As SolidEdgePart_VALRETIA.CoordinateSystem, ByVal ParentName As String) As Boolean
-        Dim SelParent As Object = Nothing
-        Dim Ref As Object = Nothing
+        Dim SelObject As Object = Nothing
         Dim ParentObj As Object = Nothing
 
         ' The caller's previous coordinate system is released and cleared before anything else.
@@ -263,16 +259,16 @@ Module SE_Tool_Functions
         If GetSEObjectCOMType(GraphicDispatch) = SolidEdgeConstants_VALRETIA.ObjectType.igReference2dObject Then
             Try
                 ParentObj = GraphicDispatch.Parent
-                SelParent = GraphicDispatch.object
+                SelObject = GraphicDispatch.object
 
-                If GetSEObjectCOMType(SelParent) = SolidEdgeConstants_VALRETIA.ObjectType.igCoordinateSystem And _
+                If GetSEObjectCOMType(SelObject) = SolidEdgeConstants_VALRETIA.ObjectType.igCoordinateSystem And _
                 ParentName = ParentObj.name Then
                 End If
             Catch ex As Exception
             End Try
         End If
 
-        ReleaseCOM(SelParent)
+        ReleaseCOM(SelObject)
         ReleaseCOM(ParentObj)
       
     End Function
@@ -283,9 +279,9 @@ Module SE_Tool_Functions
     ''' cast to Edge throws, is caught, and gives False.
     ''' </summary>
     Public Function GetSelectedCircleEdge(ByRef GraphicDispatch As Object, ByRef SelectedEdge As SolidEdgeGeometry_VALRETIA.Edge, ByRef EdgeType As SolidEdgeGeometry_VALRETIA.GNTTypePropertyConstants) As Boolean
-        Dim Ref As SolidEdgeGeometry_VALRETIA.Edge = Nothing
+        Dim SelEdge As SolidEdgeGeometry_VALRETIA.Edge = Nothing
         Dim GeoType As SolidEdgeGeometry_VALRETIA.GNTTypePropertyConstants
-        Dim obj As Object = Nothing
+        Dim EdgeGeometry As Object = Nothing
 
         GetSelectedCircleEdge = False
         ' Reset first so a failed pick leaves SelectedEdge as Nothing and EdgeType as 0.
@@ -293,22 +289,22 @@ Module SE_Tool_Functions
         EdgeType = 0
 
         Try
-            Ref = GraphicDispatch
-            obj = Ref.Geometry
+            SelEdge = GraphicDispatch
+            EdgeGeometry = SelEdge.Geometry
 
-            GeoType = GetSEObjectCOMType(obj)
+            GeoType = GetSEObjectCOMType(EdgeGeometry)
 
             Select Case GeoType
                 Case SolidEdgeConstants_VALRETIA.GNTTypePropertyConstants.seGNTEllipseTypeProperty
                     EdgeType = GeoType
-                    SelectedEdge = Ref
+                    SelectedEdge = SelEdge
                     GetSelectedCircleEdge = True
             End Select
 
         Catch ex As Exception
         Finally
             ' Only the geometry is released; the edge itself is handed back through SelectedEdge.
-            ReleaseCOM(obj)
+            ReleaseCOM(EdgeGeometry)
         End Try
     End Function
 
