@@ -164,8 +164,8 @@ Module ToolBase
         ' position against the screens. Attached mode optionally captures, attaches, then places
         ' the form at the stored or default position. With neither floating nor an application
         ' given, nothing changes.
-        Dim FrmLeft1 As Integer
-        Dim FrmTop1 As Integer
+        Dim AppLeft As Integer
+        Dim AppTop As Integer
 
         If FrmFloating Then
             If Change Then
@@ -220,15 +220,15 @@ Module ToolBase
             ' They are overwritten at the end with the position the form ends at inside the host.
             If Change Then
                 'If change, show old stored App pos staggered
-                FrmTop1 = FrmTop + TopDelta
-                FrmLeft1 = FrmLeft + LeftDelta
-                GetFormAppPosition(SEAppl, FrmLeft1, FrmTop1)
-                If FrmLeft1 = 0 And FrmTop1 = 0 Then
-                    FrmLeft1 = FORM_DEF_X
-                    FrmTop1 = FORM_DEF_Y
+                AppTop = FrmTop + TopDelta
+                AppLeft = FrmLeft + LeftDelta
+                GetFormAppPosition(SEAppl, AppLeft, AppTop)
+                If AppLeft = 0 And AppTop = 0 Then
+                    AppLeft = FORM_DEF_X
+                    AppTop = FORM_DEF_Y
                 End If
-                ThisForm.Top = FrmTop1
-                ThisForm.Left = FrmLeft1
+                ThisForm.Top = AppTop
+                ThisForm.Left = AppLeft
 
                 'change mode - save current App pos
                 FrmLeft = ThisForm.Left
@@ -366,21 +366,19 @@ Module ToolBase
     Friend Function GetSEMPVersion(ByVal Appl As SolidEdgeFramework_VALRETIA.Application) As Integer
         ' This returns -1 when the version string has fewer than three dot-separated parts or the
         ' third part is not a number, so "111.0" gives -1.
-        Dim ThisVersion As String
-        Dim VSplt() As String
-        Dim ReturnVrs As Integer
-        ThisVersion = Appl.Version
-        VSplt = ThisVersion.Split(New [Char]() {"."c})
-        If VSplt.Length >= 3 Then
+        Dim VersionParts() As String
+        Dim ServicePack As Integer
+        VersionParts = Appl.Version.Split(New [Char]() {"."c})
+        If VersionParts.Length >= 3 Then
             Try
-                ReturnVrs = CInt(VSplt(2))
+                ServicePack = CInt(VersionParts(2))
             Catch ex As Exception
-                ReturnVrs = -1
+                ServicePack = -1
             End Try
         Else
             Return -1
         End If
-        Return ReturnVrs
+        Return ServicePack
     End Function
 
     ''' <summary>
@@ -415,7 +413,6 @@ Module ToolBase
     End Function
 
     Friend Function GetLanguageSource(ByVal Startpath As String) As String
-        Dim mySource As String = ""
         Dim Indir As New DirectoryInfo(Startpath)
         Dim DirPath As String
         ' If the start folder is named "tools" in any letter case, Languages is looked for beside
@@ -427,10 +424,9 @@ Module ToolBase
             DirPath = Indir.FullName
         End If
         DirPath &= "\Languages"
-        mySource = DirPath
 
         Indir = Nothing
-        Return mySource
+        Return DirPath
     End Function
 
     ''' <summary>
@@ -439,12 +435,10 @@ Module ToolBase
     ''' <returns>The registry path</returns>
     ''' <remarks></remarks>
     Friend Function RegistryPath() As String
-        Dim strPath As String
         ' The path is relative to HKCU and built from MY_SE_VERSION and MY_SHORT_NAME. Changing
         ' either moves where settings are read and written, and values stored under the old path
         ' are no longer found.
-        strPath = "VALRETIA\SE Tools\Version " & MY_SE_VERSION & "\Tools\" & MY_SHORT_NAME
-        Return strPath
+        Return "VALRETIA\SE Tools\Version " & MY_SE_VERSION & "\Tools\" & MY_SHORT_NAME
     End Function
 
 #End Region
@@ -461,13 +455,13 @@ Module ToolBase
         End Try
     End Function
 
-    Friend Sub ReleaseCOM(ByVal this As Object)
+    Friend Sub ReleaseCOM(ByVal ComObject As Object)
         ' Setting the parameter to Nothing clears only the local copy. The caller's variable still
         ' points to the released wrapper, and using it afterwards throws
         ' InvalidComObjectException. An object that is not a COM object is passed over.
-        If Not this Is Nothing AndAlso Marshal.IsComObject(this) Then
-            Marshal.ReleaseComObject(this)
-            this = Nothing
+        If Not ComObject Is Nothing AndAlso Marshal.IsComObject(ComObject) Then
+            Marshal.ReleaseComObject(ComObject)
+            ComObject = Nothing
         End If
     End Sub
 #End Region
