@@ -16,7 +16,6 @@ Module ModulePart
 
     Friend Function IsModelLinkOK(ByVal objDraft As SolidEdgeDraft_VALRETIA.DraftDocument, ByVal ToolNLS As NLS, ByVal ShowMessages As Boolean, ByVal AllowAssemblies As Boolean, ByRef ErrorMessage As String) As Boolean
 
-        Dim ItemNum As Integer
         Dim ModelLinks As SolidEdgeDraft_VALRETIA.ModelLinks = Nothing
         Dim ModelLink As SolidEdgeDraft_VALRETIA.ModelLink = Nothing 'Interface of a ModelLink
 
@@ -54,16 +53,16 @@ Module ModulePart
 
     Friend Function getPartInfos(ByVal objDraft As SolidEdgeDraft_VALRETIA.DraftDocument, ByVal ToolNLS As NLS, ByVal AllowAssemblies As Boolean, ByVal NameUngekennzOberflaechen As String, ByVal NamePlaceholderSymbol As String, ByRef UngekennzOberflaechen As String, ByRef PlaceholderSymbols As List(Of String), ByRef ErrorMessage As String) As Boolean
 
-        Dim partdocRef As SolidEdgeDraft_VALRETIA.ModelLink = Nothing
+        Dim ModelLink As SolidEdgeDraft_VALRETIA.ModelLink = Nothing
         Dim ModelLinks As SolidEdgeDraft_VALRETIA.ModelLinks = Nothing
 
         ' Messages are suppressed here; the caller receives the text through ErrorMessage.
         If IsModelLinkOK(objDraft, ToolNLS, False, AllowAssemblies, ErrorMessage) Then
 
             ModelLinks = objDraft.ModelLinks
-            partdocRef = ModelLinks.Item(1)
+            ModelLink = ModelLinks.Item(1)
 
-            Return getUngekennzeichneteOberflaechen(partdocRef.ModelDocument, ToolNLS, NameUngekennzOberflaechen, NamePlaceholderSymbol, UngekennzOberflaechen, PlaceholderSymbols, ErrorMessage)
+            Return getUngekennzeichneteOberflaechen(ModelLink.ModelDocument, ToolNLS, NameUngekennzOberflaechen, NamePlaceholderSymbol, UngekennzOberflaechen, PlaceholderSymbols, ErrorMessage)
 
         Else
             Return False
