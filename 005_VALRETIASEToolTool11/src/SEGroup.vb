@@ -25,18 +25,16 @@ Class SEGroup
 
     Public Function GetSymbolGroupPosition(ByVal thisSheet As Sheet) As Point2D
 
-        Dim oldGroups As Groups = Nothing
+        Dim SheetGroups As Groups = Nothing
         Dim GroupIndex As Integer
-        Dim x1 As Double
-        Dim y1 As Double
         Dim x2 As Double
         Dim y2 As Double
 
 
         GetSymbolGroupPosition = Nothing
 
-        oldGroups = thisSheet.Groups
-        With oldGroups
+        SheetGroups = thisSheet.Groups
+        With SheetGroups
             ' Searched from the highest index; only the last group with the name is used.
             For GroupIndex = .Count To 1 Step -1
                 Try
@@ -54,17 +52,17 @@ Class SEGroup
 
         End With
 
-        ReleaseCOM(oldGroups)
+        ReleaseCOM(SheetGroups)
 
     End Function
 
     Public Sub DeleteGroup(ByVal thisSheet As Sheet)
 
-        Dim oldGroups As Groups = Nothing
+        Dim SheetGroups As Groups = Nothing
         Dim GroupIndex As Integer
 
-        oldGroups = thisSheet.Groups
-        With oldGroups
+        SheetGroups = thisSheet.Groups
+        With SheetGroups
             ' Only one matching group is deleted; other groups with the same name stay on the
             ' sheet.
             For GroupIndex = .Count To 1 Step -1
@@ -80,23 +78,23 @@ Class SEGroup
 
         End With
 
-        ReleaseCOM(oldGroups)
+        ReleaseCOM(SheetGroups)
 
     End Sub
 
 
     Public Function AddGroup(ByVal thisSheet As Sheet) As Group
 
-        Dim oldGroups As Groups = Nothing
+        Dim SheetGroups As Groups = Nothing
 
         ' Returns Nothing on failure, and the caller then draws nothing.
         Try
-            oldGroups = thisSheet.Groups
-            AddGroup = oldGroups.Add(_GroupName)
+            SheetGroups = thisSheet.Groups
+            AddGroup = SheetGroups.Add(_GroupName)
         Catch ex As Exception
             AddGroup = Nothing
         Finally
-            ReleaseCOM(oldGroups)
+            ReleaseCOM(SheetGroups)
         End Try
 
     End Function
