@@ -14,11 +14,11 @@ Friend Class MyProgramOptions
         Set(ByVal value As ToolPrivateProperties)
             ' Keep the previous object so it can be dropped from the option list before the new
             ' one is added; otherwise both would stay registered.
-            Dim tmpProperties As ToolPrivateProperties = _privateConfig
+            Dim PreviousConfig As ToolPrivateProperties = _privateConfig
             _privateConfig = value
 
             If Not options Is Nothing And Not _privateConfig Is Nothing Then
-                options.RemovePrivateOption(tmpProperties)
+                options.RemovePrivateOption(PreviousConfig)
 
                 options.AddPrivateOption(_privateConfig)
             End If
@@ -213,11 +213,11 @@ Friend Class MyProgramOptions
 
         stringReaderxml = New System.IO.StringReader(serialString)
 
-        Dim myT As T
+        Dim Result As T
 
-        myT = CType(serializerxml.Deserialize(stringReaderxml), T)
+        Result = CType(serializerxml.Deserialize(stringReaderxml), T)
         stringReaderxml.Close()
 
-        Return myT
+        Return Result
     End Function
 End Class
