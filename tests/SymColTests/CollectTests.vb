@@ -2,7 +2,7 @@ Imports System.IO
 Imports VALRETIA.Framework.Geometry
 
 ''' <summary>
-''' S2/S3 below the dialog: the note drawn by ModuleDrawSymbols (position, stored offset,
+''' Below the dialog: the note drawn by ModuleDrawSymbols (position, stored offset,
 ''' placeholders), the model link check, and the model command (Command0Steps) run through
 ''' ClsToolCommand on the host stand-in, with the fallback to the interactive command.
 ''' </summary>

@@ -1,5 +1,5 @@
 ''' <summary>
-''' S4: the symbol rules of SurfFinishSymb and ModuleSurfSymbols: reading a sheet symbol
+''' The symbol rules of SurfFinishSymb and ModuleSurfSymbols: reading a sheet symbol
 ''' (placeholders, cut-off, roughness), the text form, placeholder definitions, key and equality,
 ''' sort order, and collecting a sheet's symbols with exclusions.
 ''' </summary>

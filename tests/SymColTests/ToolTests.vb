@@ -1,7 +1,7 @@
 Imports System.IO
 
 ''' <summary>
-''' S1: the tool's identity, initialisation (texts, version check, options from SymCol.xml) and
+''' The tool's identity, initialisation (texts, version check, options from SymCol.xml) and
 ''' command rules, through SymColTool and VALRETIAToolInfo as the add-in calls them.
 ''' </summary>
 <TestFixture>
