@@ -2,7 +2,7 @@ Imports Microsoft.Win32
 Imports SolidEdgeFramework_VALRETIA
 
 ''' <summary>
-''' The add-in's jobs A1-A8 in the host stand-in, with the free fixture tool in bin/Tools, then the
+''' The add-in's jobs in the host stand-in, with the free fixture tool in bin/Tools, then the
 ''' rules ReadTools, the licences and the command routing rest on.
 ''' </summary>
 <TestFixture, NonParallelizable>
@@ -54,7 +54,7 @@ Public Class AddinTests
     End Function
 
 #Region "Jobs"
-    <Test> Public Sub A1_ConnectReadsLanguageToolsAndSetsTheAddinObject()
+    <Test> Public Sub ConnectReadsLanguageToolsAndSetsTheAddinObject()
         Assert.That(Connect(), [Is].Empty)
         Assert.That(m_NLS.Language, [Is].EqualTo("en-US"))
         Assert.That(m_AddinTools.Item(100).ToolShortName, [Is].EqualTo("Free"))
@@ -64,7 +64,7 @@ Public Class AddinTests
         Assert.That(HostAddIn.Visible, [Is].True)
     End Sub
 
-    <Test> Public Sub A2_EnvironmentGetsTheToolCommandsAndUpdateUIDressesThem()
+    <Test> Public Sub EnvironmentGetsTheToolCommandsAndUpdateUIDressesThem()
         Connect()
         Addin.OnConnectToEnvironment(DRAFT, Nothing, True)
         Addin.OnConnectToEnvironment(PART, Nothing, True)
@@ -85,7 +85,7 @@ Public Class AddinTests
         Assert.That(draftButtons(1).HelpContextId, [Is].EqualTo(10000))
     End Sub
 
-    <Test> Public Sub A3_CommandStartsToolCommandOnActiveDocument()
+    <Test> Public Sub CommandStartsToolCommandOnActiveDocument()
         Connect()
         Dim doc As Object = App.Documents.Add("SolidEdge.DraftDocument")
         Addin.OnCommand(10001)
@@ -93,7 +93,7 @@ Public Class AddinTests
         Assert.That(Fixture().LastDocument, [Is].SameAs(doc))
     End Sub
 
-    <Test> Public Sub A4_DisconnectTerminatesTheTools()
+    <Test> Public Sub DisconnectTerminatesTheTools()
         Connect()
         Dim tool As Object = Fixture()
         Addin.OnDisconnection(SeDisconnectMode.seDisconnectAtShutdown)
@@ -101,7 +101,7 @@ Public Class AddinTests
         Assert.That(m_AddinTools.Item(100).Initalised, [Is].False)
     End Sub
 
-    <Test> Public Sub A5_RegistrationWritesAndRemovesTheClassKey()
+    <Test> Public Sub RegistrationWritesAndRemovesTheClassKey()
         Dim docs As String = IO.Path.Combine(BinDir, "Docs")
         IO.Directory.CreateDirectory(docs)
         IO.File.WriteAllText(IO.Path.Combine(docs, "ReleaseInfo107.3.chm"), "")
@@ -134,7 +134,7 @@ Public Class AddinTests
         End Try
     End Sub
 
-    <Test> Public Sub A6_CommandHelpShowsTheIds()
+    <Test> Public Sub CommandHelpShowsTheIds()
         Connect()
         Using answer As New DialogAnswerer
             Addin.OnCommandHelp(5, 6, 7)
@@ -142,7 +142,7 @@ Public Class AddinTests
         End Using
     End Sub
 
-    <Test> Public Sub A7_LoggingTakesTheConfigFileBesideTheAddin()
+    <Test> Public Sub LoggingTakesTheConfigFileBesideTheAddin()
         Dim config As String = IO.Path.Combine(BinDir, "SEToolsAddinLogConfig.xml")
         IO.File.WriteAllText(config, "<log4net><appender name=""Mem"" type=""log4net.Appender.MemoryAppender"" />" &
                              "<root><level value=""INFO"" /><appender-ref ref=""Mem"" /></root></log4net>")
@@ -158,7 +158,7 @@ Public Class AddinTests
         Assert.That(log4net.LogManager.GetRepository().GetAppenders().Select(Function(a) a.Name), Has.Member("ConsoleAppender"))
     End Sub
 
-    <Test> Public Sub A8_RegistryHelpersAndCrypt()
+    <Test> Public Sub RegistryHelpersAndCrypt()
         Assert.That(SEAddinToolInfo.GetEnabled("Free", 0, 107), [Is].True)
         Assert.That(SEAddinToolInfo.SetEnabled(False, "Free", 0, 107), [Is].True)
         Assert.That(SEAddinToolInfo.GetEnabled("Free", 107, 107), [Is].False)

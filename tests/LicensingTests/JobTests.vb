@@ -3,7 +3,7 @@ Imports Microsoft.Win32
 Imports Licensing
 
 ''' <summary>
-''' One test per job of the licence manager (L1 to L8), through frmMain and Preferences as the
+''' One test per job of the licence manager, through frmMain and Preferences as the
 ''' program builds them.
 ''' </summary>
 <TestFixture>
@@ -11,7 +11,7 @@ Public Class JobTests
     Inherits LicensingTestBase
 
     <Test>
-    Public Sub L1_Start_ShowsTextsHostVersionToolsAndNoLicences()
+    Public Sub Start_ShowsTextsHostVersionToolsAndNoLicences()
         Dim Main As frmMain = OpenMain()
 
         StringAssert.StartsWith("VALRETIA SE Tools License manager -  V ", Main.Text)
@@ -29,7 +29,7 @@ Public Class JobTests
     End Sub
 
     <Test>
-    Public Sub L2_OpenLicenceFile_IsReadAndRefused()
+    Public Sub OpenLicenceFile_IsReadAndRefused()
         Dim Main As frmMain = OpenMain()
         Dim LicFile As String = Path.Combine(Temp, "test.lic")
         File.WriteAllLines(LicFile, {";licence for a test", MOD_Crypt.CryptText("HEADER"), "LicPaid"})
@@ -48,7 +48,7 @@ Public Class JobTests
     End Sub
 
     <Test>
-    Public Sub L3_GlobalPreferencesPath_IsChosenAndReset()
+    Public Sub GlobalPreferencesPath_IsChosenAndReset()
         Dim Main As frmMain = OpenMain()
         Dim Folder As String = Directory.CreateDirectory(Path.Combine(Temp, "prefs")).FullName
         Dialogs.FolderName = Folder
@@ -66,7 +66,7 @@ Public Class JobTests
     End Sub
 
     <Test>
-    Public Sub L4_Info_ListsAllToolsOrTheSelectedOne()
+    Public Sub Info_ListsAllToolsOrTheSelectedOne()
         Dim Main As frmMain = OpenMain()
 
         Main.btnInfo.PerformClick()
@@ -86,7 +86,7 @@ Public Class JobTests
     End Sub
 
     <Test>
-    Public Sub L5_LanguageMenu_SwitchesTextsAndToolLanguage()
+    Public Sub LanguageMenu_SwitchesTextsAndToolLanguage()
         Dim Main As frmMain = OpenMain()
         Dim Menu As ToolStripItemCollection = Main.ToolStripMenuItem1.DropDownItems
         Assert.That(Menu.Cast(Of ToolStripMenuItem).Select(Function(M) M.Text & If(M.Checked, "*", "")), [Is].EqualTo({"Deutsch", "English*"}))
@@ -101,7 +101,7 @@ Public Class JobTests
     End Sub
 
     <Test>
-    Public Sub L6_ProductList_SaveWritesEnabledFlagsAfterReread()
+    Public Sub ProductList_SaveWritesEnabledFlagsAfterReread()
         Dim Main As frmMain = OpenMain()
         AddRow(Main, PAID_KEY)
         AddRow(Main, FREE_KEY).Checked = True
@@ -126,7 +126,7 @@ Public Class JobTests
     End Sub
 
     <Test>
-    Public Sub L7_Preferences_EditsAndSavesTheGlobalPreferences()
+    Public Sub Preferences_EditsAndSavesTheGlobalPreferences()
         Dim PrefFile As String = WritePrefs(Path.Combine(Temp, "prefs"), 2, "global")
         SetGlobalPath(Path.GetDirectoryName(PrefFile))
         Dim Main As frmMain = OpenMain()
@@ -157,7 +157,7 @@ Public Class JobTests
     ''' <summary>Exit ends the process, so the program runs apart (LicExit starts Licensing.exe).</summary>
     <TestCase("Yes", "False")>
     <TestCase("No", Nothing)>
-    Public Sub L8_Exit_AsksToSave(ByVal Answer As String, ByVal Saved As String)
+    Public Sub Exit_AsksToSave(ByVal Answer As String, ByVal Saved As String)
         Dim Start As New ProcessStartInfo("mono", "LicExit.exe " & Answer) With {
             .WorkingDirectory = Path.GetDirectoryName(GetType(frmMain).Assembly.Location),
             .UseShellExecute = False, .RedirectStandardOutput = True}
