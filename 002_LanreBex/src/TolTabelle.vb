@@ -35,7 +35,7 @@ Module TolTabelle
         CurrentSheet = CurrentDraft.ActiveSheet
         If TCmd.SETable IsNot Nothing Then
             With TCmd.SETable
-                .LayerName = "Passmaß"
+                .LayerName = TABLE_LAYER_NAME
                 ' Five columns match the fixed indexes 0 to 4 used by PrepareTable, FillRow and
                 ' the width correction methods. ColumnCount must be set before the header loop
                 ' reads it.
@@ -322,13 +322,13 @@ Module TolTabelle
 
         Dim AllDimensions As SolidEdgeFrameworkSupport_VALRETIA.Dimensions = Nothing
         Try
-            AllDimensions = CType(ThisSheet.Dimensions, SolidEdgeFrameworkSupport_VALRETIA.Dimensions)
+            AllDimensions = ThisSheet.Dimensions
             DimCount = AllDimensions.Count
         Catch ex As Exception
             DimCount = 0
         End Try
         GlobalParameterValue = Nothing
-        VALRETIATool.SEApplication.GetGlobalParameter(CType(99, SolidEdgeFramework_VALRETIA.ApplicationGlobalConstants),
+        VALRETIATool.SEApplication.GetGlobalParameter(SolidEdgeFramework_VALRETIA.ApplicationGlobalConstants.seApplicationGlobalToleranceClassesFile,
                                             GlobalParameterValue)
 
         SEDimTolInfo.SEClassesFile = GlobalParameterValue.ToString
@@ -548,7 +548,7 @@ Module TolTabelle
         With DInfo
             ' Every row fills all five cells; the table form only decides which columns show. With
             ' no class, the text ends in a trailing space.
-            row.RowCells(0).Text = DirectCast(DInfo, SEDimInfo).DimValueDisplayed & " " & .Class
+            row.RowCells(0).Text = .DimValueDisplayed & " " & .Class
             ' Cells 1 and 4 hold the upper and lower value on two lines, which is why they are
             ' marked as half cells.
             row.RowCells(1).Text = .UpperTolString & vbLf & .LowerTolString
@@ -599,7 +599,7 @@ Module TolTabelle
         Dim TestBox As SolidEdgeFrameworkSupport_VALRETIA.TextBox = Nothing
         Dim TextEdit As SolidEdgeFrameworkSupport_VALRETIA.TextEdit = Nothing
         Try
-            TextBoxList = CType(CurrentSheet.TextBoxes, SolidEdgeFrameworkSupport_VALRETIA.TextBoxes)
+            TextBoxList = CurrentSheet.TextBoxes
             ' A temporary text box is placed at the sheet origin only to measure text, and is
             ' deleted again once its size is read.
             TestBox = TextBoxList.Add(0.0, 0.0, 0.0)
@@ -608,7 +608,7 @@ Module TolTabelle
             TextEdit.TextSize = Schriftgrad
             TestBox.BorderOffset = TabAttributes.RandOffset
             TestBox.Text = TestText
-            TestBox.PlacementType = CType(2, SolidEdgeFrameworkSupport_VALRETIA.TextPlacementTypeConstants)
+            TestBox.PlacementType = SolidEdgeFrameworkSupport_VALRETIA.TextPlacementTypeConstants.igAbovePoint
             ' The border offset counts on both sides, e.g. text width 20 and offset 1 give 22.
             BoxWidth = TestBox.Width + 2 * TestBox.BorderOffset
             BoxHeight = TestBox.Height + 2 * TestBox.BorderOffset
@@ -640,10 +640,8 @@ Module TolTabelle
 
     Public Function ParseLength(ByVal Text As String) As Double
         Try
-            Dim ParseValue As Double = 0.0
-            ParseValue = CDbl(_UOMmm.ParseUnit(SolidEdgeConstants_VALRETIA.UnitTypeConstants.igUnitDistance, _
+            Return CDbl(_UOMmm.ParseUnit(SolidEdgeConstants_VALRETIA.UnitTypeConstants.igUnitDistance, _
                                              Text))
-            Return ParseValue
         Catch ex As Exception
             ' Unparsable text and a real zero both return 0.0.
             Return 0.0
