@@ -236,21 +236,21 @@ Friend Module AutoDoc
             bHit = False
             ' The scan restarts from the first obstacle after every move, since the moved box can
             ' hit one it already passed.
-            For Each shift As MyRectangle In listRC
-                If shift.AreaIntersects(rcResult) Then
+            For Each obstacle As MyRectangle In listRC
+                If obstacle.AreaIntersects(rcResult) Then
 
                     If XIncrement Then
                         ' Moves right by the overlap measured from the obstacle's right edge plus
                         ' one line width, so XMin lies just right of the obstacle. This repeats
                         ' until nothing is hit.
-                        rcResult.Move(shift.XMax - rcResult.XMin + lineWidth, 0)
+                        rcResult.Move(obstacle.XMax - rcResult.XMin + lineWidth, 0)
                         If rcResult.XMax > maxWidth Then
                             Return rcCheck
                         End If
                     Else
                         ' Example: XMax 410, obstacle XMin 380, line width 0.5 moves 30.5 left, so
                         ' XMax becomes 379.5, just left of the obstacle.
-                        rcResult.Move(-(rcResult.XMax - shift.XMin) - lineWidth, 0)
+                        rcResult.Move(-(rcResult.XMax - obstacle.XMin) - lineWidth, 0)
                         ' Past the sheet's left edge the search gives up and returns the unshifted
                         ' corner.
                         If rcResult.XMin < 0 Then
@@ -285,7 +285,7 @@ Friend Module AutoDoc
     Public Function GetDrawingRect(lines As SolidEdgeFrameworkSupport_VALRETIA.Lines2d, width As Double, height As Double) As MyRectangle
         'get line extends for lines with min length of 80% of width or height
         'get enclosed rectangle with that
-        Dim num As Double = 0.8
+        Dim minSize As Double = 0.8
 
         Dim lineTop As List(Of SolidEdgeFrameworkSupport_VALRETIA.Line2d) = New List(Of SolidEdgeFrameworkSupport_VALRETIA.Line2d)
         Dim lineBottom As List(Of SolidEdgeFrameworkSupport_VALRETIA.Line2d) = New List(Of SolidEdgeFrameworkSupport_VALRETIA.Line2d)
@@ -307,7 +307,7 @@ Friend Module AutoDoc
 
                 Case 90, 270
                     'lineare vertical
-                    If Not line.Length < height * num Then
+                    If Not line.Length < height * minSize Then
                         'Length assumed
                         If x0 < width / 2 Then
                             lineLeft.Add(line)
@@ -320,7 +320,7 @@ Friend Module AutoDoc
 
                 Case 0, 180, 360
                     'lineare horizontal
-                    If Not line.Length < width * num Then
+                    If Not line.Length < width * minSize Then
                         'Length assumed
                         If y0 < height / 2 Then
                             ' lineTop gets horizontal lines starting below half the sheet height.
@@ -392,23 +392,19 @@ Friend Module AutoDoc
     ''' Orders by start y only. Equal starts may come out in any order.
     ''' </summary>
     Private Function CompareHorizontalList(ByVal lineA As SolidEdgeFrameworkSupport_VALRETIA.Line2d, ByVal lineB As SolidEdgeFrameworkSupport_VALRETIA.Line2d) As Integer
-        Dim erg As Integer = 0
-        Dim x0 As Double, y0check As Double
-        lineA.GetStartPoint(x0, y0check)
-        Dim v0 As Double, v1check As Double
-        lineB.GetStartPoint(v0, v1check)
-        erg = y0check.CompareTo(v1check)
-        Return erg
+        Dim xA As Double, yA As Double
+        lineA.GetStartPoint(xA, yA)
+        Dim xB As Double, yB As Double
+        lineB.GetStartPoint(xB, yB)
+        Return yA.CompareTo(yB)
     End Function
 
     Private Function CompareVerticalList(ByVal lineA As SolidEdgeFrameworkSupport_VALRETIA.Line2d, ByVal lineB As SolidEdgeFrameworkSupport_VALRETIA.Line2d) As Integer
-        Dim erg As Integer = 0
-        Dim x0check As Double, y0 As Double
-        lineA.GetStartPoint(x0check, y0)
-        Dim v0check As Double, v1 As Double
-        lineB.GetStartPoint(v0check, v1)
-        erg = x0check.CompareTo(v0check)
-        Return erg
+        Dim xA As Double, yA As Double
+        lineA.GetStartPoint(xA, yA)
+        Dim xB As Double, yB As Double
+        lineB.GetStartPoint(xB, yB)
+        Return xA.CompareTo(xB)
     End Function
 
 
