@@ -215,11 +215,11 @@ Friend Module AutoDoc
         End Select
 
         ' Lines2D may still hold the group's lines kept for the obstacle scan.
-        ToolBase.Releasecom(Background)
-        ToolBase.Releasecom(seSheetSetup)
-        ToolBase.Releasecom(TextBoxes)
-        ToolBase.Releasecom(Lines2D)
-        ToolBase.Releasecom(BlockOccurrences)
+        ToolBase.ReleaseCOM(Background)
+        ToolBase.ReleaseCOM(seSheetSetup)
+        ToolBase.ReleaseCOM(TextBoxes)
+        ToolBase.ReleaseCOM(Lines2D)
+        ToolBase.ReleaseCOM(BlockOccurrences)
     End Sub
 
     'returns point for x start position, searches for max width (x0 or x1)
@@ -315,7 +315,7 @@ Friend Module AutoDoc
                             lineRight.Add(line)
                         End If
                     Else
-                        ToolBase.Releasecom(line)
+                        ToolBase.ReleaseCOM(line)
                     End If
 
                 Case 0, 180, 360
@@ -330,11 +330,11 @@ Friend Module AutoDoc
                             lineBottom.Add(line)
                         End If
                     Else
-                        ToolBase.Releasecom(line)
+                        ToolBase.ReleaseCOM(line)
                     End If
 
                 Case Else
-                    ToolBase.Releasecom(line)
+                    ToolBase.ReleaseCOM(line)
 
             End Select
 
@@ -355,26 +355,26 @@ Friend Module AutoDoc
             extReturn.AddLine(lineTop.Last())
 
             For Each line2d As SolidEdgeFrameworkSupport_VALRETIA.Line2d In lineTop
-                ToolBase.Releasecom(line2d)
+                ToolBase.ReleaseCOM(line2d)
             Next
         End If
         If lineBottom.Count > 0 Then
             extReturn.AddLine(lineBottom.First())
             For Each line2d As SolidEdgeFrameworkSupport_VALRETIA.Line2d In lineBottom
-                ToolBase.Releasecom(line2d)
+                ToolBase.ReleaseCOM(line2d)
             Next
         End If
 
         If lineLeft.Count > 0 Then
             extReturn.AddLine(lineLeft.Last())
             For Each line2d As SolidEdgeFrameworkSupport_VALRETIA.Line2d In lineLeft
-                ToolBase.Releasecom(line2d)
+                ToolBase.ReleaseCOM(line2d)
             Next
         End If
         If lineRight.Count > 0 Then
             extReturn.AddLine(lineRight.First())
             For Each line2d As SolidEdgeFrameworkSupport_VALRETIA.Line2d In lineRight
-                ToolBase.Releasecom(line2d)
+                ToolBase.ReleaseCOM(line2d)
             Next
         End If
 
