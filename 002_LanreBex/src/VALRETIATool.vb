@@ -137,7 +137,7 @@ Public Class VALRETIATool : Implements VALRETIAToolInterfaces1.IPBUTool
             _ToolOptions = New MyProgramOptions(GlobalPath)
             If Not _ToolOptions.HasGlobalPrefs Then
                 _CommandsUnlocked = False
-                MsgBox(_Nls.GetNLString("MessageText.ErrorPreferenceFile", WarningRC, {_ToolOptions.GlobalPrefsError}), 48, MY_NAME)
+                MsgBox(_Nls.GetNLString("MessageText.ErrorPreferenceFile", WarningRC, {_ToolOptions.GlobalPrefsError}), MsgBoxStyle.Exclamation, MY_NAME)
             End If
         Else
             'In einigen Clients ist keine Verwendung der Preferences vorgesehen. Tool sollte mit Standardeinstellungen funktionieren
@@ -266,7 +266,7 @@ Public Class VALRETIATool : Implements VALRETIAToolInterfaces1.IPBUTool
     End Function
 
     Public Function GetCommandStyle(ByVal i As Short) As Integer Implements VALRETIAToolInterfaces1.IPBUTool.GetCommandStyle
-        Return CInt(_CommandStyles(i))
+        Return _CommandStyles(i)
     End Function
 
     Public Function GetHelpContext(ByVal i As Short) As Integer Implements VALRETIAToolInterfaces1.IPBUTool.GetHelpContext
@@ -326,16 +326,16 @@ Public Class VALRETIATool : Implements VALRETIAToolInterfaces1.IPBUTool
     ''' </summary>
     Public Function GetEnvironmentCommands(ByVal EnvCatid As String) As Collections.ObjectModel.Collection(Of Integer) _
         Implements VALRETIAToolInterfaces1.IPBUTool.GetEnvironmentCommands
-        Dim myCommands As Collections.ObjectModel.Collection(Of Integer)
-        myCommands = Nothing
+        Dim EnvCommands As Collections.ObjectModel.Collection(Of Integer)
+        EnvCommands = Nothing
         For i As Integer = 0 To _Environments.Length - 1
             If EnvCatid.ToLower = _Environments(i).EnvCatid Then
-                myCommands = _Environments(i).CommandIdxs
+                EnvCommands = _Environments(i).CommandIdxs
                 Exit For
             End If
 
         Next
-        Return myCommands
+        Return EnvCommands
     End Function
 
 #End Region
@@ -377,27 +377,25 @@ Public Class VALRETIATool : Implements VALRETIAToolInterfaces1.IPBUTool
             _Nls.Language = MY_TOOL_DEFAULT_LANGUAGE
         End If
 
-        Dim myculture As String = _Nls.Language
-
-        Return myculture
+        Return _Nls.Language
 
     End Function
 
     ''' <summary>
     ''' Same message mapping as in VALRETIAToolInfo, but titled with the short name.
     ''' </summary>
-    Private Sub ShowLangFileError(ByVal RC As Integer, ByVal Tip As String, ByRef FoundError As Boolean)
-        Dim M As String = ""
+    Private Sub ShowLangFileError(ByVal RC As Integer, ByVal Key As String, ByRef FoundError As Boolean)
+        Dim Message As String = ""
         If RC <> 0 Then
             Select Case RC
                 Case 1
-                    M = "Key: " & Tip & " not found"
+                    Message = "Key: " & Key & " not found"
                 Case 2
-                    M = "Substitute error: " & Tip
+                    Message = "Substitute error: " & Key
                 Case 3
-                    M = "Value error: " & Tip
+                    Message = "Value error: " & Key
             End Select
-            MsgBox(M, 48, MY_SHORT_NAME)  'Langtext darf max. 40 Zeichen lang sein
+            MsgBox(Message, MsgBoxStyle.Exclamation, MY_SHORT_NAME)  'Langtext darf max. 40 Zeichen lang sein
             FoundError = True
         End If
     End Sub
