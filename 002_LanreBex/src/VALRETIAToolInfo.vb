@@ -81,11 +81,11 @@ Public Class VALRETIAToolInfo
         ' On error, tries the default language once and returns "" if that also fails. If the
         ' failing culture already was the default, the culture read back from _Nls is returned.
         If _Nls.LastError <> "" Then
-            MsgBox("Language file error: " & _Nls.LastError, 48, MY_NAME)
+            MsgBox("Language file error: " & _Nls.LastError, MsgBoxStyle.Exclamation, MY_NAME)
             If Culture <> MY_TOOL_DEFAULT_LANGUAGE Then
                 _Nls.Language = MY_TOOL_DEFAULT_LANGUAGE
                 If _Nls.LastError <> "" Then
-                    MsgBox("Language file error: " & _Nls.LastError, 48, MY_NAME)
+                    MsgBox("Language file error: " & _Nls.LastError, MsgBoxStyle.Exclamation, MY_NAME)
                     myCulture = ""
                 Else
                     myCulture = MY_TOOL_DEFAULT_LANGUAGE
@@ -106,18 +106,18 @@ Public Class VALRETIAToolInfo
     ''' Codes 1 to 3 get a message. Any other nonzero code shows an empty message but still sets
     ''' FoundError.
     ''' </summary>
-    Private Sub ShowLangFileError(ByVal RC As Integer, ByVal Tip As String, ByRef FoundError As Boolean)
-        Dim M As String = ""
+    Private Sub ShowLangFileError(ByVal RC As Integer, ByVal Key As String, ByRef FoundError As Boolean)
+        Dim Message As String = ""
         If RC <> 0 Then
             Select Case RC
                 Case 1
-                    M = "Key: " & Tip & " not found"
+                    Message = "Key: " & Key & " not found"
                 Case 2
-                    M = "Substitute error: " & Tip
+                    Message = "Substitute error: " & Key
                 Case 3
-                    M = "Value error: " & Tip
+                    Message = "Value error: " & Key
             End Select
-            MsgBox(M, 48, MY_NAME)  'Langtext darf max. 40 Zeichen lang sein
+            MsgBox(Message, MsgBoxStyle.Exclamation, MY_NAME)  'Langtext darf max. 40 Zeichen lang sein
             FoundError = True
         End If
     End Sub
