@@ -242,8 +242,8 @@ Public Class TolTableProperties : Inherits BaseModel
             ' missing from this list on machines where it is not installed.
             Dim installedFontCollection As System.Drawing.Text.InstalledFontCollection = New System.Drawing.Text.InstalledFontCollection()
             Dim fontFamilies As System.Drawing.FontFamily() = installedFontCollection.Families
-            For Each FontName In fontFamilies
-                FontList.Add(FontName.Name)
+            For Each Family In fontFamilies
+                FontList.Add(Family.Name)
             Next
         End If
         If AlignmentList.Count <= 0 Then
@@ -1101,12 +1101,12 @@ DisplayName("Schriftfarbe")> _
             _SecondLangNls = Nothing
             Return True
         End If
-        Dim CurrLang As String = ToolBase.GetLanguageSource(My.Application.Info.DirectoryPath)
-        _SecondLangNls = New VALRETIA.Framework.Text.NLS("ClsTab", lang, ToolBase.GetLanguageSource(My.Application.Info.DirectoryPath))
+        Dim LangFolder As String = ToolBase.GetLanguageSource(My.Application.Info.DirectoryPath)
+        _SecondLangNls = New VALRETIA.Framework.Text.NLS(ToolBase.MY_SHORT_NAME, lang, LangFolder)
         ' On a load error the message is shown, the NLS object is dropped and False is returned.
         ' Callers that ignore the result see only an empty header list.
         If _SecondLangNls.LastError <> "" Then
-            MsgBox("Language file error: " & _SecondLangNls.LastError, MsgBoxStyle.Exclamation, "Passmaßtabelle")
+            MsgBox("Language file error: " & _SecondLangNls.LastError, MsgBoxStyle.Exclamation, ToolBase.MY_NAME)
             _SecondLangNls = Nothing
             Return False
         End If
@@ -1145,8 +1145,7 @@ DisplayName("Schriftfarbe")> _
         If AttrCount > 0 Then
             Dim LayoutSettings As String = Attr.GetAttributeByName(DftSheet, ATTR_NAME_TOL_TAB)
             Try
-                Dim cc = FromXmlString(LayoutSettings)
-                SetupByAttrib = cc
+                SetupByAttrib = FromXmlString(LayoutSettings)
             Catch ex As Exception
                 SetupByAttrib = Nothing
             End Try
@@ -1195,10 +1194,10 @@ DisplayName("Schriftfarbe")> _
     Public Shared Function HasPasTabAttributes(ByVal DftSheet As Sheet) As Boolean
         Dim Attr = New SE_Attributes
         Attr.AttributeListName = ATTR_LIST_NAME
-        Dim AttrCount As Integer
+        Dim AttrType As Integer
 
         ' AndAlso skips IsAttributePresent when the list holds no attributes.
-        Return Attr.AttributesCount(DftSheet) > 0 AndAlso Attr.IsAttributePresent(DftSheet, ATTR_NAME_TOL_TAB, AttrCount)
+        Return Attr.AttributesCount(DftSheet) > 0 AndAlso Attr.IsAttributePresent(DftSheet, ATTR_NAME_TOL_TAB, AttrType)
     End Function
     ''' <summary>
     ''' MemberwiseClone copies references, so the copy shares every list with this instance. The
@@ -1207,21 +1206,21 @@ DisplayName("Schriftfarbe")> _
     ''' strings are independent afterwards.
     ''' </summary>
     Public Function ShallowCopy() As TolTableProperties
-        Dim dd As TolTableProperties = MemberwiseClone()
-        dd.TextHeadersSecLang.Clear()
-        dd.Decimals.Clear()
-        dd.LineWidthList.Clear()
-        dd.FontList.Clear()
-        dd.AlignmentList.Clear()
-        dd.TableColumnsList.Clear()
-        dd.SampleDataArray.Clear()
+        Dim TabCopy As TolTableProperties = MemberwiseClone()
+        TabCopy.TextHeadersSecLang.Clear()
+        TabCopy.Decimals.Clear()
+        TabCopy.LineWidthList.Clear()
+        TabCopy.FontList.Clear()
+        TabCopy.AlignmentList.Clear()
+        TabCopy.TableColumnsList.Clear()
+        TabCopy.SampleDataArray.Clear()
         ' LangList must be emptied before Init because Init appends to it without a count check.
         ' Calling Init on a filled list would add the empty entry and every language a second
         ' time.
-        dd.LangList.Clear()
-        dd.Init()
-        dd.UpdateSecondLanguage(dd.SecondLanguage)
-        Return dd
+        TabCopy.LangList.Clear()
+        TabCopy.Init()
+        TabCopy.UpdateSecondLanguage(TabCopy.SecondLanguage)
+        Return TabCopy
     End Function
 
     Friend Function ToXmlString() As String
@@ -1264,14 +1263,14 @@ DisplayName("Schriftfarbe")> _
         ' Deserialize builds the object through New(), so Init runs first (language folder scan,
         ' font enumeration) before the stored values are applied. The stored list items are
         ' appended to the lists Init made, so those lists are emptied and filled by Init again.
-        Dim cc As TolTableProperties = xmlSer.Deserialize(sr)
+        Dim StoredAttributes As TolTableProperties = xmlSer.Deserialize(sr)
         sr.Close()
-        For Each StoredList As IList In New IList() {cc.LangList, cc.Decimals, cc.LineWidthList, cc.FontList, cc.AlignmentList, cc.TableColumnsList, cc.SampleDataArray}
+        For Each StoredList As IList In New IList() {StoredAttributes.LangList, StoredAttributes.Decimals, StoredAttributes.LineWidthList, StoredAttributes.FontList, StoredAttributes.AlignmentList, StoredAttributes.TableColumnsList, StoredAttributes.SampleDataArray}
             StoredList.Clear()
         Next
-        cc.Init()
+        StoredAttributes.Init()
 
-        Return cc
+        Return StoredAttributes
 
     End Function
 
