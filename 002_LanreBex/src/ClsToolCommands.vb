@@ -2,7 +2,7 @@ Imports System.Windows.Forms
 
 Imports SolidEdgeDraft_VALRETIA
 Imports SolidEdgeFramework_VALRETIA
-Imports VALRETIA_Framework
+Imports VALRETIA.Framework
 
 Class ClsToolCommands
     ''' <summary>
