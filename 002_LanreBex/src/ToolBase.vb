@@ -238,16 +238,14 @@ Module ToolBase
     ''' </summary>
     Public Function GetWindowRectangle(ByVal WinHandle As Integer) As Rectangle
         Dim ActWinRect As RECT
-        Dim AppWinRectangle As Rectangle
         If GetWindowRect(WinHandle, ActWinRect) = 0 Then
             'Fehler aufgetreten
             Return Nothing
         End If
-        AppWinRectangle = New Rectangle(ActWinRect.Left,
+        Return New Rectangle(ActWinRect.Left,
                                    ActWinRect.Top,
                                    ActWinRect.Right - ActWinRect.Left,
                                    ActWinRect.Bottom - ActWinRect.Top)
-        Return AppWinRectangle
 
     End Function
     ''' <summary>
@@ -262,8 +260,8 @@ Module ToolBase
         Dim IsOnScreen As Boolean = False
 
         'Suchen nach relativer Position im aktuellen Screen, dabei immer über alle Screens iterieren (Achtung Endlosschleifengefahr)
-        For Each p As Screen In Screen.AllScreens
-            If p.Bounds.Contains(FormScreenPoint) Then
+        For Each AttachedScreen As Screen In Screen.AllScreens
+            If AttachedScreen.Bounds.Contains(FormScreenPoint) Then
                 IsOnScreen = True 'Aktuellen Screen gefunden
             End If
         Next
@@ -342,13 +340,13 @@ Module ToolBase
     ''' Returns "" when the host's status bar cannot be read.
     ''' </summary>
     Friend Function GetStatusBar(ByRef SEAppl As SolidEdgeFramework_VALRETIA.Application) As String
-        Dim mystring As String = ""
+        Dim StatusText As String = ""
         Try
-            mystring = SEAppl.StatusBar
+            StatusText = SEAppl.StatusBar
         Catch ex As Exception
 
         End Try
-        Return mystring
+        Return StatusText
     End Function
 
     ''' <summary>
@@ -359,16 +357,14 @@ Module ToolBase
         'Sucht den Pfad zum Language-Ordner => Endung Tools entfernen und dafür Language anhängen
         Dim InfoDir As New IO.DirectoryInfo(Startpath)          'Starten im bin-Ordner
         Dim Parentpath As String
-        Dim ResultPath As String = ""
         If InfoDir.Name.ToLower = "tools" Then
             Parentpath = InfoDir.Parent.FullName
         Else
             Parentpath = InfoDir.FullName
         End If
         Parentpath &= "\Languages"
-        ResultPath = Parentpath
         InfoDir = Nothing
-        Return ResultPath
+        Return Parentpath
     End Function
     ''' <summary>
     ''' E.g. "VALRETIA\SE Tools\Version 107\Tools\ClsTab".
