@@ -382,8 +382,8 @@ Module TolTabelle
 
 #Region " Get Table Data "
 
-    Private Sub PrepareTable(ByVal TabAttributes As TolTableProperties, ByRef TolTabelle As SE_Table)
-        With TolTabelle
+    Private Sub PrepareTable(ByVal TabAttributes As TolTableProperties, ByRef SETable As SE_Table)
+        With SETable
             .HeaderHeight = TabAttributes.LineHeight
             .RowHeight = TabAttributes.LineHeight
             If Not String.IsNullOrEmpty(TabAttributes.SecondLanguage) Then
@@ -508,9 +508,9 @@ Module TolTabelle
         TCmd.SETable.StartY = PosY
     End Sub
 
-    Private Sub FillTolerancesToTable(ByVal DimList As DimTolList, ByVal TolTabelle As SE_Table, ByVal TabAttributes As TolTableProperties)
+    Private Sub FillTolerancesToTable(ByVal DimList As DimTolList, ByVal SETable As SE_Table, ByVal TabAttributes As TolTableProperties)
         Dim ResortData As Boolean
-        TolTabelle.ClearRows()
+        SETable.ClearRows()
         If TabAttributes.SortAscending Then
             If TabAttributes.SelectPosWPF = TolTableProperties.TablePosition.TopLeft Or
                 TabAttributes.SelectPosWPF = TolTableProperties.TablePosition.TopRight Then
@@ -531,14 +531,14 @@ Module TolTabelle
         ' two cases the rows are added in reverse. TolList itself is never sorted here.
         If ResortData Then
             For i As Integer = 0 To DimList.TolList.Count - 1
-                Dim RowInfo As SE_Table.RowInfo = TolTabelle.AddRow
-                RowInfo.Height = TolTabelle.RowHeight
+                Dim RowInfo As SE_Table.RowInfo = SETable.AddRow
+                RowInfo.Height = SETable.RowHeight
                 FillRow(RowInfo, DimList.TolList.Values(i))
             Next
         Else
             For i As Integer = DimList.TolList.Count - 1 To 0 Step -1
-                Dim RowInfo As SE_Table.RowInfo = TolTabelle.AddRow
-                RowInfo.Height = TolTabelle.RowHeight
+                Dim RowInfo As SE_Table.RowInfo = SETable.AddRow
+                RowInfo.Height = SETable.RowHeight
                 FillRow(RowInfo, DimList.TolList.Values(i))
             Next
         End If
