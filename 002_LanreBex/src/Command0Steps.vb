@@ -14,10 +14,8 @@ Friend Class Command0Steps
         ' Any base result other than ContinueCommand is passed on unchanged.
         If FuncStepsResult <> CommandStepsResult.ContinueCommand Then Return FuncStepsResult
 
-        Dim mySEDoctype As SolidEdgeFramework_VALRETIA.DocumentTypeConstants
-        mySEDoctype = VALRETIATool.SEApplication.ActiveDocumentType
         ' Other document types do nothing and still return ContinueCommand.
-        If mySEDoctype = SolidEdgeFramework_VALRETIA.DocumentTypeConstants.igDraftDocument Then
+        If VALRETIATool.SEApplication.ActiveDocumentType = SolidEdgeFramework_VALRETIA.DocumentTypeConstants.igDraftDocument Then
             Dim SaveLocation As TolTabelle.PasTabSaveLocation
             Dim PasTabProp As TolTableProperties
             Dim myNewTabProp As TolTableProperties

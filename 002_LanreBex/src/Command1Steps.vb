@@ -32,9 +32,7 @@ Friend Class Command1Steps
         End If
         If FuncStepsResult <> CommandStepsResult.ContinueCommand Then Return FuncStepsResult
 
-        Dim mySEDoctype As SolidEdgeFramework_VALRETIA.DocumentTypeConstants
-        mySEDoctype = VALRETIATool.SEApplication.ActiveDocumentType
-        If mySEDoctype = SolidEdgeFramework_VALRETIA.DocumentTypeConstants.igDraftDocument Then
+        If VALRETIATool.SEApplication.ActiveDocumentType = SolidEdgeFramework_VALRETIA.DocumentTypeConstants.igDraftDocument Then
             Dim PasTabProp As TolTableProperties
             Dim SaveLocation As TolTabelle.PasTabSaveLocation
             TolTabelle.InitObjects(TCInfo)
