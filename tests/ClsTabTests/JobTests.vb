@@ -5,7 +5,7 @@ Imports System.IO
 Public Class JobTests
     Inherits ToolRun
 
-    <Test> Public Sub T1_InfoInitAndDraftEnvironment()
+    <Test> Public Sub InfoInitAndDraftEnvironment()
         Dim Info As New VALRETIAToolInfo
         Info.SetLanguage("en-US")
         Assert.That({Info.GetToolShortName, Info.GetToolName, CStr(Info.GetToolIndex)}, [Is].EqualTo({"ClsTab", "Tolerance table", "4"}))
@@ -17,7 +17,7 @@ Public Class JobTests
         Assert.That(Tool.GetEnvironmentCommands("{26618396-09D6-11d1-BA07-080036230602}"), [Is].Null)
     End Sub
 
-    <Test> Public Sub T2_RefreshDrawsTableOnLayerAndSavedFileShowsIt()
+    <Test> Public Sub RefreshDrawsTableOnLayerAndSavedFileShowsIt()
         Dim Doc As DraftDocument = OpenDraft()
         InitTool()
         RunCommand(Doc, 0)
@@ -35,7 +35,7 @@ Public Class JobTests
         Assert.That(Saved, Does.Contain("Layer=""Passmaß""").And.Contain("25.021" & vbLf & "25.000"))
     End Sub
 
-    <Test> Public Sub T3_PropertiesDialogSavesAttributeAndRedraws()
+    <Test> Public Sub PropertiesDialogSavesAttributeAndRedraws()
         Dim Doc As DraftDocument = OpenDraft()
         InitTool()
         RunCommand(Doc, 1)
@@ -50,7 +50,7 @@ Public Class JobTests
         Assert.That(Texts(Sheet(Doc)), Has.Member("25.021").And.Member("25.000").And.No.Member("+0.021" & vbLf & "0"))
     End Sub
 
-    <Test> Public Sub T4_ActiveOnlyInDraftWorkingSection()
+    <Test> Public Sub ActiveOnlyInDraftWorkingSection()
         Dim Doc As DraftDocument = OpenDraft()
         InitTool()
         Assert.That(Tool.GetUpdatedUICommand(0), [Is].EqualTo(1))
