@@ -279,7 +279,7 @@ Module SE_SheetMetal
                 Try
                     vLocal = Nothing
                     ' If the call or the conversion fails, the variable's value is kept.
-                    oDoc.GetGlobalParameter(CType(4, SolidEdgeConstants_VALRETIA.SheetMetalGlobalConstants), vLocal)
+                    oDoc.GetGlobalParameter(SolidEdgeConstants_VALRETIA.SheetMetalGlobalConstants.seSheetMetalGlobalMaterialThickness, vLocal)
                     dThickness = CDbl(vLocal)
                 Catch ex As Exception
 
@@ -301,7 +301,7 @@ Module SE_SheetMetal
             If mbSplitBendRadiusEnabled Then
                 Try
                     vLocal = Nothing
-                    oDoc.GetGlobalParameter(CType(5, SolidEdgeConstants_VALRETIA.SheetMetalGlobalConstants), vLocal)
+                    oDoc.GetGlobalParameter(SolidEdgeConstants_VALRETIA.SheetMetalGlobalConstants.seSheetMetalGlobalBendRadius, vLocal)
                     dBendRadius = CDbl(vLocal)
                 Catch ex As Exception
 
@@ -635,7 +635,7 @@ Module SE_SheetMetal
                 oBody = .Body
 
                 'find all faces which are coplanar to x-y
-                oFaces = oBody.Faces(CType(6, SolidEdgeGeometry_VALRETIA.FeatureTopologyQueryTypeConstants))
+                oFaces = oBody.Faces(SolidEdgeGeometry_VALRETIA.FeatureTopologyQueryTypeConstants.igQueryPlane)
                 ' The upper bound is half the body's face count. All faces passing the Z test
                 ' below must fit into it.
                 ReDim oFaceList(oFaces.Count / 2)
@@ -656,7 +656,7 @@ Module SE_SheetMetal
                 Next
 
                 'collect all edges 
-                oEdges = oBody.Edges(CType(1, SolidEdgeGeometry_VALRETIA.FeatureTopologyQueryTypeConstants))
+                oEdges = oBody.Edges(SolidEdgeGeometry_VALRETIA.FeatureTopologyQueryTypeConstants.igQueryAll)
 
                 ReDim oOutlineEdges(oEdges.Count / 2)
                 ' Room for three bend edges per up-facing face.
@@ -814,7 +814,7 @@ Module SE_SheetMetal
         lModCount = 0
 
         For iCount = 1 To DocModels.Count
-            If DocModels.Item(iCount).BodyType = CType(2, SolidEdgePart_VALRETIA.AddBodyTypeConstants) Then
+            If DocModels.Item(iCount).BodyType = SolidEdgePart_VALRETIA.AddBodyTypeConstants.igDesignBody Then
                 Try
                     lModCount = lModCount + 1
                 Catch ex As Exception
@@ -836,7 +836,7 @@ Module SE_SheetMetal
         Dim iCount As Integer
 
         For iCount = 1 To DocModels.Count
-            If DocModels.Item(iCount).BodyType = CType(2, SolidEdgePart_VALRETIA.AddBodyTypeConstants) Then
+            If DocModels.Item(iCount).BodyType = SolidEdgePart_VALRETIA.AddBodyTypeConstants.igDesignBody Then
                 Try
                     DesignModelName = DocModels.Item(iCount).BodyName
                     GoTo ExitProc
@@ -893,7 +893,7 @@ ExitProc:
             dSubLength = 0.0#
 
             Select Case oGeometry.Type
-                Case CType(167551109, SolidEdgeConstants_VALRETIA.GNTTypePropertyConstants)
+                Case SolidEdgeConstants_VALRETIA.GNTTypePropertyConstants.igLine
                     ' try get the start and end vertex of the edge 
                     'Then pull out the corresponding cordinates
 
@@ -903,7 +903,7 @@ ExitProc:
                     dSubLength = (dVector1(0) - dVector2(0)) ^ 2 + (dVector1(1) - dVector2(1)) ^ 2
                     dSubLength = dSubLength ^ 0.5
 
-                Case CType(167551105, SolidEdgeConstants_VALRETIA.GNTTypePropertyConstants)
+                Case SolidEdgeConstants_VALRETIA.GNTTypePropertyConstants.igCircle
                     ' A closed edge counts as a full circle, 2 * Pi * r. For r = 0.005 that is
                     ' about 0.0314.
                     If oOutlineEdges(iStep).IsClosed Then
@@ -924,8 +924,8 @@ ExitProc:
                         End Try
                     End If
 
-                Case CType(167551107, SolidEdgeConstants_VALRETIA.GNTTypePropertyConstants), _
-                     CType(167551103, SolidEdgeConstants_VALRETIA.GNTTypePropertyConstants)
+                Case SolidEdgeConstants_VALRETIA.GNTTypePropertyConstants.igBSplineCurve, _
+                     SolidEdgeConstants_VALRETIA.GNTTypePropertyConstants.igEllipse
                     ' Curves are stroked with tolerance 0.001 and measured as the sum of chord
                     ' lengths in x-y. vPoints holds x, y, z triplets, and z is ignored. If
                     ' stroking throws, this edge adds 0.
@@ -1003,7 +1003,7 @@ ExitProc:
 
 
         'Verify that this is an arc (circle). If not, there is a major problem.
-        If oGeometry.Type <> CType(167551105, SolidEdgeConstants_VALRETIA.GNTTypePropertyConstants) Then
+        If oGeometry.Type <> SolidEdgeConstants_VALRETIA.GNTTypePropertyConstants.igCircle Then
             GetArcData = ArcReturnConstants.ArcInputIsNotCircular
             ReleaseCOM(oGeometry)
             oGeometry = Nothing
