@@ -81,10 +81,10 @@ Module SE_SheetMetal
     ''' unit names are dropped when their number name is empty.
     ''' </summary>
     Public Sub GetConfiguration(ByRef MyConfig As ClsOptions)
-        Dim lempty As Integer
+        Dim nNLSError As Integer
 
 
-        mLocalToolName = g_NLS.GetNLString("VALRETIATool.ToolName", lempty)
+        mLocalToolName = g_NLS.GetNLString("VALRETIATool.ToolName", nNLSError)
 
         gbSheetMetalEnabled = MyConfig.GetOption("ToolOptions\EnableSheetMetalCalculation")
 
@@ -548,7 +548,7 @@ Module SE_SheetMetal
         Dim iTotal As Short
         Dim iFace1st As Short
         Dim iFaceRetCount As Integer
-        Dim iNLS As Integer
+        Dim nNLSError As Integer
 
         Dim oBendTable As SolidEdgePart_VALRETIA.BendTable = Nothing
         Dim oBody As Body = Nothing
@@ -608,7 +608,7 @@ Module SE_SheetMetal
         ''can not handle more than 1 body
         If DesignModelCount(oDoc.Models) > 1 Then
             ' Multi-body parts return False with a bend count of 0, after a message to the user.
-            MsgBox(g_NLS.GetNLString("Messages.MsgPSMMultiBody", iNLS), MsgBoxStyle.Exclamation, mLocalToolName)
+            MsgBox(g_NLS.GetNLString("Messages.MsgPSMMultiBody", nNLSError), MsgBoxStyle.Exclamation, mLocalToolName)
             g_Logging.WriteLog("PSM ", 0, "Multi Body Parts not supported for SheetMetal properties")
             nBendCount = 0
             Exit Function
@@ -751,7 +751,7 @@ Module SE_SheetMetal
                     ' A higher flat-pattern count keeps the table value.
                     If (iEdgeCount / 2 < nBendCount) Then
                         g_Logging.WriteLog("PSM ", 0, String.Format("Bend count from flat pattern {0} is less than from bend table {1}", iEdgeCount / 2, nBendCount))
-                        MsgBox(g_NLS.GetNLString("Messages.MsgPSMWrongBendCount", iNLS, CStr(iEdgeCount / 2), CStr(nBendCount)), MsgBoxStyle.Exclamation, mLocalToolName)
+                        MsgBox(g_NLS.GetNLString("Messages.MsgPSMWrongBendCount", nNLSError, CStr(iEdgeCount / 2), CStr(nBendCount)), MsgBoxStyle.Exclamation, mLocalToolName)
                         nBendCount = iEdgeCount / 2
                     End If
                 End If
@@ -806,8 +806,6 @@ Module SE_SheetMetal
     ''' counts above 1.
     ''' </summary>
     Private Function DesignModelCount(ByVal DocModels As SolidEdgePart_VALRETIA.Models) As Integer
-        Dim rvRetVal As Integer
-
         Dim lModCount As Integer
         Dim iCount As Integer
 
@@ -823,9 +821,8 @@ Module SE_SheetMetal
                 End Try
             End If
         Next
-        rvRetVal = lModCount
 
-        DesignModelCount = rvRetVal
+        DesignModelCount = lModCount
     End Function
 
     ''' <summary>
