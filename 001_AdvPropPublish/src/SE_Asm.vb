@@ -45,9 +45,9 @@ Friend Module SE_Asm
    ''' <param name="MyConfig">XML Configuration file</param>
    ''' <remarks></remarks>
    Public Sub GetConfiguration(ByRef MyConfig As ClsOptions)
-      Dim nLangId As Integer
+      Dim nNLSError As Integer
 
-      mLocalToolName = g_NLS.GetNLString("VALRETIATool.ToolName", nLangId)
+      mLocalToolName = g_NLS.GetNLString("VALRETIATool.ToolName", nNLSError)
 
       gbAsmEnabled = MyConfig.GetOption("ToolOptions\EnableAssemblyCalculation")
       gbShowRecalcDialog = MyConfig.GetOption("AssemblyOptions\RecalculationDialog")
@@ -151,11 +151,11 @@ Friend Module SE_Asm
       Dim dSurface As Double
       Dim dVolume As Double
       Dim nButton As Short
-      Dim nLangId As Integer
+      Dim nNLSError As Integer
 
       Dim sToolMessageMass As String = ""
       Dim sToolMessageVolume As String = ""
-      Dim sToolMassageSurface As String = ""
+      Dim sToolMessageSurface As String = ""
 
       g_Logging.IndentLog()
       g_Logging.WriteLog(2, "Begin Assembly Physical Props: " & oDoc.FullName)
@@ -182,7 +182,7 @@ Friend Module SE_Asm
          If (gbShowRecalcDialog Or ForceRecalculation) AndAlso Not bStructureUpToDate Then 'display dialog only if not uptodate or recalculation forced
             If ForceRecalculation And bStructureVisited Then
                g_Logging.WriteLog(1, "Force ASM recalculation)")
-               nButton = MsgBox(g_NLS.GetNLString("Messages.MsgRecalcAsmAll", nLangId, oDoc.Name), MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2, mLocalToolName)
+               nButton = MsgBox(g_NLS.GetNLString("Messages.MsgRecalcAsmAll", nNLSError, oDoc.Name), MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2, mLocalToolName)
                If nButton = vbYes Then
                   If UpdateSubParts(oDoc, ForceRecalculation, False, False) Then
                      oPP.Update()
@@ -192,7 +192,7 @@ Friend Module SE_Asm
                End If
             ElseIf bStructureVisited Then
                g_Logging.WriteLog(1, "This is current Doc, show dialog (SetAsmVariables, recalculate?)")
-               nButton = MsgBox(g_NLS.GetNLString("Messages.MsgRecalcAsm", nLangId, oDoc.Name), MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2, mLocalToolName)
+               nButton = MsgBox(g_NLS.GetNLString("Messages.MsgRecalcAsm", nNLSError, oDoc.Name), MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2, mLocalToolName)
                If nButton = vbYes Then
                   If UpdateSubParts(oDoc, ForceRecalculation, False, False) Then
                      ' PhysicalProperties is fetched again after the sub-parts update, before
@@ -240,7 +240,7 @@ Friend Module SE_Asm
                dMass = 0.0# : dVolume = 0.0# : dSurface = 0.0#
                sToolMessageMass = "VALRETIA AdvPropPublisher, value not valid"
                sToolMessageVolume = "VALRETIA AdvPropPublisher, value not valid"
-               sToolMassageSurface = "VALRETIA AdvPropPublisher, value not valid"
+               sToolMessageSurface = "VALRETIA AdvPropPublisher, value not valid"
 
                If IsCurrentDocument(oDoc) Then
                   If gnDisplayErrors >= 0 Then
@@ -248,7 +248,7 @@ Friend Module SE_Asm
                      ' 1 both show this dialog once per call. Mode -1 only sets the flag.
                      If (gnDisplayErrors = 0 And Not bDisplayError) Or gnDisplayErrors >= 1 Then
                         g_Logging.WriteLog(1, "Show User Dialog (SetAsmVariables, Sum not OK)")
-                        MsgBox(g_NLS.GetNLString("Messages.MsgManualRecalc", nLangId, oDoc.Name), MsgBoxStyle.OkOnly, mLocalToolName)
+                        MsgBox(g_NLS.GetNLString("Messages.MsgManualRecalc", nNLSError, oDoc.Name), MsgBoxStyle.OkOnly, mLocalToolName)
                         If gnDisplayErrors = 0 Then bDisplayError = True
                      End If
                   Else
@@ -260,13 +260,13 @@ Friend Module SE_Asm
             Else
                bVariablesSet = True
                g_Logging.WriteLog(1, "Calculate ASM Sum")
-               bOverrideSumSurfaceOK = GetSums(oDoc, mbParSurfaceEnabled, mbPsmSurfaceEnabled, mbMassEnabled, mbVolumeEnabled, dMass, dVolume, dSurface, sToolMessageMass, sToolMessageVolume, sToolMassageSurface)
+               bOverrideSumSurfaceOK = GetSums(oDoc, mbParSurfaceEnabled, mbPsmSurfaceEnabled, mbMassEnabled, mbVolumeEnabled, dMass, dVolume, dSurface, sToolMessageMass, sToolMessageVolume, sToolMessageSurface)
                ' A failed sum triggers the surface recalculation offer only for the active
                ' document. UpdateSubParts is then called with VisitOnlyAsm True, so only
                ' sub-assemblies are refreshed before summing again.
                If Not bOverrideSumSurfaceOK And mbSurfaceEnabled And bStructureVisited Then
                   g_Logging.WriteLog(1, "Wait User Dialog (Recalculate Surface Sums?)")
-                  nButton = MsgBox(g_NLS.GetNLString("Messages.MsgRecalcSurfaceSum", nLangId, oDoc.Name), MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2, mLocalToolName)
+                  nButton = MsgBox(g_NLS.GetNLString("Messages.MsgRecalcSurfaceSum", nNLSError, oDoc.Name), MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2, mLocalToolName)
                   If nButton = vbYes Then
                      g_Logging.WriteLog(1, "Yes, recalculate sum.")
                      If UpdateSubParts(oDoc, ForceRecalculation, True, False) Then
@@ -276,7 +276,7 @@ Friend Module SE_Asm
                         bStructureGeoChanged = True
                         ReleaseCOM(oPP)
                         oPP = Nothing
-                        bOverrideSumSurfaceOK = GetSums(oDoc, mbParSurfaceEnabled, mbPsmSurfaceEnabled, mbMassEnabled, mbVolumeEnabled, dMass, dVolume, dSurface, sToolMessageMass, sToolMessageVolume, sToolMassageSurface)
+                        bOverrideSumSurfaceOK = GetSums(oDoc, mbParSurfaceEnabled, mbPsmSurfaceEnabled, mbMassEnabled, mbVolumeEnabled, dMass, dVolume, dSurface, sToolMessageMass, sToolMessageVolume, sToolMessageSurface)
                      End If
                   Else
                      g_Logging.WriteLog(1, "No recalculation.")
@@ -296,7 +296,7 @@ Friend Module SE_Asm
          dMass = 0.0# : dVolume = 0.0# : dSurface = 0.0#
          sToolMessageMass = "VALRETIA AdvPropPublisher, published this variable"
          sToolMessageVolume = "VALRETIA AdvPropPublisher, published this variable"
-         sToolMassageSurface = "VALRETIA AdvPropPublisher, published this variable"
+         sToolMessageSurface = "VALRETIA AdvPropPublisher, published this variable"
          bOverrideSumSurfaceOK = True
          bVariablesSet = bStructureGeoChanged
       End If
@@ -327,7 +327,7 @@ Friend Module SE_Asm
          ' The surface variable is written only when at least one part kind, par or psm, is
          ' summed. Only here is the value assigned explicitly, and only when it differs.
          If mbSurfaceEnabled And (mbPsmSurfaceEnabled Or mbParSurfaceEnabled) Then
-            oVar = CreateVariable(oDoc, msSurfaceVarName, 13, msSurfacePropertyName, CStr(IIf(sToolMassageSurface = "", "VALRETIA AdvPropPublisher, published this variable", sToolMassageSurface)), True)
+            oVar = CreateVariable(oDoc, msSurfaceVarName, 13, msSurfacePropertyName, CStr(IIf(sToolMessageSurface = "", "VALRETIA AdvPropPublisher, published this variable", sToolMessageSurface)), True)
             If oVar IsNot Nothing Then
                If oVar.Value <> dSurface Then
                   oVar.Value = dSurface
@@ -409,7 +409,7 @@ Friend Module SE_Asm
       Dim oModel As SolidEdgePart_VALRETIA.Model
       Dim oOccDoc As Object = Nothing
 
-      Dim nLangId As Integer
+      Dim nNLSError As Integer
       Dim sSource As String = ""
 
       g_Logging.IndentLog()
@@ -435,7 +435,7 @@ Friend Module SE_Asm
          ' an error below zeroes them.
          If Not bSumOK And (bDoPARSurf Or bDoPSMSurf) Then
 
-            Dim bIsTool As Boolean
+            Dim bValueMissing As Boolean
             Dim sPropertyValue As String
             Dim sVariableValue As String
 
@@ -502,7 +502,7 @@ Friend Module SE_Asm
 
                                  If sSurfaceComment = "" Then
 
-                                    bIsTool = False
+                                    bValueMissing = False
                                     ' A value counts only when it is non-negative and its comment
                                     ' matches the published text exactly. A stale "value not
                                     ' valid" comment therefore makes this sub-assembly invalid,
@@ -513,7 +513,7 @@ Friend Module SE_Asm
                                     If ofoundVariableError = VariableReturnStatus.NotFound Then 'variable not exists -> try toolvar
                                        If msToolSurfaceVarName = "" Then
                                           dPartSurface = 0.0#
-                                          bIsTool = True
+                                          bValueMissing = True
                                        Else
                                           dPartSurface = getVariableValue(oOccDoc, msToolSurfaceVarName, "", ofoundVariableError, sSurfaceComment)
                                        End If
@@ -521,17 +521,17 @@ Friend Module SE_Asm
 
                                     ' NotFound and InvalidValue are both treated as a missing
                                     ' value.
-                                    bIsTool = Not (ofoundVariableError = VariableReturnStatus.ValidValue)
+                                    bValueMissing = Not (ofoundVariableError = VariableReturnStatus.ValidValue)
 
-                                    If bIsTool Then
-                                       bIsTool = True
+                                    If bValueMissing Then
+                                       bValueMissing = True
                                        If gnDisplayErrors > 0 Or (gnDisplayErrors = 0 And Not bDisplayError) Then
                                           If ofoundVariableError = VariableReturnStatus.NotFound Then
                                              g_Logging.WriteLog(1, "Show User Dialog: no Variable (GetVariableValue)")
-                                             MsgBox(g_NLS.GetNLString("Messages.ErrVariable", nLangId, msSurfaceVarName, oDocument.Name) & IIf(gnDisplayErrors > 0, "", vbCrLf & g_NLS.GetNLString("Messages.MsgNoMoreErrors", nLangId)), MsgBoxStyle.OkOnly, mLocalToolName)
+                                             MsgBox(g_NLS.GetNLString("Messages.ErrVariable", nNLSError, msSurfaceVarName, oDocument.Name) & IIf(gnDisplayErrors > 0, "", vbCrLf & g_NLS.GetNLString("Messages.MsgNoMoreErrors", nNLSError)), MsgBoxStyle.OkOnly, mLocalToolName)
                                           ElseIf ofoundVariableError = VariableReturnStatus.InvalidValue Then
                                              g_Logging.WriteLog(1, "Show User Dialog: wrong Value (GetVariableValue)")
-                                             MsgBox(sSurfaceComment & g_NLS.GetNLString("Messages.ErrVariableValue", nLangId, msSurfaceVarName, dPartSurface, oDocument.Name) & IIf(gnDisplayErrors > 0, "", vbCrLf & g_NLS.GetNLString("Messages.MsgNoMoreErrors", nLangId)), MsgBoxStyle.OkOnly, mLocalToolName)
+                                             MsgBox(sSurfaceComment & g_NLS.GetNLString("Messages.ErrVariableValue", nNLSError, msSurfaceVarName, dPartSurface, oDocument.Name) & IIf(gnDisplayErrors > 0, "", vbCrLf & g_NLS.GetNLString("Messages.MsgNoMoreErrors", nNLSError)), MsgBoxStyle.OkOnly, mLocalToolName)
                                           End If
                                        End If
                                     Else
@@ -539,7 +539,7 @@ Friend Module SE_Asm
                                        dSurface += dPartSurface
                                     End If
 
-                                    bDisplayError = (bDisplayError Or bIsTool)
+                                    bDisplayError = (bDisplayError Or bValueMissing)
                                  End If
                               Else
                                  ' Any stale sub-assembly voids all three sums, not just the
@@ -551,7 +551,7 @@ Friend Module SE_Asm
                                  If gnDisplayErrors >= 0 Then
                                     If (gnDisplayErrors = 0 And Not bDisplayError) Or gnDisplayErrors >= 1 Then
                                        g_Logging.WriteLog(1, "Show User Dialog (GetSums, not up to date)")
-                                       MsgBox(g_NLS.GetNLString("Messages.MsgErrSurfaceSum", nLangId, oOcc.Name, oDocument.Name) & IIf(gnDisplayErrors <> 0, "", vbCrLf & vbCrLf & g_NLS.GetNLString("Messages.MsgNoMoreErrorsAsm", nLangId)), MsgBoxStyle.OkOnly, mLocalToolName)
+                                       MsgBox(g_NLS.GetNLString("Messages.MsgErrSurfaceSum", nNLSError, oOcc.Name, oDocument.Name) & IIf(gnDisplayErrors <> 0, "", vbCrLf & vbCrLf & g_NLS.GetNLString("Messages.MsgNoMoreErrorsAsm", nNLSError)), MsgBoxStyle.OkOnly, mLocalToolName)
                                        If gnDisplayErrors = 0 Then bDisplayError = True
                                     End If
                                  Else
@@ -670,7 +670,7 @@ Friend Module SE_Asm
    Private Function StartProcessOccurrences(ByVal oASMDocument As Object, ByVal ForceRecalculation As Boolean, ByVal OnlyAsmNodes As Boolean, ByVal bVisitEachNode As Boolean) As Boolean
       Dim oOccs As SolidEdgeAssembly_VALRETIA.Occurrences
       Dim bSuccessful As Boolean
-      Dim nLangId As Integer
+      Dim nNLSError As Integer
       Dim sErrorList As String
       Dim sErrorEntry As Object
 
@@ -697,7 +697,7 @@ Friend Module SE_Asm
             sErrorList &= vbCrLf & sErrorEntry
          Next
          g_Logging.WriteLog(1, "Errors: " & sErrorList)
-         MsgBox(g_NLS.GetNLString("Messages.ErrorSummary", nLangId) & sErrorList)
+         MsgBox(g_NLS.GetNLString("Messages.ErrorSummary", nNLSError) & sErrorList)
       End If
       ColProcessedFiles.Clear()
       ColErrorFiles.Clear()
@@ -806,7 +806,7 @@ Friend Module SE_Asm
    End Function
    Private Function ProcessParOccurrence(ByRef oOcc As SolidEdgeAssembly_VALRETIA.Occurrence, ByVal ForceRecalculation As Boolean) As Boolean
       Dim oOccDoc As Object = Nothing
-      Dim nLangId As Integer
+      Dim nNLSError As Integer
 
       g_Logging.IndentLog()
       g_Logging.LoggingModule = "ASM "
@@ -832,7 +832,7 @@ Friend Module SE_Asm
                   Catch ex As Exception
                      g_Logging.WriteLog(2, oOccDoc.Name & " kein Schreibzugriff" & "(ERR: " & Err.Number & ")")
                      ' The error list is keyed by document name.
-                     ColErrorFiles.Add(oOccDoc.Name & " " & g_NLS.GetNLString("Messages.ErrNoWriteAccess", nLangId), oOccDoc.Name)
+                     ColErrorFiles.Add(oOccDoc.Name & " " & g_NLS.GetNLString("Messages.ErrNoWriteAccess", nNLSError), oOccDoc.Name)
                   Finally
                      ' Finally makes SetPropertiesAndVariablesDoc run for every included part.
                      ' This holds when the part was skipped, when it was already up to date and
@@ -849,7 +849,7 @@ Friend Module SE_Asm
    Private Function ProcessAsmOccurrence(ByRef oOcc As SolidEdgeAssembly_VALRETIA.Occurrence, ByVal ForceRecalculation As Boolean) As Boolean
       Dim oOccDoc As Object = Nothing
       Dim bGeoChanged As Boolean
-      Dim nLangId As Integer
+      Dim nNLSError As Integer
 
       g_Logging.IndentLog()
       g_Logging.LoggingModule = "ASM "
@@ -871,7 +871,7 @@ Friend Module SE_Asm
                      End If
                   Catch ex As Exception
                      g_Logging.WriteLog(1, oOccDoc.Name & " kein Schreibzugriff" & "(ERR: " & Err.Number & ")")
-                     ColErrorFiles.Add(oOccDoc.Name & " " & g_NLS.GetNLString("Messages.ErrNoWriteAccess", nLangId), oOccDoc.Name)
+                     ColErrorFiles.Add(oOccDoc.Name & " " & g_NLS.GetNLString("Messages.ErrNoWriteAccess", nNLSError), oOccDoc.Name)
                   Finally
                      ' Unlike parts, sub-assemblies are rewritten only when forced or when their
                      ' geometry changed.
@@ -895,7 +895,7 @@ Friend Module SE_Asm
       Dim sActVarComment As String
       Dim oVars As SolidEdgeFramework_VALRETIA.Variables = Nothing
       Dim oVar As SolidEdgeFramework_VALRETIA.variable = Nothing
-      Dim nLangId As Integer
+      Dim nNLSError As Integer
 
       g_Logging.IndentLog()
       g_Logging.LoggingModule = "ASM "
@@ -910,13 +910,13 @@ Friend Module SE_Asm
          If oVar Is Nothing Then
             sSourceComment = "VALRETIA AdvPropPublisher, variable not defined: " & oDocument.Name
             getVariableValue = 0.0#
-            ColErrorFiles.Add(g_NLS.GetNLString("Messages.ErrVariable", nLangId, sVarName, oDocument.Name), oDocument.Name)
+            ColErrorFiles.Add(g_NLS.GetNLString("Messages.ErrVariable", nNLSError, sVarName, oDocument.Name), oDocument.Name)
          Else
             getVariableValue = oVar.Value
             If getVariableValue < 0 Then
                sSourceComment = oVar.GetComment
                VarError = VariableReturnStatus.InvalidValue
-               ColErrorFiles.Add(sSourceComment & g_NLS.GetNLString("Messages.ErrVariableValue", nLangId, sVarName, getVariableValue, oDocument.Name), oDocument.Name)
+               ColErrorFiles.Add(sSourceComment & g_NLS.GetNLString("Messages.ErrVariableValue", nNLSError, sVarName, getVariableValue, oDocument.Name), oDocument.Name)
             Else
                If sValidComment = "" Then
                   VarError = VariableReturnStatus.ValidValue
