@@ -204,11 +204,11 @@ Module SEPropertyFunctions
                         ' Manager and Company are taken by zero-based position in the enumeration,
                         ' not by ID: index 9 is the tenth item. If the set is shorter, Prop is
                         ' Nothing, Prop.Value throws, and the exception is rethrown below.
-                        Prop = CType(Props, IEnumerable).Cast(Of Object)().ElementAtOrDefault(9)
+                        Prop = Props.Cast(Of Object)().ElementAtOrDefault(9)
                         PropValueString = Prop.Value
 
                     Case epbuFileProperties.sePropsCompany
-                        Prop = CType(Props, IEnumerable).Cast(Of Object)().ElementAtOrDefault(10) 'Company mit Doppelbelegung von pdrwTitleBlockPropertiesEnum    
+                        Prop = Props.Cast(Of Object)().ElementAtOrDefault(10) 'Company mit Doppelbelegung von pdrwTitleBlockPropertiesEnum    
                         PropValueString = Prop.Value
 
                     Case epbuFileProperties.sePropsSavingApplication
@@ -515,48 +515,48 @@ Module SEPropertyFunctions
                     PropUpdated = True
                 ElseIf Prop IsNot Nothing Then
                     Dim MyPropType As Type
-                    Dim PropTypeMatch As Boolean
-                    PropTypeMatch = False
+                    Dim PropTypeMismatch As Boolean
+                    PropTypeMismatch = False
 
 
                     'check type
                     MyPropType = PropValue.GetType
-                    ' PropTypeMatch becomes True when the stored type code differs from the one
+                    ' PropTypeMismatch becomes True when the stored type code differs from the one
                     ' expected for the value's type name. A value whose type name matches no
                     ' branch leaves it False and goes on to the value comparison.
                     If MyPropType.Name = TYPE_NAME_String Then
                         If CInt(Prop.Type) = SE_Proptype_String Then
                         Else
-                            PropTypeMatch = True
+                            PropTypeMismatch = True
                         End If
 
                     ElseIf MyPropType.Name = TYPE_NAME_Double Or MyPropType.Name = TYPE_NAME_Single Then
                         If CInt(Prop.Type) = SE_Proptype_Double Then
                         Else
-                            PropTypeMatch = True
+                            PropTypeMismatch = True
                         End If
 
                     ElseIf MyPropType.Name = TYPE_NAME_Short Or MyPropType.Name = TYPE_NAME_Integer Then
                         If CInt(Prop.Type) = SE_Proptype_Long Then
                         Else
-                            PropTypeMatch = True
+                            PropTypeMismatch = True
                         End If
 
                     ElseIf MyPropType.Name = TYPE_NAME_Date Then
                         If CInt(Prop.Type) = SE_Proptype_Date Then
                         Else
-                            PropTypeMatch = True
+                            PropTypeMismatch = True
                         End If
 
                     ElseIf MyPropType.Name = TYPE_NAME_Boolean Then
                         If CInt(Prop.Type) = SE_Proptype_Boolean Then
                         Else
-                            PropTypeMatch = True
+                            PropTypeMismatch = True
                         End If
                     End If
 
                     'determine if property must be updated
-                    If PropTypeMatch = True Then
+                    If PropTypeMismatch = True Then
                         '   original property must be deleted befor create a new one and add its the same name
                         '   ex. PropertyType is not defined at Solid Edge-Execution an definition on property Library of assembly manager. Value becomes the  PropertyType 3(long)  to 30(string)
                         Prop.Delete()
