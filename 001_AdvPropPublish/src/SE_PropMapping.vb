@@ -33,10 +33,10 @@ Module SE_PropMapping
         End Sub
 
         Public Function GetTargetProperty(ByVal oDocument As Object, ByVal sCollection As String, ByVal sPropertyName As String) As String
-            Dim b1, b2 As Boolean
+            Dim bChanged, bMapTarget As Boolean
             'Gibt sich als TargetProperty aus, so daß spaeter wenigstens bei der Targetproperty zu erkennen ist in der Datei,
             'warum diese nicht berechnet wurde.
-            GetTargetProperty = GetProperty(oDocument, sCollection, sPropertyName, b1, b2)
+            GetTargetProperty = GetProperty(oDocument, sCollection, sPropertyName, bChanged, bMapTarget)
             ' The entry exists here only if a document was given or the key was already cached,
             ' because GetProperty adds nothing without a document.
             _PropertiesList.Item(cProperty.Key(sCollection, sPropertyName)).IsMapTarget = True
@@ -44,8 +44,8 @@ Module SE_PropMapping
 
 
         Public Function GetProperty(ByVal oDocument As Object, ByVal sCollection As String, ByVal sPropertyName As String) As String
-            Dim b1, b2 As Boolean
-            GetProperty = GetProperty(oDocument, sCollection, sPropertyName, b1, b2)
+            Dim bChanged, bMapTarget As Boolean
+            GetProperty = GetProperty(oDocument, sCollection, sPropertyName, bChanged, bMapTarget)
         End Function
 
         Public Function GetProperty(ByVal oDocument As Object, ByVal sCollection As String, ByVal sPropertyName As String, ByRef IsChanged As Boolean, ByRef IsMapTarget As Boolean) As String
@@ -481,7 +481,7 @@ Module SE_PropMapping
     ''' </summary>
     Public Function CalculateMapping(ByVal Mapindex As Integer, ByRef oDocument As Object) As String
         Dim sNewValue, sOldValue, sKeyValue As String
-        Dim bDbg, bOld As Boolean
+        Dim bChanged, bMapTarget As Boolean
 
         g_Logging.IndentLog()
         g_Logging.LoggingModule = "MAP "
@@ -493,7 +493,7 @@ Module SE_PropMapping
                     ' An empty key counts as found, so the mapping always applies.
                     sKeyValue = ""                                  'Empty Key prop defines alwas found with value ""
                 Else
-                    sKeyValue = PropertiesIntern.GetProperty(oDocument, .sKeyColl, .sKeyProp, bDbg, bOld)
+                    sKeyValue = PropertiesIntern.GetProperty(oDocument, .sKeyColl, .sKeyProp, bChanged, bMapTarget)
                 End If
 
                 ' A key property missing in the document never matches, even when no value is
