@@ -317,14 +317,14 @@ Public Class PropDialog
     Private Sub UpdateFormValues()
         Dim t As Control
         Dim pVal As String
-        Dim pValEqual As Boolean
-        Dim pValFound As Boolean
+        Dim pValChanged As Boolean
+        Dim pValMapTarget As Boolean
         For idx As Integer = 0 To SE_AskProperties.aPropFields.Length - 1
             With SE_AskProperties.aPropFields(idx)
                 t = InnerTableLayout.GetControlFromPosition(1, idx)
                 If Not .bIsMaterial Then
-                    pVal = SE_PropMapping.PropertiesIntern.GetProperty(Nothing, .PropCol, .PropName, pValEqual, pValFound)
-                    If pVal IsNot Nothing And pValEqual Then
+                    pVal = SE_PropMapping.PropertiesIntern.GetProperty(Nothing, .PropCol, .PropName, pValChanged, pValMapTarget)
+                    If pVal IsNot Nothing And pValChanged Then
                         t.Text = pVal
                     End If
                 End If

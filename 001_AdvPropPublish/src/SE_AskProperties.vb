@@ -272,9 +272,9 @@ Module SE_AskProperties
     End Sub
     Private Sub GetValuesFromDocument(ByRef oDocument As Object)
         Dim CalcResult As Object
-        Dim bValueRead As Boolean
+        Dim bChanged As Boolean
         Dim sResult As String
-        Dim bIsEmpty As Boolean
+        Dim bMapTarget As Boolean
         Dim iterator As Integer
 
         'check for document properties
@@ -297,7 +297,7 @@ Module SE_AskProperties
                     Catch ex As Exception
                     End Try
                 Else
-                    sResult = SE_PropMapping.PropertiesIntern.GetProperty(oDocument, .PropCol, .PropName, bValueRead, bIsEmpty)
+                    sResult = SE_PropMapping.PropertiesIntern.GetProperty(oDocument, .PropCol, .PropName, bChanged, bMapTarget)
                     ' The name from the file overwrites an empty value, and any value on the first
                     ' save.
                     If .bFilenameConnect And (sResult = "" Or IsFirstSave) Then
@@ -311,8 +311,8 @@ Module SE_AskProperties
         Dim nPosNo As Integer
         Dim nPosNoIndex As Integer
         Dim nPosFieldIndex As Integer
-        Dim ReadPhysVersion As Boolean
-        Dim ReadPhysLocked As Boolean
+        Dim bChanged As Boolean
+        Dim bMapTarget As Boolean
         Dim sPosNoAlt As String
         Dim nPosNoPoint As Integer
         Dim nPosVersPoint As Integer
@@ -344,7 +344,7 @@ Module SE_AskProperties
             g_Logging.WriteLog("AskP", 4, "Do Custom action: " & SE_AskProperties.DialogData.sCustomer)
             Try
                 ' Passing Nothing reads the value already held in the in-memory store.
-                sPosNoAlt = SE_PropMapping.PropertiesIntern.GetProperty(Nothing, aPropFields(nPosNoIndex).PropCol, aPropFields(nPosNoIndex).PropName, ReadPhysVersion, ReadPhysLocked)
+                sPosNoAlt = SE_PropMapping.PropertiesIntern.GetProperty(Nothing, aPropFields(nPosNoIndex).PropCol, aPropFields(nPosNoIndex).PropName, bChanged, bMapTarget)
                 ' Example: "15.0042.7" gives the first point at 3 and the second at 8 (InStr is
                 ' 1-based). The prefix is Substring(0, 2) = "15".
                 nPosVersPoint = InStr(1, sPosNoAlt, ".")
