@@ -63,10 +63,10 @@ Module SE_AskProperties
     Friend ShowFavoriteMaterials As Boolean
 
     Public Sub GetConfiguration(ByRef MyConfig As ClsOptions)
-        Dim PropName As Integer
+        Dim nPropIndex As Integer
         Dim bHasMat As Boolean
-        Dim PropDummy() As String
-        Dim OptDummy() As String
+        Dim PropNameParts() As String
+        Dim PropOptions() As String
         Dim nLastPropIndex As Integer
         Dim sOption As String
         Dim i As Integer
@@ -97,33 +97,33 @@ Module SE_AskProperties
         ReDim SE_AskProperties.aPropFields(nLastPropIndex - 1)
 
         'get the names
-        For PropName = 1 To nLastPropIndex
-            sOption = MyConfig.GetOption("PropDialog\PropertyName" & PropName.ToString()).ToString()
-            PropDummy = sOption.Split("|"c)
+        For nPropIndex = 1 To nLastPropIndex
+            sOption = MyConfig.GetOption("PropDialog\PropertyName" & nPropIndex.ToString()).ToString()
+            PropNameParts = sOption.Split("|"c)
             'get the Options
-            sOption = MyConfig.GetOption("PropDialog\PropertyOption" & PropName.ToString()).ToString.Trim()
-            OptDummy = sOption.Split(";"c)
-            With SE_AskProperties.aPropFields(PropName - 1)
+            sOption = MyConfig.GetOption("PropDialog\PropertyOption" & nPropIndex.ToString()).ToString.Trim()
+            PropOptions = sOption.Split(";"c)
+            With SE_AskProperties.aPropFields(nPropIndex - 1)
                 .nMapIndex = -1
                 ' An entry without a "collection|name" pair still keeps its slot. Only nMapIndex
                 ' is set, and collection and name stay empty.
-                If PropDummy.Length >= 2 Then 'should be prop-collection PART, DRAFTDOC, ASSEMBLY, ...
+                If PropNameParts.Length >= 2 Then 'should be prop-collection PART, DRAFTDOC, ASSEMBLY, ...
                     ' Lower-cased here because SetPropDialogIndex compares the collection against
                     ' a lower-cased argument.
-                    .PropCol = PropDummy(0).ToLower
-                    .PropName = PropDummy(1)
+                    .PropCol = PropNameParts(0).ToLower
+                    .PropName = PropNameParts(1)
                     'load all Properties into the PropertyFields
-                    .DisplayName = MyConfig.GetOption("PropDialog\PropertyAlias" & PropName.ToString())
-                    .DefaultValue = MyConfig.GetOption("PropDialog\PropertyDefault" & PropName.ToString())
+                    .DisplayName = MyConfig.GetOption("PropDialog\PropertyAlias" & nPropIndex.ToString())
+                    .DefaultValue = MyConfig.GetOption("PropDialog\PropertyDefault" & nPropIndex.ToString())
                     ' Only the value 1 marks a field as mandatory. Any other value, or a missing
                     ' option, does not.
-                    .ValueRequired = (MyConfig.GetOption("PropDialog\PropertyMadatory" & PropName.ToString()) = 1) 'value=0 or disabled
-                    .bFilenameConnect = MyConfig.GetOption("PropDialog\PropertyFilenameConnect" & PropName.ToString())
+                    .ValueRequired = (MyConfig.GetOption("PropDialog\PropertyMadatory" & nPropIndex.ToString()) = 1) 'value=0 or disabled
+                    .bFilenameConnect = MyConfig.GetOption("PropDialog\PropertyFilenameConnect" & nPropIndex.ToString())
                     .bNoAsm = False
                     .bNoDft = False
                     .bIsMaterial = False
-                    For i = 0 To OptDummy.Length - 1
-                        Select Case OptDummy(i).ToUpper
+                    For i = 0 To PropOptions.Length - 1
+                        Select Case PropOptions(i).ToUpper
                             Case "" 'empty option - do nothing
                             Case "MATERIAL"
                                 'only one material field - additional fields will be ignored
@@ -140,7 +140,7 @@ Module SE_AskProperties
                             Case Else
                                 ' An unknown option only raises a message. The field is still
                                 ' loaded with the flags it already has.
-                                MsgBox("Unbekannte Option " & OptDummy(i) & " in Eigenschaft " & PropName)
+                                MsgBox("Unbekannte Option " & PropOptions(i) & " in Eigenschaft " & nPropIndex)
                         End Select
                     Next
                 End If
@@ -151,8 +151,8 @@ Module SE_AskProperties
             g_Logging.WriteLog("CONF", 0, 0, "Customer: " & SE_AskProperties.DialogData.sCustomer)
             g_Logging.WriteLog("CONF", 0, 0, "Width1: " & SE_AskProperties.DialogData.nFieldWidth1 & ", Width2: " & SE_AskProperties.DialogData.nFieldWidth2 & ", Std. Color: " & SE_AskProperties.DialogData.StdColor & ", Mand.Color: " & SE_AskProperties.DialogData.MandColor)
             g_Logging.WriteLog("CONF", "Flags: VR=Value required, nD=not in Draft, nA=not in Assembly, FN=Filename, Mt=Material")
-            For PropName = 0 To nLastPropIndex - 1
-                g_Logging.WriteLog("CONF", 0, 0, "FormField " & PropName & ": DName: <" & aPropFields(PropName).DisplayName & "> from <" & aPropFields(PropName).PropCol & ">|<" & aPropFields(PropName).PropName & ">, default=<" & aPropFields(PropName).DefaultValue & ">" & ", Flags: " & IIf(aPropFields(PropName).ValueRequired, "VR", "") & IIf(aPropFields(PropName).bNoDft, "nD", "") & IIf(aPropFields(PropName).bNoAsm, "nA", "") & IIf(aPropFields(PropName).bFilenameConnect, "FN", "") & IIf(aPropFields(PropName).bIsMaterial, "Mt", ""))
+            For nPropIndex = 0 To nLastPropIndex - 1
+                g_Logging.WriteLog("CONF", 0, 0, "FormField " & nPropIndex & ": DName: <" & aPropFields(nPropIndex).DisplayName & "> from <" & aPropFields(nPropIndex).PropCol & ">|<" & aPropFields(nPropIndex).PropName & ">, default=<" & aPropFields(nPropIndex).DefaultValue & ">" & ", Flags: " & IIf(aPropFields(nPropIndex).ValueRequired, "VR", "") & IIf(aPropFields(nPropIndex).bNoDft, "nD", "") & IIf(aPropFields(nPropIndex).bNoAsm, "nA", "") & IIf(aPropFields(nPropIndex).bFilenameConnect, "FN", "") & IIf(aPropFields(nPropIndex).bIsMaterial, "Mt", ""))
             Next
         Else
             g_Logging.WriteLog("CONF", 0, 0, "::User Dialog:: OFF")
@@ -419,19 +419,19 @@ Module SE_AskProperties
     ''' </summary>
     Friend Function GetMaterialTables(ByVal oAppl As SolidEdgeFramework_VALRETIA.Application) As List(Of String)
         Dim oMatTab As SolidEdgeFramework_VALRETIA.MatTable = Nothing
-        Dim aarrays As Array = Nothing
+        Dim aLibraryFiles As Array = Nothing
         Dim nitems As Integer
         Dim ListOfTables As New List(Of String)
         Dim res As Integer
-        Dim i As Object
+        Dim oLibraryFile As Object
         Dim ex As System.Exception
         Try
             oMatTab = oAppl.GetMaterialTable()
-            oMatTab.GetMaterialLibraryFileList(aarrays, nitems) 'get all files of the specified Material Table directory
+            oMatTab.GetMaterialLibraryFileList(aLibraryFiles, nitems) 'get all files of the specified Material Table directory
             ListOfTables.Add(g_NLS.GetNLString("PropertyDialog.MatTableUser", res))
             'below this list the other available tables
-            For Each i In aarrays
-                ListOfTables.Add(Path.GetFileNameWithoutExtension(i))
+            For Each oLibraryFile In aLibraryFiles
+                ListOfTables.Add(Path.GetFileNameWithoutExtension(oLibraryFile))
             Next
             Return ListOfTables
         Catch ex
@@ -472,16 +472,16 @@ Module SE_AskProperties
     Private Function GetAllMaterialNames(ByVal oMatTab As SolidEdgeFramework_VALRETIA.MatTable, _
                                  ByVal TableName As String, ByVal MList As List(Of String)) As List(Of String)
         Dim ex As System.Exception
-        Dim aarrays As Object = Nothing
+        Dim aMaterials As Object = Nothing
         Dim nitems As Integer
         Dim res As Integer
-        Dim o As Object
+        Dim oMaterial As Object
 
         Try
-            oMatTab.GetMaterialListFromLibrary(TableName, nitems, aarrays)
+            oMatTab.GetMaterialListFromLibrary(TableName, nitems, aMaterials)
             If nitems > 0 Then
-                For Each o In aarrays
-                    MList.Add(o.ToString)
+                For Each oMaterial In aMaterials
+                    MList.Add(oMaterial.ToString)
                 Next
             Else
                 MList.Add(g_NLS.GetNLString("PropertyDialog.NoMaterials", res))
@@ -496,21 +496,21 @@ Module SE_AskProperties
     Private Function GetMRUMaterialNames(ByVal oMatTab As SolidEdgeFramework_VALRETIA.MatTable, _
                                  ByVal MList As List(Of String)) As List(Of String)
         Dim nitems As Integer
-        Dim aarrays As Object = Nothing
+        Dim aMaterials As Object = Nothing
         Dim Props As Object = Nothing
-        Dim i As Object
+        Dim oMaterial As Object
         Dim res As Integer
         Dim ex As System.Exception
 
         Try
-            oMatTab.GetMRUMaterialList(Props, aarrays, nitems)
+            oMatTab.GetMRUMaterialList(Props, aMaterials, nitems)
             If nitems > 0 Then
                 ' With items reported but an empty array, no header is added.
-                If aarrays.Length > 0 Then 'else we will have only the "empty" list
+                If aMaterials.Length > 0 Then 'else we will have only the "empty" list
                     MList.Add(g_NLS.GetNLString("PropertyDialog.MRUMaterials", res))
                 End If
-                For Each i In aarrays
-                    MList.Add(i.ToString)
+                For Each oMaterial In aMaterials
+                    MList.Add(oMaterial.ToString)
                 Next
             Else
                 MList.Add(g_NLS.GetNLString("PropertyDialog.MRUMaterials", res))
@@ -526,20 +526,20 @@ Module SE_AskProperties
     Private Function GetFavoriteMaterialNames(ByVal oMatTab As SolidEdgeFramework_VALRETIA.MatTable, _
                                 ByVal MList As List(Of String)) As List(Of String)
         Dim nitems As Integer
-        Dim aarrays As Object = Nothing
+        Dim aMaterials As Object = Nothing
         Dim Props As Object = Nothing
-        Dim i As Object
+        Dim oMaterial As Object
         Dim res As Integer
         Dim ex As System.Exception
 
         Try
-            oMatTab.GetFavoriteMaterialList(Props, aarrays, nitems)
+            oMatTab.GetFavoriteMaterialList(Props, aMaterials, nitems)
             If nitems > 0 Then
-                If aarrays.Length > 0 Then 'else "empty" list only
+                If aMaterials.Length > 0 Then 'else "empty" list only
                     MList.Add(g_NLS.GetNLString("PropertyDialog.FavoriteMaterials", res))
                 End If
-                For Each i In aarrays
-                    MList.Add(i.ToString)
+                For Each oMaterial In aMaterials
+                    MList.Add(oMaterial.ToString)
                 Next
             Else
                 MList.Add(g_NLS.GetNLString("PropertyDialog.FavoriteMaterials", res))
@@ -558,7 +558,7 @@ Module SE_AskProperties
     ''' </summary>
     Private Function sGetStringFromFilename(ByVal oDocument As Object) As String
         Dim StartPos As Integer
-        Dim k As Integer
+        Dim nSearchEnd As Integer
         Dim sFile As String
 
         sFile = oDocument.Name
@@ -567,12 +567,12 @@ Module SE_AskProperties
         Else
             StartPos = sFile.IndexOf("!", 1)
             If StartPos = -1 Then
-                k = sFile.Length
+                nSearchEnd = sFile.Length
                 StartPos = 0
             Else
-                k = StartPos
+                nSearchEnd = StartPos
             End If
-            StartPos = sFile.LastIndexOf(".", k)
+            StartPos = sFile.LastIndexOf(".", nSearchEnd)
             sGetStringFromFilename = sFile.Substring(0, StartPos)
         End If
     End Function
