@@ -29,7 +29,7 @@ Public Class PropDialog
     Private Sub PropDialog_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         Dim left As Integer
         Dim top As Integer
-        Dim t As Object
+        Dim timeout As Object
 
         ' This position is read back by PropDialog_Load through the "Dialog\FormTop" and
         ' "Dialog\FormLeft" options.
@@ -37,15 +37,15 @@ Public Class PropDialog
         g_Options.SetOption("Dialog\FormTop", top)
         g_Options.SetOption("Dialog\FormLeft", left)
         g_Options.SaveUserChanges()
-        t = 10000
-        g_SEApp.SetOLERequestPendingTimeout(t)
-        g_SEApp.SetOLEServerBusyTimeout(t)
+        timeout = 10000
+        g_SEApp.SetOLERequestPendingTimeout(timeout)
+        g_SEApp.SetOLEServerBusyTimeout(timeout)
     End Sub
 
     Private Sub PropDialog_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim left As Integer
         Dim top As Integer
-        Dim t As Object
+        Dim timeout As Object
         g_Logging.IndentLog()
         g_Logging.WriteLog("DIAL", 3, "Form load begin")
         Me.TopMost = True
@@ -53,9 +53,9 @@ Public Class PropDialog
             Try
                 ' The OLE timeouts on the Solid Edge application are raised while the dialog is
                 ' open. FormClosing sets them back to 10000.
-                t = 600000
-                g_SEApp.SetOLERequestPendingTimeout(t)
-                g_SEApp.SetOLEServerBusyTimeout(t)
+                timeout = 600000
+                g_SEApp.SetOLERequestPendingTimeout(timeout)
+                g_SEApp.SetOLEServerBusyTimeout(timeout)
             Catch ex As Exception
             End Try
         End If
@@ -99,12 +99,11 @@ Public Class PropDialog
 
     Private Sub InitForm()
         Dim pos As TableLayoutPanelCellPosition
-        Dim s As Size
-        Dim w As Control
-        Dim rc As Integer
-        Dim l As Label
-        Dim t As TextBox
-        Dim rh As Integer
+        Dim fieldControl As Control
+        Dim row As Integer
+        Dim lbl As Label
+        Dim txt As TextBox
+        Dim rowHeight As Integer
         g_Logging.IndentLog()
         g_Logging.WriteLog("DIAL", 3, "InitForm")
         If SE_AskProperties.DialogData.MandColor.StartsWith("&H") Then
@@ -145,18 +144,18 @@ Public Class PropDialog
         InnerTableLayout.ColumnStyles(1).SizeType = SizeType.Absolute
         InnerTableLayout.ColumnStyles(1).Width = SE_AskProperties.DialogData.nFieldWidth2 / TWIPS_PER_PIXEL
 
-        rc = 0
+        row = 0
         pos = New TableLayoutPanelCellPosition()
 
         ' The row height starts at the button height so the filename button fits. It grows to the
         ' text box height if that is taller.
-        rh = BtnGetFromFilename.Height + 2
+        rowHeight = BtnGetFromFilename.Height + 2
 
         For idx As Integer = 0 To SE_AskProperties.aPropFields.Length - 1
-            l = New Label
-            l.Text = SE_AskProperties.aPropFields(idx).DisplayName
+            lbl = New Label
+            lbl.Text = SE_AskProperties.aPropFields(idx).DisplayName
             If SE_AskProperties.aPropFields(idx).bIsMaterial Then
-                pos.Row = rc
+                pos.Row = row
                 pos.Column = 2
                 InnerTableLayout.SetCellPosition(LblMatTabs, pos)
                 ' A single material combo box is shared and is only created for the first material
@@ -169,52 +168,52 @@ Public Class PropDialog
 
                 End If
                 If Not (SE_AskProperties.DialogData.bIsDraft Or SE_AskProperties.DialogData.bIsASM) Then
-                    w = CboMaterial
+                    fieldControl = CboMaterial
                     CboMaterial.Enabled = True
                     LblMatTabs.Enabled = True
                 Else
-                    w = CboMaterial
+                    fieldControl = CboMaterial
                     CboMaterial.Text = ""
                     CboMaterial.Enabled = False
                     LblMatTabs.Enabled = False
                 End If
             Else
-                t = New TextBox
-                w = t
-                If rh < t.Height Then
-                    rh = t.Height
+                txt = New TextBox
+                fieldControl = txt
+                If rowHeight < txt.Height Then
+                    rowHeight = txt.Height
                 End If
             End If
             ' Starting at 10 keeps the fields after the designer controls in the tab order, in row
             ' order.
-            w.TabIndex = 10 + rc
+            fieldControl.TabIndex = 10 + row
             ' The designer only defines two row styles. Rows past those get a new style; the first
             ' two are switched to Absolute at the same height.
-            If rc >= InnerTableLayout.RowStyles.Count Then
-                If rc < InnerTableLayout.RowCount - 1 Then
-                    InnerTableLayout.RowStyles.Add(New RowStyle(SizeType.Absolute, rh))
+            If row >= InnerTableLayout.RowStyles.Count Then
+                If row < InnerTableLayout.RowCount - 1 Then
+                    InnerTableLayout.RowStyles.Add(New RowStyle(SizeType.Absolute, rowHeight))
                 Else
                     InnerTableLayout.RowStyles.Add(New RowStyle(SizeType.Percent))
                 End If
             Else
-                InnerTableLayout.RowStyles(rc).Height = rh
-                InnerTableLayout.RowStyles(rc).SizeType = SizeType.Absolute
+                InnerTableLayout.RowStyles(row).Height = rowHeight
+                InnerTableLayout.RowStyles(row).SizeType = SizeType.Absolute
             End If
 
-            InnerTableLayout.Controls.Add(l, 0, rc)
-            InnerTableLayout.Controls.Add(w, 1, rc)
-            l.Dock = DockStyle.Fill
-            l.TextAlign = ContentAlignment.MiddleLeft
-            w.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
+            InnerTableLayout.Controls.Add(lbl, 0, row)
+            InnerTableLayout.Controls.Add(fieldControl, 1, row)
+            lbl.Dock = DockStyle.Fill
+            lbl.TextAlign = ContentAlignment.MiddleLeft
+            fieldControl.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
             ' There is one filename button. It sits in the last row whose field has
             ' bFilenameConnect, and its click handler uses that row to pick the field.
             If SE_AskProperties.aPropFields(idx).bFilenameConnect Then
-                pos.Row = rc
+                pos.Row = row
                 pos.Column = 2
                 InnerTableLayout.SetCellPosition(BtnGetFromFilename, pos)
                 BtnGetFromFilename.Visible = True
             End If
-            rc += 1
+            row += 1
         Next
 
         ' The height is made from the fixed outer rows plus one inner row height for each row,
@@ -222,8 +221,7 @@ Public Class PropDialog
         ' 35 + 35 + 7 * 34 = 343. This also becomes the minimum size.
         Me.Height = TableLayoutPanel1.RowStyles(1).Height + TableLayoutPanel1.RowStyles(2).Height + TableLayoutPanel1.RowStyles(2).Height + (InnerTableLayout.RowCount + 1) * (InnerTableLayout.RowStyles(0).Height + InnerTableLayout.Padding.Top + InnerTableLayout.Padding.Bottom)
 
-        s = New Size(Me.Width, Me.Height)
-        Me.MinimumSize = s
+        Me.MinimumSize = New Size(Me.Width, Me.Height)
         g_Logging.WriteLog("DIAL", 3, "Init Form done")
         g_Logging.UnindentLog()
     End Sub
@@ -334,7 +332,7 @@ Public Class PropDialog
 
     Private Function UpdatePropListFromForm(ByVal DoMessageBox As Boolean) As Boolean
         Dim t As Control
-        Dim r As Boolean = True
+        Dim allFilled As Boolean = True
         For idx As Integer = 0 To SE_AskProperties.aPropFields.Length - 1
             With SE_AskProperties.aPropFields(idx)
                 If .FieldEnabled Then
@@ -351,7 +349,7 @@ Public Class PropDialog
                             ' False. The loop goes on, so every missing field gets its own message
                             ' and the other fields are still written.
                             If (t.Text = "") And .ValueRequired Then
-                                r = False
+                                allFilled = False
                                 If DoMessageBox Then
                                     MsgBox(g_NLS.GetNLString("PropertyDialog.MandatoryNotFilled", .DisplayName), MsgBoxStyle.Exclamation, Me.Text)
                                 End If
@@ -363,7 +361,7 @@ Public Class PropDialog
                 End If
             End With
         Next
-        Return r
+        Return allFilled
     End Function
 
     Sub FillMaterialTableNames(ByVal CtxMenu As ContextMenuStrip, ByRef CurrentIndex As Integer)
@@ -383,7 +381,7 @@ Public Class PropDialog
             itm = CtxMenu.Items(idx)
             itm.Checked = (idx = CurrentIndex)
             itm.RightToLeft = System.Windows.Forms.RightToLeft.Inherit
-            ' The Tag holds the table index and is read back in ContextMenuStrip1_ItemClicked.
+            ' The Tag holds the table index and is read back in ContextMenuMaterialTables_ItemClicked.
             itm.Tag = idx
             itm = Nothing
         Next
@@ -391,7 +389,7 @@ Public Class PropDialog
 
     Public Sub FillMaterialNames(cboList As ComboBox)
         Dim materialNames As List(Of String)
-        Dim ps As Integer
+        Dim foundIndex As Integer
 
         cboList.Items.Clear()
         materialNames = SE_AskProperties.GetMaterialNames(SEAppl, MatTableNames, SE_AskProperties.MatTablesCurrentIndex)
@@ -408,9 +406,9 @@ Public Class PropDialog
         End If
         ' An old material that is not in the list stays visible as red free text with no
         ' selection.
-        ps = cboList.FindStringExact(SE_AskProperties.sOldMaterial)
-        If ps >= 0 Then
-            cboList.SelectedIndex = ps
+        foundIndex = cboList.FindStringExact(SE_AskProperties.sOldMaterial)
+        If foundIndex >= 0 Then
+            cboList.SelectedIndex = foundIndex
             cboList.ForeColor = Color.Black
         Else
             cboList.SelectedIndex = -1
@@ -532,7 +530,7 @@ Public Class PropDialog
         End If
     End Function
 
-    Private Sub ContextMenuStrip1_ItemClicked(sender As Object, e As ToolStripItemClickedEventArgs) Handles ContextMenuMaterialTables.ItemClicked
+    Private Sub ContextMenuMaterialTables_ItemClicked(sender As Object, e As ToolStripItemClickedEventArgs) Handles ContextMenuMaterialTables.ItemClicked
         Dim itemIndex As Integer = CType(e.ClickedItem, ToolStripMenuItem).Tag
         For v As Integer = 0 To ContextMenuMaterialTables.Items.Count - 1
             CType(ContextMenuMaterialTables.Items(v), ToolStripMenuItem).Checked = (v = itemIndex)
