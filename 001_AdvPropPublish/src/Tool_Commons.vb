@@ -172,8 +172,8 @@ Module Tool_Commons
 
 
     Public Function SetPropertiesAndVariablesDoc(ByRef oDoc As Object, ByVal ForceRecalculation As Boolean) As Boolean
-        Dim ret1 As Boolean
-        Dim ret2 As Boolean
+        Dim bPhysicalSet As Boolean
+        Dim bSheetMetalSet As Boolean
         Dim oApp As SolidEdgeFramework_VALRETIA.Application
         g_Logging.IndentLog()
         g_Logging.WriteLog(LogModule:="APP ", LogLineType:=1, strClassEL:="Begin Set Properties for " & oDoc.FullName)
@@ -193,8 +193,8 @@ Module Tool_Commons
                     If SE_Physikalisch.gbPhysicalEnabled = True Then
                         g_Logging.WriteLog(LogModule:="APP ", LogLineType:=2, strClassEL:="Calculate Part Physical: " & oDoc.Name & IIf(oDoc.ReadOnly, ", is read only", ", is writable"))
                         SetStatusBar(oApp, 1, oDoc.Name.ToString)
-                        ret1 = SE_Physikalisch.SetPartPhysicalAttributes(oDoc, ForceRecalculation)
-                        If ret1 = True Then
+                        bPhysicalSet = SE_Physikalisch.SetPartPhysicalAttributes(oDoc, ForceRecalculation)
+                        If bPhysicalSet = True Then
                             g_Logging.WriteLog(3, "New Geo.Version: " & oDoc.GeometricVersion)
                             ' Stores the geometry version that the values were calculated from;
                             ' IsDocumentGeoChanged reads it back.
@@ -211,19 +211,19 @@ Module Tool_Commons
                         g_Logging.WriteLog(LogModule:="APP ", LogLineType:=2, strClassEL:="Calculate SheetMetal Physical: " & oDoc.Name & IIf(oDoc.ReadOnly, ", is read only", ", is writable"))
                         SetStatusBar(oApp, 2, oDoc.Name.ToString)
 
-                        ret1 = SE_Physikalisch.SetPartPhysicalAttributes(oDoc, ForceRecalculation)
+                        bPhysicalSet = SE_Physikalisch.SetPartPhysicalAttributes(oDoc, ForceRecalculation)
                     End If
                     If SE_SheetMetal.gbSheetMetalEnabled = True Then
                         g_Logging.WriteLog(LogModule:="APP ", LogLineType:=2, strClassEL:="Calculate SheetMetal Properties: " & oDoc.Name)
                         SetStatusBar(oApp, 3, oDoc.Name.ToString)
 
-                        ' ret1 is False when physical calculation is disabled or did not succeed,
+                        ' bPhysicalSet is False when physical calculation is disabled or did not succeed,
                         ' and it is passed on to the sheet-metal calculation.
-                        ret2 = SE_SheetMetal.SetSheetMetalAttributes(oDoc, ret1)
+                        bSheetMetalSet = SE_SheetMetal.SetSheetMetalAttributes(oDoc, bPhysicalSet)
                     End If
                     ' The version stamp is written if either calculation reported success, so
                     ' IsDocumentGeoChanged later compares against this value.
-                    If ret1 Or ret2 Then
+                    If bPhysicalSet Or bSheetMetalSet Then
                         g_Logging.WriteLog(3, "New Geo.Version: " & oDoc.GeometricVersion)
                         SEPropertyFunctions.SetDocCustomProperty(oDoc, "__PAP_Phys_Version", CStr(oDoc.GeometricVersion))
                     End If
@@ -239,8 +239,8 @@ Module Tool_Commons
                     If SE_Asm.gbAsmEnabled = True Then
                         g_Logging.WriteLog(LogModule:="APP ", LogLineType:=2, strClassEL:="Calculate Asm Properties: " & oDoc.Name & IIf(oDoc.ReadOnly, ", is read only", ", is writable"))
                         SetStatusBar(oApp, 4, oDoc.Name.ToString)
-                        ret1 = SE_Asm.SetAsmPhysicalAttributes(oDoc, ForceRecalculation)
-                        If ret1 = True Then
+                        bPhysicalSet = SE_Asm.SetAsmPhysicalAttributes(oDoc, ForceRecalculation)
+                        If bPhysicalSet = True Then
                             g_Logging.WriteLog(3, "New Geo.Version: " & oDoc.GeometricVersion)
                             SEPropertyFunctions.SetDocCustomProperty(oDoc, "__PAP_Phys_Version", CStr(oDoc.GeometricVersion))
                         End If
@@ -294,31 +294,31 @@ Module Tool_Commons
         Dim sFullNameSavedDoc As String
 
         ' Both names are lower-cased so paths that differ only in case count as the same document.
-        sFullNameCurrentDoc = CType(thisDocument, Object).FullName.ToLower()
-        sFullNameSavedDoc = CType(thisDocument, Object).Application.ActiveDocument.FullName.ToLower()
+        sFullNameCurrentDoc = thisDocument.FullName.ToLower()
+        sFullNameSavedDoc = thisDocument.Application.ActiveDocument.FullName.ToLower()
 
         IsCurrentDocument = (sFullNameCurrentDoc = sFullNameSavedDoc)
     End Function
 
     Public Function IsDocumentGeoChanged(ByRef thisDocument As Object) As Boolean
 
-        Dim g_Value As String
+        Dim sStoredVersion As String
         Dim ex As Exception
         g_Logging.IndentLog()
         ' LoggingModule is shared logger state and stays set after this call.
         g_Logging.LoggingModule = "APP "
 
         Try
-            g_Value = SEPropertyFunctions.GetDocCustomProperty(thisDocument, "__PAP_Phys_Version")
+            sStoredVersion = SEPropertyFunctions.GetDocCustomProperty(thisDocument, "__PAP_Phys_Version")
 
             ' Any exception is swallowed, and the function then returns True, so the values are
             ' recalculated. UnindentLog still runs.
-            IsDocumentGeoChanged = Not (g_Value = CStr(CType(thisDocument, Object).GeometricVersion))
+            IsDocumentGeoChanged = Not (sStoredVersion = CStr(thisDocument.GeometricVersion))
             If IsDocumentGeoChanged Then
-                g_Logging.WriteLog(LogModule:="APP ", LogLineType:=2, strClassEL:=CType(thisDocument, Object).name & " Geometry changed, " & g_Value & "-->" & CType(thisDocument, Object).GeometricVersion.ToString)
+                g_Logging.WriteLog(LogModule:="APP ", LogLineType:=2, strClassEL:=thisDocument.name & " Geometry changed, " & sStoredVersion & "-->" & thisDocument.GeometricVersion.ToString)
 
             Else
-                g_Logging.WriteLog(LogModule:="APP ", LogLineType:=2, strClassEL:=CType(thisDocument, Object).name & " Geometry not changed")
+                g_Logging.WriteLog(LogModule:="APP ", LogLineType:=2, strClassEL:=thisDocument.name & " Geometry not changed")
             End If
         Catch ex
             IsDocumentGeoChanged = True
