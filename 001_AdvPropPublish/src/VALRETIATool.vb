@@ -42,7 +42,7 @@ Public Class VALRETIATool
         If m_SEApplication Is Nothing Then
             Me.m_CommandsUnlocked = True
         Else
-            Me.m_CommandsUnlocked = Me.CheckSEVersion(m_SEApplication, 107, SEVersion)
+            Me.m_CommandsUnlocked = Me.CheckSEVersion(m_SEApplication, ToolBase.MY_SE_VERSION, SEVersion)
             If Me.m_CommandsUnlocked Then
                 Me.m_EdgeAppEvents = CType(Me.m_SEApplication.ApplicationEvents, ISEApplicationEvents_Event)
             End If
@@ -95,34 +95,26 @@ Public Class VALRETIATool
     End Function
 
     Public Function GetCommandText(ByVal i As Short) As String Implements VALRETIAToolInterfaces.IPBUTool.GetCommandText
-        Dim cmdName As String = ""
-
-        Return cmdName
+        Return ""
 
     End Function
 
     Public Function GetCommandDescription(ByVal i As Short) As String Implements VALRETIAToolInterfaces.IPBUTool.GetCommandDescription
-        Dim cmdDescription As String = ""
-
-        Return cmdDescription
+        Return ""
 
     End Function
 
     Public Function GetCommandGroup(ByVal i As Short) As String Implements VALRETIAToolInterfaces.IPBUTool.GetCommandGroup
-        Dim CmdGroup As String = ""
-        Return CmdGroup
+        Return ""
     End Function
 
     Public Function GetCommandIconFile(ByVal i As Short) As String Implements VALRETIAToolInterfaces.IPBUTool.GetCommandIconFile
-        Dim iconFile As String = ""
-
-        Return iconFile
+        Return ""
 
     End Function
 
     Public Function GetCommandStyle(ByVal i As Short) As Integer Implements VALRETIAToolInterfaces.IPBUTool.GetCommandStyle
-        Dim CmdStyle As Integer = 0
-        Return CmdStyle
+        Return 0
     End Function
 
     Public Sub StartCommand(ByVal CmdIndex As Short, ByRef SEDocument As Object) Implements VALRETIAToolInterfaces.IPBUTool.StartCommand
@@ -151,8 +143,7 @@ Public Class VALRETIATool
     ''' Returns Nothing for every environment, so no commands are registered.
     ''' </summary>
     Public Function GetEnvironmentCommands(ByVal EnvCatid As String) As Collection(Of Integer) Implements VALRETIAToolInterfaces.IPBUTool.GetEnvironmentCommands
-        Dim retVALRETIAToolCommand As Collection(Of Integer) = Nothing
-        Return retVALRETIAToolCommand
+        Return Nothing
 
     End Function
 
