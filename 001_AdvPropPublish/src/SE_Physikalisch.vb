@@ -207,8 +207,8 @@ PPSet_OK:
         Dim dPartCog(2) As Double
         Dim dStatMoment(5) As Double
         Dim dMomInertiaPrincipal(2) As Double
-        Dim dMomInertiaTensor(8) As Double
-        Dim dPrincipalAxes(2) As Double
+        Dim dPrincipalAxes(8) As Double
+        Dim dRadiiOfGyration(2) As Double
         Dim dRelAcc As Double
         Dim dModelDensity As Double
         Dim dAccAchieved As Double
@@ -229,7 +229,7 @@ PPSet_OK:
             If oDocument.PhysicalPropertiesStatus = 0 Then  ' no update needed
             ElseIf oDocument.PhysicalPropertiesStatus = 2 Then
                 oDocument.GetUserPhysicalProperties(dVolume, dSurface, dMass, dPartCog, dPartCon, dStatMoment, _
-                                                    dMomInertiaPrincipal, dMomInertiaTensor, dPrincipalAxes)
+                                                    dMomInertiaPrincipal, dPrincipalAxes, dRadiiOfGyration)
                 ' The divide by 1000 turns kg/m³ into the kg/dm³ used in the log below. For
                 ' example, 7.85 kg over 0.001 m³ gives 7850 kg/m³, which becomes 7.85.
                 dDensity = dMass / dVolume / 1000.0
@@ -260,7 +260,7 @@ PPSet_OK:
                 oModel.GetPhysicalProperties(Density:=dModelDensity, Accuracy:=dRelAcc, Volume:=dVolume, Area:=dSurface, Mass:=dMass, _
                                              CenterOfGravity:=dPartCog, CenterOfVolume:=dPartCon, _
                                              GlobalMomentsOfInteria:=dStatMoment, PrincipalMomentsOfInteria:=dMomInertiaPrincipal, _
-                                             PrincipalAxes:=dMomInertiaTensor, RadiiOfGyration:=dPrincipalAxes, _
+                                             PrincipalAxes:=dPrincipalAxes, RadiiOfGyration:=dRadiiOfGyration, _
                                              RelativeAccuracyAchieved:=dAccAchieved, Status:=iStatus)
                 g_Logging.WriteLog("PHYS", 3, "Get Physical Props, Model physic.: " & IIf(iStatus = 1, "OK", "nicht aktuell"))
                 If iStatus = 1 Then
@@ -282,7 +282,7 @@ PPSet_OK:
                         oModel.ComputePhysicalProperties(Density:=dModelDensity, Accuracy:=dRelAcc, Volume:=dVolume, Area:=dSurface, Mass:=dMass, _
                                                          CenterOfGravity:=dPartCog, CenterOfVolume:=dPartCon, _
                                                          GlobalMomentsOfInteria:=dStatMoment, PrincipalMomentsOfInteria:=dMomInertiaPrincipal, _
-                                                         PrincipalAxes:=dMomInertiaTensor, RadiiOfGyration:=dPrincipalAxes, _
+                                                         PrincipalAxes:=dPrincipalAxes, RadiiOfGyration:=dRadiiOfGyration, _
                                                          RelativeAccuracyAchieved:=dAccAchieved, Status:=iStatus)
                         If iStatus <> 1 Then
                             dMass = 0
@@ -330,9 +330,9 @@ PPSet_OK:
         Dim dAccuracy As Double
         Dim dStatMoment(5) As Double
         Dim dMomInertiaPrincipal(2) As Double
-        Dim dMomInertiaTensor(8) As Double
+        Dim dPrincipalAxes(8) As Double
         Dim dVolume As Double
-        Dim dPrincipalAxes(2) As Double
+        Dim dRadiiOfGyration(2) As Double
         Dim dSurface As Double
         Dim dMass As Double
         Dim iStatus As Long
@@ -352,7 +352,7 @@ PPSet_OK:
             oModel.GetPhysicalProperties(Density:=dDensity, Accuracy:=dRelAcc, Volume:=dVolume, Area:=dSurface, Mass:=dMass, _
                                          CenterOfGravity:=dPartCog, CenterOfVolume:=dPartCon, _
                                          GlobalMomentsOfInteria:=dStatMoment, PrincipalMomentsOfInteria:=dMomInertiaPrincipal, _
-                                         PrincipalAxes:=dMomInertiaTensor, RadiiOfGyration:=dPrincipalAxes, _
+                                         PrincipalAxes:=dPrincipalAxes, RadiiOfGyration:=dRadiiOfGyration, _
                                          RelativeAccuracyAchieved:=dAccuracy, Status:=iStatus)
             TestModelPhysicalOK = (iStatus = 1)
         End If
