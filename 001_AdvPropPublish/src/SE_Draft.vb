@@ -205,14 +205,14 @@ ExitSub:
     ''' </summary>
     Private Function FormatScale(ByRef ScaleFactor As Double) As String
         Dim sScale As String
-        Dim sScale1 As String
+        Dim sFactor As String
 
         If ScaleFactor > 1 Then
-            sScale1 = Math.Round(ScaleFactor, 2)
-            sScale = sScale1 & ":" & "1"
+            sFactor = Math.Round(ScaleFactor, 2)
+            sScale = sFactor & ":" & "1"
         Else
-            sScale1 = Math.Round(1 / ScaleFactor, 2)
-            sScale = "1" & ":" & sScale1
+            sFactor = Math.Round(1 / ScaleFactor, 2)
+            sScale = "1" & ":" & sFactor
         End If
 
         FormatScale = sScale
