@@ -97,12 +97,10 @@ Module ToolBase
     ' Name:         RegistryPath
     ' Description:  Path of the registry entry for this tool.
     Friend Function RegistryPath() As String
-        Dim ThePath As String
         ' The key is relative, with no hive. The version comes from the Integer constant and the
         ' last segment is a literal, so changing MY_SHORT_NAME does not move this key. Example:
         ' "VALRETIA\SE Tools\Version 107\Tools\AdvProp".
-        ThePath = "VALRETIA\SE Tools\Version " & ToolBase.MY_SE_VERSION & "\Tools\AdvProp"
-        Return ThePath
+        Return "VALRETIA\SE Tools\Version " & ToolBase.MY_SE_VERSION & "\Tools\AdvProp"
     End Function
 
     ' Name:         ReleaseCOM
