@@ -91,17 +91,17 @@ Public Class VALRETIAToolInfo
     ''' several checks. Codes other than 1 to 3 show an empty message.
     ''' </summary>
     Private Sub ShowLangFileError(ByVal RC As Integer, ByVal Tip As String, ByRef FoundError As Boolean)
-        Dim Temp As String = ""
+        Dim ErrorText As String = ""
         If RC <> 0 Then
             Select Case RC
                 Case 1
-                    Temp = "Key: " & Tip & " not found"
+                    ErrorText = "Key: " & Tip & " not found"
                 Case 2
-                    Temp = "Substitute error: " & Tip
+                    ErrorText = "Substitute error: " & Tip
                 Case 3
-                    Temp = "Value error: " & Tip
+                    ErrorText = "Value error: " & Tip
             End Select
-            MsgBox(Temp, MsgBoxStyle.Exclamation, MY_NAME)
+            MsgBox(ErrorText, MsgBoxStyle.Exclamation, MY_NAME)
             FoundError = True
         End If
     End Sub
