@@ -83,13 +83,13 @@ Public Class PropDialog
     End Sub
 
     Private Sub PropDialog_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Shown
-        Dim r As Integer
+        Dim row As Integer
         Dim ctl As Control
         Me.Focus()
         g_Logging.WriteLog("DIAL", 3, "Form shown")
         ' The first input control in column 1 that can take focus gets the focus.
-        For r = 0 To InnerTableLayout.RowCount - 1
-            ctl = InnerTableLayout.GetControlFromPosition(1, r)
+        For row = 0 To InnerTableLayout.RowCount - 1
+            ctl = InnerTableLayout.GetControlFromPosition(1, row)
             If ctl IsNot Nothing AndAlso ctl.CanFocus Then
                 ctl.Focus()
                 Exit For
@@ -227,7 +227,7 @@ Public Class PropDialog
     End Sub
 
     Private Sub FillFormValues()
-        Dim t As Control
+        Dim fieldControl As Control
         Dim firstenabled As Integer
 
         BtnFrom3D.Visible = SE_AskProperties.DialogData.bIsDraft
@@ -236,23 +236,23 @@ Public Class PropDialog
 
         For idx As Integer = 0 To SE_AskProperties.aPropFields.Length - 1
             With SE_AskProperties.aPropFields(idx)
-                t = InnerTableLayout.GetControlFromPosition(1, idx)
+                fieldControl = InnerTableLayout.GetControlFromPosition(1, idx)
                 If (.bNoAsm And SE_AskProperties.DialogData.bIsASM) Then
-                    t.Enabled = False
-                    t.BackColor = Me.BackColor
+                    fieldControl.Enabled = False
+                    fieldControl.BackColor = Me.BackColor
                 ElseIf (.bNoDft And SE_AskProperties.DialogData.bIsDraft) Then
-                    t.Enabled = False
-                    t.BackColor = Me.BackColor
+                    fieldControl.Enabled = False
+                    fieldControl.BackColor = Me.BackColor
                 Else
-                    t.Enabled = True
+                    fieldControl.Enabled = True
                     If firstenabled = -1 Then
                         firstenabled = idx
                     End If
 
                     If .ValueRequired Then
-                        t.BackColor = MandColor
+                        fieldControl.BackColor = MandColor
                     Else
-                        t.BackColor = StdColor
+                        fieldControl.BackColor = StdColor
                     End If
                 End If
                 ' This branch overrides the Enabled state set above. The material combo is only
@@ -282,22 +282,22 @@ Public Class PropDialog
                         InnerTableLayout.ContextMenuStrip = Nothing
                     End If
                 Else
-                    If t.Enabled Then
-                        t.Text = SE_PropMapping.PropertiesIntern.GetProperty(Nothing, .PropCol, .PropName)
+                    If fieldControl.Enabled Then
+                        fieldControl.Text = SE_PropMapping.PropertiesIntern.GetProperty(Nothing, .PropCol, .PropName)
                         If SE_AskProperties.DialogData.bIsDraft Then
                             ' In drafts an empty value falls back to the model value. Elsewhere it
                             ' falls back to the configured default.
-                            If t.Text = "" Then
-                                t.Text = .sDVModelValue
+                            If fieldControl.Text = "" Then
+                                fieldControl.Text = .sDVModelValue
                             End If
                         Else
-                            If t.Text = "" And Not (.DefaultValue = "") Then
-                                t.Text = .DefaultValue
+                            If fieldControl.Text = "" And Not (.DefaultValue = "") Then
+                                fieldControl.Text = .DefaultValue
                             End If
                         End If
                     Else
                         ' Disabled fields show the model value.
-                        t.Text = .sDVModelValue
+                        fieldControl.Text = .sDVModelValue
                     End If
                 End If
             End With
@@ -305,25 +305,25 @@ Public Class PropDialog
         Next
         LblFileInfo.Text = SE_AskProperties.DialogData.sCurrentFile
         LblUserInfo.Text = g_NLS.GetNLString("PropertyDialog.UserInfo", SE_AskProperties.DialogData.sFileAutorName, SE_AskProperties.DialogData.sCalculatedAutorName)
-        t = InnerTableLayout.GetControlFromPosition(1, Math.Max(firstenabled, 0))
-        If t.CanFocus Then
-            t.Focus()
+        fieldControl = InnerTableLayout.GetControlFromPosition(1, Math.Max(firstenabled, 0))
+        If fieldControl.CanFocus Then
+            fieldControl.Focus()
         End If
 
     End Sub
 
     Private Sub UpdateFormValues()
-        Dim t As Control
+        Dim fieldControl As Control
         Dim pVal As String
         Dim pValChanged As Boolean
         Dim pValMapTarget As Boolean
         For idx As Integer = 0 To SE_AskProperties.aPropFields.Length - 1
             With SE_AskProperties.aPropFields(idx)
-                t = InnerTableLayout.GetControlFromPosition(1, idx)
+                fieldControl = InnerTableLayout.GetControlFromPosition(1, idx)
                 If Not .bIsMaterial Then
                     pVal = SE_PropMapping.PropertiesIntern.GetProperty(Nothing, .PropCol, .PropName, pValChanged, pValMapTarget)
                     If pVal IsNot Nothing And pValChanged Then
-                        t.Text = pVal
+                        fieldControl.Text = pVal
                     End If
                 End If
             End With
@@ -331,7 +331,7 @@ Public Class PropDialog
     End Sub
 
     Private Function UpdatePropListFromForm(ByVal DoMessageBox As Boolean) As Boolean
-        Dim t As Control
+        Dim fieldControl As Control
         Dim allFilled As Boolean = True
         For idx As Integer = 0 To SE_AskProperties.aPropFields.Length - 1
             With SE_AskProperties.aPropFields(idx)
@@ -343,18 +343,18 @@ Public Class PropDialog
                             SE_PropMapping.PropertiesIntern.SetPropertyValue(.PropCol, .PropName, SE_AskProperties.sNewMaterial)
                         End If
                     Else
-                        t = InnerTableLayout.GetControlFromPosition(1, idx)
-                        If t.Text IsNot Nothing Then
+                        fieldControl = InnerTableLayout.GetControlFromPosition(1, idx)
+                        If fieldControl.Text IsNot Nothing Then
                             ' A mandatory field left empty is not written and makes the result
                             ' False. The loop goes on, so every missing field gets its own message
                             ' and the other fields are still written.
-                            If (t.Text = "") And .ValueRequired Then
+                            If (fieldControl.Text = "") And .ValueRequired Then
                                 allFilled = False
                                 If DoMessageBox Then
                                     MsgBox(g_NLS.GetNLString("PropertyDialog.MandatoryNotFilled", .DisplayName), MsgBoxStyle.Exclamation, Me.Text)
                                 End If
                             Else
-                                SE_PropMapping.PropertiesIntern.SetPropertyValue(.PropCol, .PropName, t.Text)
+                                SE_PropMapping.PropertiesIntern.SetPropertyValue(.PropCol, .PropName, fieldControl.Text)
                             End If
                         End If
                     End If
@@ -457,15 +457,15 @@ Public Class PropDialog
     End Sub
 
     Private Sub BtnFrom3D_Click(sender As Object, e As EventArgs) Handles BtnFrom3D.Click
-        Dim t As TextBox
+        Dim txt As TextBox
         ' The button is only shown for drafts. It writes the model values straight into the
         ' property list, skipping fields flagged bNoDft.
         For idx As Integer = 0 To SE_AskProperties.aPropFields.Length - 1
             With SE_AskProperties.aPropFields(idx)
                 If Not .bNoDft Then
                     SE_PropMapping.PropertiesIntern.SetPropertyValue(.PropCol, .PropName, .sDVModelValue)
-                    t = InnerTableLayout.GetControlFromPosition(1, idx)
-                    t.Text = .sDVModelValue
+                    txt = InnerTableLayout.GetControlFromPosition(1, idx)
+                    txt.Text = .sDVModelValue
                 End If
             End With
         Next
@@ -473,30 +473,30 @@ Public Class PropDialog
 
     Private Sub BtnGetFromFilename_Click(ByVal sender As Object, ByVal e As EventArgs) Handles BtnGetFromFilename.Click
         Dim pos As TableLayoutPanelCellPosition
-        Dim t As TextBox
-        Dim sTempDoc As String
-        Dim idxTempl As Integer
+        Dim txt As TextBox
+        Dim sMappedValue As String
+        Dim mapIndex As Integer
 
         ' Values typed so far go into the property list first, with no message boxes, because
         ' UpdateFormValues reloads the text boxes from that list.
         UpdatePropListFromForm(False)
         pos = InnerTableLayout.GetPositionFromControl(BtnGetFromFilename)
-        t = InnerTableLayout.GetControlFromPosition(1, pos.Row)
+        txt = InnerTableLayout.GetControlFromPosition(1, pos.Row)
 
         If SE_PropMapping.gbMappingEnabled Then
-            idxTempl = SE_AskProperties.aPropFields(pos.Row).nMapIndex
-            sTempDoc = SE_PropMapping.CalculateMapping(idxTempl, Nothing)
+            mapIndex = SE_AskProperties.aPropFields(pos.Row).nMapIndex
+            sMappedValue = SE_PropMapping.CalculateMapping(mapIndex, Nothing)
             ' When the mapping gives no result, the name taken from the file is used.
-            If sTempDoc Is Nothing Then
-                t.Text = SE_AskProperties.DialogData.sNameFromFile
+            If sMappedValue Is Nothing Then
+                txt.Text = SE_AskProperties.DialogData.sNameFromFile
             Else
-                t.Text = sTempDoc
+                txt.Text = sMappedValue
             End If
         Else
-            t.Text = SE_AskProperties.DialogData.sNameFromFile
+            txt.Text = SE_AskProperties.DialogData.sNameFromFile
         End If
         ' The value is stored at once, not only on OK.
-        SE_PropMapping.PropertiesIntern.SetPropertyValue(SE_AskProperties.aPropFields(pos.Row).PropCol, SE_AskProperties.aPropFields(pos.Row).PropName, t.Text)
+        SE_PropMapping.PropertiesIntern.SetPropertyValue(SE_AskProperties.aPropFields(pos.Row).PropCol, SE_AskProperties.aPropFields(pos.Row).PropName, txt.Text)
         SE_AskProperties.GetCustomValues(SE_AskProperties.DialogData.sCustomer)
         UpdateFormValues()
 
