@@ -159,7 +159,7 @@ Module SE_AskProperties
         End If
     End Sub
     Public Sub ShowPropertyDialog(ByRef oDocument As Object)
-        Dim sResult As String = ""
+        Dim sAuthorPropName As String = ""
 
         g_Logging.IndentLog()
         g_Logging.LoggingModule = "AskP"
@@ -171,7 +171,7 @@ Module SE_AskProperties
         SE_AskProperties.DialogData.bIsDraft = oDocument.Type = SolidEdgeFramework_VALRETIA.DocumentTypeConstants.igDraftDocument
 
         SE_AskProperties.DialogData.sFileAutorName = SEPropertyFunctions.GetDocPropertyByID(oDocument,
-             SEPropertyFunctions.epbuFileProperties.sePropsAuthor, sResult)
+             SEPropertyFunctions.epbuFileProperties.sePropsAuthor, sAuthorPropName)
         SE_AskProperties.DialogData.sCalculatedAutorName = SE_PropMapping.GetTableUsername(SE_AskProperties.DialogData.sCurrentUser)
 
         ' Must run before any GetProperty/SetPropertyValue call below, which all work on the
