@@ -29,7 +29,7 @@ Public Class PropDialog
     Private Sub PropDialog_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         Dim left As Integer
         Dim top As Integer
-        Dim t As Object
+        Dim timeout As Object
 
         ' This position is read back by PropDialog_Load through the "Dialog\FormTop" and
         ' "Dialog\FormLeft" options.
@@ -37,15 +37,15 @@ Public Class PropDialog
         g_Options.SetOption("Dialog\FormTop", top)
         g_Options.SetOption("Dialog\FormLeft", left)
         g_Options.SaveUserChanges()
-        t = 10000
-        g_SEApp.SetOLERequestPendingTimeout(t)
-        g_SEApp.SetOLEServerBusyTimeout(t)
+        timeout = 10000
+        g_SEApp.SetOLERequestPendingTimeout(timeout)
+        g_SEApp.SetOLEServerBusyTimeout(timeout)
     End Sub
 
     Private Sub PropDialog_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim left As Integer
         Dim top As Integer
-        Dim t As Object
+        Dim timeout As Object
         g_Logging.IndentLog()
         g_Logging.WriteLog("DIAL", 3, "Form load begin")
         Me.TopMost = True
@@ -53,9 +53,9 @@ Public Class PropDialog
             Try
                 ' The OLE timeouts on the Solid Edge application are raised while the dialog is
                 ' open. FormClosing sets them back to 10000.
-                t = 600000
-                g_SEApp.SetOLERequestPendingTimeout(t)
-                g_SEApp.SetOLEServerBusyTimeout(t)
+                timeout = 600000
+                g_SEApp.SetOLERequestPendingTimeout(timeout)
+                g_SEApp.SetOLEServerBusyTimeout(timeout)
             Catch ex As Exception
             End Try
         End If
@@ -83,13 +83,13 @@ Public Class PropDialog
     End Sub
 
     Private Sub PropDialog_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Shown
-        Dim r As Integer
+        Dim row As Integer
         Dim ctl As Control
         Me.Focus()
         g_Logging.WriteLog("DIAL", 3, "Form shown")
         ' The first input control in column 1 that can take focus gets the focus.
-        For r = 0 To InnerTableLayout.RowCount - 1
-            ctl = InnerTableLayout.GetControlFromPosition(1, r)
+        For row = 0 To InnerTableLayout.RowCount - 1
+            ctl = InnerTableLayout.GetControlFromPosition(1, row)
             If ctl IsNot Nothing AndAlso ctl.CanFocus Then
                 ctl.Focus()
                 Exit For
@@ -99,12 +99,11 @@ Public Class PropDialog
 
     Private Sub InitForm()
         Dim pos As TableLayoutPanelCellPosition
-        Dim s As Size
-        Dim w As Control
-        Dim rc As Integer
-        Dim l As Label
-        Dim t As TextBox
-        Dim rh As Integer
+        Dim fieldControl As Control
+        Dim row As Integer
+        Dim lbl As Label
+        Dim txt As TextBox
+        Dim rowHeight As Integer
         g_Logging.IndentLog()
         g_Logging.WriteLog("DIAL", 3, "InitForm")
         If SE_AskProperties.DialogData.MandColor.StartsWith("&H") Then
@@ -145,18 +144,18 @@ Public Class PropDialog
         InnerTableLayout.ColumnStyles(1).SizeType = SizeType.Absolute
         InnerTableLayout.ColumnStyles(1).Width = SE_AskProperties.DialogData.nFieldWidth2 / TWIPS_PER_PIXEL
 
-        rc = 0
+        row = 0
         pos = New TableLayoutPanelCellPosition()
 
         ' The row height starts at the button height so the filename button fits. It grows to the
         ' text box height if that is taller.
-        rh = BtnGetFromFilename.Height + 2
+        rowHeight = BtnGetFromFilename.Height + 2
 
         For idx As Integer = 0 To SE_AskProperties.aPropFields.Length - 1
-            l = New Label
-            l.Text = SE_AskProperties.aPropFields(idx).DisplayName
+            lbl = New Label
+            lbl.Text = SE_AskProperties.aPropFields(idx).DisplayName
             If SE_AskProperties.aPropFields(idx).bIsMaterial Then
-                pos.Row = rc
+                pos.Row = row
                 pos.Column = 2
                 InnerTableLayout.SetCellPosition(LblMatTabs, pos)
                 ' A single material combo box is shared and is only created for the first material
@@ -169,52 +168,52 @@ Public Class PropDialog
 
                 End If
                 If Not (SE_AskProperties.DialogData.bIsDraft Or SE_AskProperties.DialogData.bIsASM) Then
-                    w = CboMaterial
+                    fieldControl = CboMaterial
                     CboMaterial.Enabled = True
                     LblMatTabs.Enabled = True
                 Else
-                    w = CboMaterial
+                    fieldControl = CboMaterial
                     CboMaterial.Text = ""
                     CboMaterial.Enabled = False
                     LblMatTabs.Enabled = False
                 End If
             Else
-                t = New TextBox
-                w = t
-                If rh < t.Height Then
-                    rh = t.Height
+                txt = New TextBox
+                fieldControl = txt
+                If rowHeight < txt.Height Then
+                    rowHeight = txt.Height
                 End If
             End If
             ' Starting at 10 keeps the fields after the designer controls in the tab order, in row
             ' order.
-            w.TabIndex = 10 + rc
+            fieldControl.TabIndex = 10 + row
             ' The designer only defines two row styles. Rows past those get a new style; the first
             ' two are switched to Absolute at the same height.
-            If rc >= InnerTableLayout.RowStyles.Count Then
-                If rc < InnerTableLayout.RowCount - 1 Then
-                    InnerTableLayout.RowStyles.Add(New RowStyle(SizeType.Absolute, rh))
+            If row >= InnerTableLayout.RowStyles.Count Then
+                If row < InnerTableLayout.RowCount - 1 Then
+                    InnerTableLayout.RowStyles.Add(New RowStyle(SizeType.Absolute, rowHeight))
                 Else
                     InnerTableLayout.RowStyles.Add(New RowStyle(SizeType.Percent))
                 End If
             Else
-                InnerTableLayout.RowStyles(rc).Height = rh
-                InnerTableLayout.RowStyles(rc).SizeType = SizeType.Absolute
+                InnerTableLayout.RowStyles(row).Height = rowHeight
+                InnerTableLayout.RowStyles(row).SizeType = SizeType.Absolute
             End If
 
-            InnerTableLayout.Controls.Add(l, 0, rc)
-            InnerTableLayout.Controls.Add(w, 1, rc)
-            l.Dock = DockStyle.Fill
-            l.TextAlign = ContentAlignment.MiddleLeft
-            w.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
+            InnerTableLayout.Controls.Add(lbl, 0, row)
+            InnerTableLayout.Controls.Add(fieldControl, 1, row)
+            lbl.Dock = DockStyle.Fill
+            lbl.TextAlign = ContentAlignment.MiddleLeft
+            fieldControl.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
             ' There is one filename button. It sits in the last row whose field has
             ' bFilenameConnect, and its click handler uses that row to pick the field.
             If SE_AskProperties.aPropFields(idx).bFilenameConnect Then
-                pos.Row = rc
+                pos.Row = row
                 pos.Column = 2
                 InnerTableLayout.SetCellPosition(BtnGetFromFilename, pos)
                 BtnGetFromFilename.Visible = True
             End If
-            rc += 1
+            row += 1
         Next
 
         ' The height is made from the fixed outer rows plus one inner row height for each row,
@@ -222,14 +221,13 @@ Public Class PropDialog
         ' 35 + 35 + 7 * 34 = 343. This also becomes the minimum size.
         Me.Height = TableLayoutPanel1.RowStyles(1).Height + TableLayoutPanel1.RowStyles(2).Height + TableLayoutPanel1.RowStyles(2).Height + (InnerTableLayout.RowCount + 1) * (InnerTableLayout.RowStyles(0).Height + InnerTableLayout.Padding.Top + InnerTableLayout.Padding.Bottom)
 
-        s = New Size(Me.Width, Me.Height)
-        Me.MinimumSize = s
+        Me.MinimumSize = New Size(Me.Width, Me.Height)
         g_Logging.WriteLog("DIAL", 3, "Init Form done")
         g_Logging.UnindentLog()
     End Sub
 
     Private Sub FillFormValues()
-        Dim t As Control
+        Dim fieldControl As Control
         Dim firstenabled As Integer
 
         BtnFrom3D.Visible = SE_AskProperties.DialogData.bIsDraft
@@ -238,23 +236,23 @@ Public Class PropDialog
 
         For idx As Integer = 0 To SE_AskProperties.aPropFields.Length - 1
             With SE_AskProperties.aPropFields(idx)
-                t = InnerTableLayout.GetControlFromPosition(1, idx)
+                fieldControl = InnerTableLayout.GetControlFromPosition(1, idx)
                 If (.bNoAsm And SE_AskProperties.DialogData.bIsASM) Then
-                    t.Enabled = False
-                    t.BackColor = Me.BackColor
+                    fieldControl.Enabled = False
+                    fieldControl.BackColor = Me.BackColor
                 ElseIf (.bNoDft And SE_AskProperties.DialogData.bIsDraft) Then
-                    t.Enabled = False
-                    t.BackColor = Me.BackColor
+                    fieldControl.Enabled = False
+                    fieldControl.BackColor = Me.BackColor
                 Else
-                    t.Enabled = True
+                    fieldControl.Enabled = True
                     If firstenabled = -1 Then
                         firstenabled = idx
                     End If
 
                     If .ValueRequired Then
-                        t.BackColor = MandColor
+                        fieldControl.BackColor = MandColor
                     Else
-                        t.BackColor = StdColor
+                        fieldControl.BackColor = StdColor
                     End If
                 End If
                 ' This branch overrides the Enabled state set above. The material combo is only
@@ -284,22 +282,22 @@ Public Class PropDialog
                         InnerTableLayout.ContextMenuStrip = Nothing
                     End If
                 Else
-                    If t.Enabled Then
-                        t.Text = SE_PropMapping.PropertiesIntern.GetProperty(Nothing, .PropCol, .PropName)
+                    If fieldControl.Enabled Then
+                        fieldControl.Text = SE_PropMapping.PropertiesIntern.GetProperty(Nothing, .PropCol, .PropName)
                         If SE_AskProperties.DialogData.bIsDraft Then
                             ' In drafts an empty value falls back to the model value. Elsewhere it
                             ' falls back to the configured default.
-                            If t.Text = "" Then
-                                t.Text = .sDVModelValue
+                            If fieldControl.Text = "" Then
+                                fieldControl.Text = .sDVModelValue
                             End If
                         Else
-                            If t.Text = "" And Not (.DefaultValue = "") Then
-                                t.Text = .DefaultValue
+                            If fieldControl.Text = "" And Not (.DefaultValue = "") Then
+                                fieldControl.Text = .DefaultValue
                             End If
                         End If
                     Else
                         ' Disabled fields show the model value.
-                        t.Text = .sDVModelValue
+                        fieldControl.Text = .sDVModelValue
                     End If
                 End If
             End With
@@ -307,25 +305,25 @@ Public Class PropDialog
         Next
         LblFileInfo.Text = SE_AskProperties.DialogData.sCurrentFile
         LblUserInfo.Text = g_NLS.GetNLString("PropertyDialog.UserInfo", SE_AskProperties.DialogData.sFileAutorName, SE_AskProperties.DialogData.sCalculatedAutorName)
-        t = InnerTableLayout.GetControlFromPosition(1, Math.Max(firstenabled, 0))
-        If t.CanFocus Then
-            t.Focus()
+        fieldControl = InnerTableLayout.GetControlFromPosition(1, Math.Max(firstenabled, 0))
+        If fieldControl.CanFocus Then
+            fieldControl.Focus()
         End If
 
     End Sub
 
     Private Sub UpdateFormValues()
-        Dim t As Control
+        Dim fieldControl As Control
         Dim pVal As String
-        Dim pValEqual As Boolean
-        Dim pValFound As Boolean
+        Dim pValChanged As Boolean
+        Dim pValMapTarget As Boolean
         For idx As Integer = 0 To SE_AskProperties.aPropFields.Length - 1
             With SE_AskProperties.aPropFields(idx)
-                t = InnerTableLayout.GetControlFromPosition(1, idx)
+                fieldControl = InnerTableLayout.GetControlFromPosition(1, idx)
                 If Not .bIsMaterial Then
-                    pVal = SE_PropMapping.PropertiesIntern.GetProperty(Nothing, .PropCol, .PropName, pValEqual, pValFound)
-                    If pVal IsNot Nothing And pValEqual Then
-                        t.Text = pVal
+                    pVal = SE_PropMapping.PropertiesIntern.GetProperty(Nothing, .PropCol, .PropName, pValChanged, pValMapTarget)
+                    If pVal IsNot Nothing And pValChanged Then
+                        fieldControl.Text = pVal
                     End If
                 End If
             End With
@@ -333,8 +331,8 @@ Public Class PropDialog
     End Sub
 
     Private Function UpdatePropListFromForm(ByVal DoMessageBox As Boolean) As Boolean
-        Dim t As Control
-        Dim r As Boolean = True
+        Dim fieldControl As Control
+        Dim allFilled As Boolean = True
         For idx As Integer = 0 To SE_AskProperties.aPropFields.Length - 1
             With SE_AskProperties.aPropFields(idx)
                 If .FieldEnabled Then
@@ -345,25 +343,25 @@ Public Class PropDialog
                             SE_PropMapping.PropertiesIntern.SetPropertyValue(.PropCol, .PropName, SE_AskProperties.sNewMaterial)
                         End If
                     Else
-                        t = InnerTableLayout.GetControlFromPosition(1, idx)
-                        If t.Text IsNot Nothing Then
+                        fieldControl = InnerTableLayout.GetControlFromPosition(1, idx)
+                        If fieldControl.Text IsNot Nothing Then
                             ' A mandatory field left empty is not written and makes the result
                             ' False. The loop goes on, so every missing field gets its own message
                             ' and the other fields are still written.
-                            If (t.Text = "") And .ValueRequired Then
-                                r = False
+                            If (fieldControl.Text = "") And .ValueRequired Then
+                                allFilled = False
                                 If DoMessageBox Then
                                     MsgBox(g_NLS.GetNLString("PropertyDialog.MandatoryNotFilled", .DisplayName), MsgBoxStyle.Exclamation, Me.Text)
                                 End If
                             Else
-                                SE_PropMapping.PropertiesIntern.SetPropertyValue(.PropCol, .PropName, t.Text)
+                                SE_PropMapping.PropertiesIntern.SetPropertyValue(.PropCol, .PropName, fieldControl.Text)
                             End If
                         End If
                     End If
                 End If
             End With
         Next
-        Return r
+        Return allFilled
     End Function
 
     Sub FillMaterialTableNames(ByVal CtxMenu As ContextMenuStrip, ByRef CurrentIndex As Integer)
@@ -383,7 +381,7 @@ Public Class PropDialog
             itm = CtxMenu.Items(idx)
             itm.Checked = (idx = CurrentIndex)
             itm.RightToLeft = System.Windows.Forms.RightToLeft.Inherit
-            ' The Tag holds the table index and is read back in ContextMenuStrip1_ItemClicked.
+            ' The Tag holds the table index and is read back in ContextMenuMaterialTables_ItemClicked.
             itm.Tag = idx
             itm = Nothing
         Next
@@ -391,7 +389,7 @@ Public Class PropDialog
 
     Public Sub FillMaterialNames(cboList As ComboBox)
         Dim materialNames As List(Of String)
-        Dim ps As Integer
+        Dim foundIndex As Integer
 
         cboList.Items.Clear()
         materialNames = SE_AskProperties.GetMaterialNames(SEAppl, MatTableNames, SE_AskProperties.MatTablesCurrentIndex)
@@ -408,9 +406,9 @@ Public Class PropDialog
         End If
         ' An old material that is not in the list stays visible as red free text with no
         ' selection.
-        ps = cboList.FindStringExact(SE_AskProperties.sOldMaterial)
-        If ps >= 0 Then
-            cboList.SelectedIndex = ps
+        foundIndex = cboList.FindStringExact(SE_AskProperties.sOldMaterial)
+        If foundIndex >= 0 Then
+            cboList.SelectedIndex = foundIndex
             cboList.ForeColor = Color.Black
         Else
             cboList.SelectedIndex = -1
@@ -459,15 +457,15 @@ Public Class PropDialog
     End Sub
 
     Private Sub BtnFrom3D_Click(sender As Object, e As EventArgs) Handles BtnFrom3D.Click
-        Dim t As TextBox
+        Dim txt As TextBox
         ' The button is only shown for drafts. It writes the model values straight into the
         ' property list, skipping fields flagged bNoDft.
         For idx As Integer = 0 To SE_AskProperties.aPropFields.Length - 1
             With SE_AskProperties.aPropFields(idx)
                 If Not .bNoDft Then
                     SE_PropMapping.PropertiesIntern.SetPropertyValue(.PropCol, .PropName, .sDVModelValue)
-                    t = InnerTableLayout.GetControlFromPosition(1, idx)
-                    t.Text = .sDVModelValue
+                    txt = InnerTableLayout.GetControlFromPosition(1, idx)
+                    txt.Text = .sDVModelValue
                 End If
             End With
         Next
@@ -475,30 +473,30 @@ Public Class PropDialog
 
     Private Sub BtnGetFromFilename_Click(ByVal sender As Object, ByVal e As EventArgs) Handles BtnGetFromFilename.Click
         Dim pos As TableLayoutPanelCellPosition
-        Dim t As TextBox
-        Dim sTempDoc As String
-        Dim idxTempl As Integer
+        Dim txt As TextBox
+        Dim sMappedValue As String
+        Dim mapIndex As Integer
 
         ' Values typed so far go into the property list first, with no message boxes, because
         ' UpdateFormValues reloads the text boxes from that list.
         UpdatePropListFromForm(False)
         pos = InnerTableLayout.GetPositionFromControl(BtnGetFromFilename)
-        t = InnerTableLayout.GetControlFromPosition(1, pos.Row)
+        txt = InnerTableLayout.GetControlFromPosition(1, pos.Row)
 
         If SE_PropMapping.gbMappingEnabled Then
-            idxTempl = SE_AskProperties.aPropFields(pos.Row).nMapIndex
-            sTempDoc = SE_PropMapping.CalculateMapping(idxTempl, Nothing)
+            mapIndex = SE_AskProperties.aPropFields(pos.Row).nMapIndex
+            sMappedValue = SE_PropMapping.CalculateMapping(mapIndex, Nothing)
             ' When the mapping gives no result, the name taken from the file is used.
-            If sTempDoc Is Nothing Then
-                t.Text = SE_AskProperties.DialogData.sNameFromFile
+            If sMappedValue Is Nothing Then
+                txt.Text = SE_AskProperties.DialogData.sNameFromFile
             Else
-                t.Text = sTempDoc
+                txt.Text = sMappedValue
             End If
         Else
-            t.Text = SE_AskProperties.DialogData.sNameFromFile
+            txt.Text = SE_AskProperties.DialogData.sNameFromFile
         End If
         ' The value is stored at once, not only on OK.
-        SE_PropMapping.PropertiesIntern.SetPropertyValue(SE_AskProperties.aPropFields(pos.Row).PropCol, SE_AskProperties.aPropFields(pos.Row).PropName, t.Text)
+        SE_PropMapping.PropertiesIntern.SetPropertyValue(SE_AskProperties.aPropFields(pos.Row).PropCol, SE_AskProperties.aPropFields(pos.Row).PropName, txt.Text)
         SE_AskProperties.GetCustomValues(SE_AskProperties.DialogData.sCustomer)
         UpdateFormValues()
 
@@ -532,7 +530,7 @@ Public Class PropDialog
         End If
     End Function
 
-    Private Sub ContextMenuStrip1_ItemClicked(sender As Object, e As ToolStripItemClickedEventArgs) Handles ContextMenuMaterialTables.ItemClicked
+    Private Sub ContextMenuMaterialTables_ItemClicked(sender As Object, e As ToolStripItemClickedEventArgs) Handles ContextMenuMaterialTables.ItemClicked
         Dim itemIndex As Integer = CType(e.ClickedItem, ToolStripMenuItem).Tag
         For v As Integer = 0 To ContextMenuMaterialTables.Items.Count - 1
             CType(ContextMenuMaterialTables.Items(v), ToolStripMenuItem).Checked = (v = itemIndex)

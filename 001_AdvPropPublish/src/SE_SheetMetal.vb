@@ -81,10 +81,10 @@ Module SE_SheetMetal
     ''' unit names are dropped when their number name is empty.
     ''' </summary>
     Public Sub GetConfiguration(ByRef MyConfig As ClsOptions)
-        Dim lempty As Integer
+        Dim nNLSError As Integer
 
 
-        mLocalToolName = g_NLS.GetNLString("VALRETIATool.ToolName", lempty)
+        mLocalToolName = g_NLS.GetNLString("VALRETIATool.ToolName", nNLSError)
 
         gbSheetMetalEnabled = MyConfig.GetOption("ToolOptions\EnableSheetMetalCalculation")
 
@@ -279,7 +279,7 @@ Module SE_SheetMetal
                 Try
                     vLocal = Nothing
                     ' If the call or the conversion fails, the variable's value is kept.
-                    oDoc.GetGlobalParameter(CType(4, SolidEdgeConstants_VALRETIA.SheetMetalGlobalConstants), vLocal)
+                    oDoc.GetGlobalParameter(SolidEdgeConstants_VALRETIA.SheetMetalGlobalConstants.seSheetMetalGlobalMaterialThickness, vLocal)
                     dThickness = CDbl(vLocal)
                 Catch ex As Exception
 
@@ -301,7 +301,7 @@ Module SE_SheetMetal
             If mbSplitBendRadiusEnabled Then
                 Try
                     vLocal = Nothing
-                    oDoc.GetGlobalParameter(CType(5, SolidEdgeConstants_VALRETIA.SheetMetalGlobalConstants), vLocal)
+                    oDoc.GetGlobalParameter(SolidEdgeConstants_VALRETIA.SheetMetalGlobalConstants.seSheetMetalGlobalBendRadius, vLocal)
                     dBendRadius = CDbl(vLocal)
                 Catch ex As Exception
 
@@ -548,7 +548,7 @@ Module SE_SheetMetal
         Dim iTotal As Short
         Dim iFace1st As Short
         Dim iFaceRetCount As Integer
-        Dim iNLS As Integer
+        Dim nNLSError As Integer
 
         Dim oBendTable As SolidEdgePart_VALRETIA.BendTable = Nothing
         Dim oBody As Body = Nothing
@@ -608,7 +608,7 @@ Module SE_SheetMetal
         ''can not handle more than 1 body
         If DesignModelCount(oDoc.Models) > 1 Then
             ' Multi-body parts return False with a bend count of 0, after a message to the user.
-            MsgBox(g_NLS.GetNLString("Messages.MsgPSMMultiBody", iNLS), MsgBoxStyle.Exclamation, mLocalToolName)
+            MsgBox(g_NLS.GetNLString("Messages.MsgPSMMultiBody", nNLSError), MsgBoxStyle.Exclamation, mLocalToolName)
             g_Logging.WriteLog("PSM ", 0, "Multi Body Parts not supported for SheetMetal properties")
             nBendCount = 0
             Exit Function
@@ -635,7 +635,7 @@ Module SE_SheetMetal
                 oBody = .Body
 
                 'find all faces which are coplanar to x-y
-                oFaces = oBody.Faces(CType(6, SolidEdgeGeometry_VALRETIA.FeatureTopologyQueryTypeConstants))
+                oFaces = oBody.Faces(SolidEdgeGeometry_VALRETIA.FeatureTopologyQueryTypeConstants.igQueryPlane)
                 ' The upper bound is half the body's face count. All faces passing the Z test
                 ' below must fit into it.
                 ReDim oFaceList(oFaces.Count / 2)
@@ -656,7 +656,7 @@ Module SE_SheetMetal
                 Next
 
                 'collect all edges 
-                oEdges = oBody.Edges(CType(1, SolidEdgeGeometry_VALRETIA.FeatureTopologyQueryTypeConstants))
+                oEdges = oBody.Edges(SolidEdgeGeometry_VALRETIA.FeatureTopologyQueryTypeConstants.igQueryAll)
 
                 ReDim oOutlineEdges(oEdges.Count / 2)
                 ' Room for three bend edges per up-facing face.
@@ -751,7 +751,7 @@ Module SE_SheetMetal
                     ' A higher flat-pattern count keeps the table value.
                     If (iEdgeCount / 2 < nBendCount) Then
                         g_Logging.WriteLog("PSM ", 0, String.Format("Bend count from flat pattern {0} is less than from bend table {1}", iEdgeCount / 2, nBendCount))
-                        MsgBox(g_NLS.GetNLString("Messages.MsgPSMWrongBendCount", iNLS, CStr(iEdgeCount / 2), CStr(nBendCount)), MsgBoxStyle.Exclamation, mLocalToolName)
+                        MsgBox(g_NLS.GetNLString("Messages.MsgPSMWrongBendCount", nNLSError, CStr(iEdgeCount / 2), CStr(nBendCount)), MsgBoxStyle.Exclamation, mLocalToolName)
                         nBendCount = iEdgeCount / 2
                     End If
                 End If
@@ -806,15 +806,13 @@ Module SE_SheetMetal
     ''' counts above 1.
     ''' </summary>
     Private Function DesignModelCount(ByVal DocModels As SolidEdgePart_VALRETIA.Models) As Integer
-        Dim rvRetVal As Integer
-
         Dim lModCount As Integer
         Dim iCount As Integer
 
         lModCount = 0
 
         For iCount = 1 To DocModels.Count
-            If DocModels.Item(iCount).BodyType = CType(2, SolidEdgePart_VALRETIA.AddBodyTypeConstants) Then
+            If DocModels.Item(iCount).BodyType = SolidEdgePart_VALRETIA.AddBodyTypeConstants.igDesignBody Then
                 Try
                     lModCount = lModCount + 1
                 Catch ex As Exception
@@ -823,9 +821,8 @@ Module SE_SheetMetal
                 End Try
             End If
         Next
-        rvRetVal = lModCount
 
-        DesignModelCount = rvRetVal
+        DesignModelCount = lModCount
     End Function
 
     ''' <summary>
@@ -836,7 +833,7 @@ Module SE_SheetMetal
         Dim iCount As Integer
 
         For iCount = 1 To DocModels.Count
-            If DocModels.Item(iCount).BodyType = CType(2, SolidEdgePart_VALRETIA.AddBodyTypeConstants) Then
+            If DocModels.Item(iCount).BodyType = SolidEdgePart_VALRETIA.AddBodyTypeConstants.igDesignBody Then
                 Try
                     DesignModelName = DocModels.Item(iCount).BodyName
                     GoTo ExitProc
@@ -893,7 +890,7 @@ ExitProc:
             dSubLength = 0.0#
 
             Select Case oGeometry.Type
-                Case CType(167551109, SolidEdgeConstants_VALRETIA.GNTTypePropertyConstants)
+                Case SolidEdgeConstants_VALRETIA.GNTTypePropertyConstants.igLine
                     ' try get the start and end vertex of the edge 
                     'Then pull out the corresponding cordinates
 
@@ -903,7 +900,7 @@ ExitProc:
                     dSubLength = (dVector1(0) - dVector2(0)) ^ 2 + (dVector1(1) - dVector2(1)) ^ 2
                     dSubLength = dSubLength ^ 0.5
 
-                Case CType(167551105, SolidEdgeConstants_VALRETIA.GNTTypePropertyConstants)
+                Case SolidEdgeConstants_VALRETIA.GNTTypePropertyConstants.igCircle
                     ' A closed edge counts as a full circle, 2 * Pi * r. For r = 0.005 that is
                     ' about 0.0314.
                     If oOutlineEdges(iStep).IsClosed Then
@@ -924,8 +921,8 @@ ExitProc:
                         End Try
                     End If
 
-                Case CType(167551107, SolidEdgeConstants_VALRETIA.GNTTypePropertyConstants), _
-                     CType(167551103, SolidEdgeConstants_VALRETIA.GNTTypePropertyConstants)
+                Case SolidEdgeConstants_VALRETIA.GNTTypePropertyConstants.igBSplineCurve, _
+                     SolidEdgeConstants_VALRETIA.GNTTypePropertyConstants.igEllipse
                     ' Curves are stroked with tolerance 0.001 and measured as the sum of chord
                     ' lengths in x-y. vPoints holds x, y, z triplets, and z is ignored. If
                     ' stroking throws, this edge adds 0.
@@ -1003,7 +1000,7 @@ ExitProc:
 
 
         'Verify that this is an arc (circle). If not, there is a major problem.
-        If oGeometry.Type <> CType(167551105, SolidEdgeConstants_VALRETIA.GNTTypePropertyConstants) Then
+        If oGeometry.Type <> SolidEdgeConstants_VALRETIA.GNTTypePropertyConstants.igCircle Then
             GetArcData = ArcReturnConstants.ArcInputIsNotCircular
             ReleaseCOM(oGeometry)
             oGeometry = Nothing
