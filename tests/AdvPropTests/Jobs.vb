@@ -1,11 +1,11 @@
 Imports Microsoft.Win32
 Imports AdvPropPublish
 
-''' <summary>One test per job of AdvProp (P1-P8), run behind the licence check.</summary>
+''' <summary>One test per job of AdvProp, run behind the licence check.</summary>
 <TestFixture> Public Class Jobs
     Inherits HostSide
 
-    <Test> Public Sub P1_InfoAndFirstStartWritesTheDefaultOptionFile()
+    <Test> Public Sub InfoAndFirstStartWritesTheDefaultOptionFile()
         Dim Info As New VALRETIAToolInfo
         Info.SetLanguage("en-US")
         Assert.AreEqual({"7", "AdvProp", "107"}, {Info.GetToolIndex.ToString, Info.GetToolShortName, Info.GetToolSEVersion.ToString})
@@ -26,7 +26,7 @@ Imports AdvPropPublish
         StringAssert.Contains("MassPropertyName=Mass", Text)
     End Sub
 
-    <Test> Public Sub P2_SavingAPartPublishesMassVolumeAndSurface()
+    <Test> Public Sub SavingAPartPublishesMassVolumeAndSurface()
         Init()
         Open("shaft.par", PartXml("0.001")).Save()
         Assert.AreEqual(7.85, Num(FileVar("shaft.par", "Mass")), 0.000001)
@@ -60,7 +60,7 @@ Imports AdvPropPublish
                "<BendTable BendCount=""1"" /></SheetMetalDocument>"
     End Function
 
-    <Test> Public Sub P3_SavingASheetMetalPartPublishesFlatSizeThicknessAndBends()
+    <Test> Public Sub SavingASheetMetalPartPublishesFlatSizeThicknessAndBends()
         Init("ToolOptions\EnableSheetMetalCalculation=True", "ToolOptions\SplitNumberAndUnit=True",
              "SheetMetalOptions\EnableSheetMetalPublishFlatDimension=True", "SheetMetalOptions\CutVelocityVariableName=",
              "SheetMetalOptions\CutTimeVariableName=")
@@ -73,7 +73,7 @@ Imports AdvPropPublish
         Assert.AreEqual(0.0785, Num(FileProp("sheet.psm", "Mass")), 0.0000001)
     End Sub
 
-    <Test> Public Sub P4_PhysicalPropertiesCommandSumsTheAssemblyAndUpdatesItsParts()
+    <Test> Public Sub PhysicalPropertiesCommandSumsTheAssemblyAndUpdatesItsParts()
         Init("ToolOptions\EnableAssemblyCalculation=True")
         Dim Doc = OpenAssembly()
         Answer = DialogResult.Yes
@@ -85,7 +85,7 @@ Imports AdvPropPublish
         Assert.AreEqual(5.4, Num(FileProp("p2.par", "Mass")), 0.000001)
     End Sub
 
-    <Test> Public Sub P5_SavingADraftPublishesMainViewScaleAndPaperSize()
+    <Test> Public Sub SavingADraftPublishesMainViewScaleAndPaperSize()
         Init("ToolOptions\EnableDraftCalculation=True")
         Open("draw.dft", "<DraftDocument><Sheets><Sheet Name=""Sheet1""><SheetSetup SheetSizeOption=""igIsoA3Wide"" />" &
              "<DrawingViews><DrawingView Name=""A"" ScaleFactor=""0.5"" /></DrawingViews></Sheet></Sheets></DraftDocument>").Save()
@@ -94,7 +94,7 @@ Imports AdvPropPublish
         StringAssert.Contains("DefaultDrawingViewScale=""0.5""", File.ReadAllText(Path.Combine(Dir, "draw.dft")))
     End Sub
 
-    <Test> Public Sub P6_SavingMapsPropertiesIntoTheFile()
+    <Test> Public Sub SavingMapsPropertiesIntoTheFile()
         Init("ToolOptions\EnablePropertyMapping=True", "Mappings\KeyProperty1=Custom|Norm",
              "Mappings\Mapping1=Custom|Benennung:<Custom|Norm> <SummaryInformation|Titel>")
         Open("screw.par", PartXml("0.001", Inner:="<Properties><Properties Name=""Custom""><Property Name=""Norm"">DIN 912</Property></Properties>" &
@@ -102,7 +102,7 @@ Imports AdvPropPublish
         Assert.AreEqual("DIN 912 Schraube", FileProp("screw.par", "Benennung"))
     End Sub
 
-    <Test> Public Sub P7_AskPropertiesDialogWritesItsFieldsAndTheMaterial()
+    <Test> Public Sub AskPropertiesDialogWritesItsFieldsAndTheMaterial()
         WriteMaterialTable()
         Init("ToolOptions\EnablePropertyDialog=True", "PropDialog\PropertyName1=Custom|Benennung", "PropDialog\PropertyAlias1=Name",
              "PropDialog\PropertyName2=MechanicalModeling|Material", "PropDialog\PropertyOption2=MATERIAL")
@@ -120,7 +120,7 @@ Imports AdvPropPublish
         StringAssert.Contains("Material=""Aluminium"" Density=""2700""", File.ReadAllText(Path.Combine(Dir, "shaft.par")))
     End Sub
 
-    <Test> Public Sub P8_HostCommandsAndDocumentEventsTriggerTheTool()
+    <Test> Public Sub HostCommandsAndDocumentEventsTriggerTheTool()
         Init("ToolOptions\EnablePropertyDialog=True", "PropDialog\PropertyName1=Custom|Benennung")
         OnDialog = Sub(d)
                        SetField(d, 0, "Inplace")
